@@ -76,12 +76,12 @@ Public Class InspectorControl
         Dim rowType As String = row.Type
 
         Select Case rowType
-            Case "Vertex"
+            Case "Segment"
                 Select Case propertyName
                     Case "Length", "Angle", "StartX", "StartY", "EndX", "EndY"
                         isEditable = True
                 End Select
-            Case "Segment"
+            Case "Vertex"
                 Select Case propertyName
                     Case "Radius", "TangentDistance", "BulgeFactor"
                         isEditable = True
@@ -168,12 +168,12 @@ Public Class InspectorControl
         If row Is Nothing Then Return False
         Dim propertyName = dgvInspector.Columns(cell.ColumnIndex).DataPropertyName
         Select Case row.Type
-            Case "Vertex"
+            Case "Segment"
                 Select Case propertyName
                     Case "Length", "Angle", "StartX", "StartY", "EndX", "EndY"
                         Return True
                 End Select
-            Case "Segment"
+            Case "Vertex"
                 Select Case propertyName
                     Case "Radius", "TangentDistance", "BulgeFactor"
                         Return True

@@ -33,9 +33,10 @@ Public Module StepperManager
         ' 1. Get the target object from the grid's data source.
         Dim inspectorRow = TryCast(_stepGridCell.OwningRow.DataBoundItem, InspectorGridManager.InspectorRow)
         _stepTargetObject = inspectorRow?.TargetObject
-        ' Compared against NameOf(CoreStringIdentifiers...) members, so column data property names
-        ' must match those names exactly.
+        ' Compared against NameOf(CoreStringIdentifiers...) members; the radius column's data property
+        ' name is mapped onto BendRadius, the others match those names exactly.
         _stepTargetPropertyName = _stepGridCell.OwningColumn.DataPropertyName
+        If _stepTargetPropertyName = CPS.p_Vertex_BendRadius Then _stepTargetPropertyName = NameOf(CoreStringIdentifiers.BendRadius)
 
         ' With operation None, ProcessTick and EndStepping do nothing, although the cell and form
         ' are already stored.
