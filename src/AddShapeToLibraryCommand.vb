@@ -70,7 +70,7 @@ Public Class AddShapeToLibraryCommand
 
         ' Command is responsible for causing the refresh.
         If _mainForm IsNot Nothing AndAlso _mainForm.ShapeLibraryControl1 IsNot Nothing Then
-            _mainForm.ShapeLibraryControl1.PopulateTreeView(Get_ROOT_DIRECTORY_Message())
+            _mainForm.ShapeLibraryControl1.PopulateCategoryTree(Get_ROOT_DIRECTORY_Message())
             _mainForm.ShowNotification(Get_SHAPE_ADDED_TO_LIBRARY_Message(), NotificationType.Success)
         End If
     End Sub
@@ -82,7 +82,7 @@ Public Class AddShapeToLibraryCommand
 
             ' Command is responsible for causing the refresh.
             If _mainForm IsNot Nothing AndAlso _mainForm.ShapeLibraryControl1 IsNot Nothing Then
-                _mainForm.ShapeLibraryControl1.PopulateTreeView(Get_ROOT_DIRECTORY_Message())
+                _mainForm.ShapeLibraryControl1.PopulateCategoryTree(Get_ROOT_DIRECTORY_Message())
             End If
         End If
     End Sub

@@ -28,7 +28,7 @@ Public Class AlignEdgeCommand
     Public Sub New(shape As PolylineShape, pivotVertex As Vertex, referenceSegmentIndex As Integer,
            targetAngle As Single, drawingModel As DrawingModel, Optional isExactAngle As Boolean = False)
         Me.New(shape, pivotVertex, referenceSegmentIndex, targetAngle, drawingModel,
-               If(isExactAngle, TargetAngleMode.Exact, TargetAngleMode.Adaptive))
+               If(isExactAngle, TargetAngleMode.Exact, TargetAngleMode.NearestLogical))
     End Sub
 
     Public Sub Execute() Implements ICommand.Execute

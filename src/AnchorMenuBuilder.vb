@@ -16,7 +16,7 @@ Public Module AnchorMenuBuilder
         Dim addedItems As Boolean = False
 
         ' Add removal option if applicable
-        Dim parent = form.LineBendDrawingTool1.FindParentOf(targetShape)
+        Dim parent = form.DrawingModel.FindParentOf(targetShape)
         ' FindParentOf returns Nothing for a shape with no parent, so no removal item appears.
         If parent IsNot Nothing Then
             Dim menuText As String = $"&Remove Anchor from {parent.ToString()}"
@@ -24,7 +24,7 @@ Public Module AnchorMenuBuilder
             ' detach items below. Each click is one undo step.
             ContextMenuItemBuilder.AddMenuItem(menu, menuText, Sub()
                                                                    ' Execute the command
-                                                                   UndoManager.RegisterAndExecute(New RemoveAnchorCommand(form.LineBendDrawingTool1, targetShape))
+                                                                   UndoManager.RegisterAndExecute(New RemoveAnchorCommand(form.DrawingModel, targetShape))
                                                                    form.ShowNotification($"&Anchor removed", NotificationType.Success)
                                                                    form.CanvasControl1.Panel.Invalidate()
                                                                End Sub)
@@ -32,7 +32,7 @@ Public Module AnchorMenuBuilder
         End If
 
         ' Add detachment option if applicable
-        Dim children = form.LineBendDrawingTool1.FindChildrenOf(targetShape)
+        Dim children = form.DrawingModel.FindChildrenOf(targetShape)
 
         If children.Count > 0 Then
             ' One child gets a direct item. Two or more get a submenu, so the top-level menu holds
@@ -43,7 +43,7 @@ Public Module AnchorMenuBuilder
                 Dim menuText As String = $"Detach &Child {child.ToString()}"
                 ContextMenuItemBuilder.AddMenuItem(menu, menuText, Sub()
                                                                        ' Execute the command
-                                                                       UndoManager.RegisterAndExecute(New RemoveAnchorCommand(form.LineBendDrawingTool1, child))
+                                                                       UndoManager.RegisterAndExecute(New RemoveAnchorCommand(form.DrawingModel, child))
                                                                        form.ShowNotification($"&Child anchor removed", NotificationType.Success)
                                                                        form.CanvasControl1.Panel.Invalidate()
                                                                    End Sub)
@@ -58,7 +58,7 @@ Public Module AnchorMenuBuilder
                     ' Each item captures its own child, so a click detaches only that child.
                     ContextMenuItemBuilder.AddMenuItem(detachMenu, $"Detach {capturedChild.ToString()}", Sub()
                                                                                                              ' Execute the command
-                                                                                                             UndoManager.RegisterAndExecute(New RemoveAnchorCommand(form.LineBendDrawingTool1, capturedChild))
+                                                                                                             UndoManager.RegisterAndExecute(New RemoveAnchorCommand(form.DrawingModel, capturedChild))
                                                                                                              form.ShowNotification($"&Child anchor removed", NotificationType.Success)
                                                                                                              form.CanvasControl1.Panel.Invalidate()
                                                                                                          End Sub)
@@ -70,7 +70,7 @@ Public Module AnchorMenuBuilder
                 ' Add option to detach all children at once
                 ContextMenuItemBuilder.AddMenuItem(detachMenu, "Detach &All Children", Sub()
                                                                                            ' Execute the command
-                                                                                           UndoManager.RegisterAndExecute(New RemoveAnchorsCommand(form.LineBendDrawingTool1, targetShape))
+                                                                                           UndoManager.RegisterAndExecute(New RemoveAnchorsCommand(form.DrawingModel, targetShape))
                                                                                            ' The command above detaches every child of
                                                                                            ' targetShape in one undo step. The count shown
                                                                                            ' comes from the children list found when the menu

@@ -314,7 +314,7 @@ Public Class BendTangentDragHandler
         If (DateTime.Now - _lastMeasurementUpdateTime).TotalMilliseconds > 30 Then
             ' Measurement refresh happens at most every 30 ms. The MinValue start lets the first
             ' move update.
-            Dim positionUpdates = DragHandlerUtils.GetDragPositionUpdates(
+            Dim positionUpdates = DragHandlerUtils.ExpandWithConnectedHandles(
                 New Dictionary(Of Vertex, PointF) From {{Me._draggedHandle, Me._draggedHandle.Position}},
                 Me._drawingModel)
             MeasurementUpdateManager.UpdateFromVertexPositions(positionUpdates, Me._drawingModel, True)

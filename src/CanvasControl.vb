@@ -144,7 +144,7 @@ Partial Public Class CanvasControl
             Dim templateName = _templateToPlace.Name
             Dim worldPos = ViewManager.ScreenToWorld(clickPoint)
 
-            Dim command As New PlaceTemplateCommand(mainForm.CurrentDrawing, _templateToPlace, worldPos)
+            Dim command As New PlaceTemplateCommand(mainForm.DrawingModel, _templateToPlace, worldPos)
             UndoManager.RegisterAndExecute(command)
 
             ' The mode is updated after the command runs so that it reflects the newly placed
@@ -188,7 +188,7 @@ Partial Public Class CanvasControl
         Dim droppedTemplate = CType(e.Data.GetData(GetType(ShapeTemplate)), ShapeTemplate)
         If droppedTemplate IsNot Nothing Then
             Dim dropTargetInfo = ViewManager.ScreenToWorld(drawingPanel.PointToClient(New Point(e.X, e.Y)))
-            Dim command As New PlaceTemplateCommand(mainForm.CurrentDrawing, droppedTemplate, dropTargetInfo)
+            Dim command As New PlaceTemplateCommand(mainForm.DrawingModel, droppedTemplate, dropTargetInfo)
             UndoManager.RegisterAndExecute(command)
 
             InspectorManager.RefreshInspector(mainForm.InspectorControl)
@@ -297,7 +297,7 @@ Partial Public Class CanvasControl
             ' The drag-target check runs before template placement, so a left click on a drag
             ' target starts a drag even while a template is being placed. It uses the last tracked
             ' world position, not e.Location.
-            Dim target = ShapeManager.GetPotentialDragTarget(InteractionState.CurrentMouseWorldPosition)
+            Dim target = selectionpivot.HandleTest(InteractionState.CurrentMouseWorldPosition)
             If target IsNot Nothing Then
                 InteractionState.PotentialDragTarget = target
                 DragManager.InitializeDrag(mainForm)

@@ -17,11 +17,11 @@ Public Module CanvasMenuBuilder
         ' ===== Selection Options =====
 
         ' Select All (if there are shapes to select and not all are selected)
-        If form.LineBendDrawingTool1.Shapes.Any() AndAlso SelectionManager.SelectionCount < form.LineBendDrawingTool1.Shapes.Count Then
+        If form.DrawingModel.Shapes.Any() AndAlso SelectionManager.SelectionCount < form.DrawingModel.Shapes.Count Then
             ' Shown only when at least one shape is not yet selected. With every shape selected,
             ' this item would change nothing.
             AddMenuItem(menu, "Select &All", Sub()
-                                                 SelectionManager.SelectAllShapes(form.LineBendDrawingTool1, form)
+                                                 SelectionManager.SelectAllShapes(form.DrawingModel, form)
                                                  InspectorManager.RefreshInspector(form.InspectorControl)
                                                  form.CanvasControl1.Panel.Invalidate()
                                              End Sub)
@@ -45,7 +45,7 @@ Public Module CanvasMenuBuilder
 
         ' Copy (if something is selected)
         If SelectionManager.HasSelection Then
-            AddMenuItem(menu, "&Copy", Sub() SelectionManager.CopySelectionToAllClipboards(form.LineBendDrawingTool1))
+            AddMenuItem(menu, "&Copy", Sub() SelectionManager.CopySelectionToAllClipboards(form.DrawingModel))
         End If
 
         ' Paste (if clipboard has data)
@@ -67,7 +67,7 @@ Public Module CanvasMenuBuilder
                                                 Dim pasteOffset As New PointF(mouseWorldPos.X - minX, mouseWorldPos.Y - minY)
 
                                                 ' Create and execute the paste command
-                                                Dim cmd = SelectionManager.CreatePasteCommand(form.LineBendDrawingTool1, pasteOffset)
+                                                Dim cmd = SelectionManager.CreatePasteCommand(form.DrawingModel, pasteOffset)
                                                 ' The offset moves the clipboard's top-left corner
                                                 ' onto the cursor: min (10, 20) with mouse (100, 50)
                                                 ' gives offset (90, 30). A Nothing command registers

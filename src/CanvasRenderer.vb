@@ -45,7 +45,7 @@ Public Module CanvasRenderer
         ViewManager.ApplyTransformation(g)
 
         ' Create render context
-        Dim model = form.Model
+        Dim model = form.DrawingModel
         ' The view transform is applied before the context is built, so every renderer below draws
         ' in world coordinates.
         Dim context = RenderContext.Create(g, model)
@@ -192,7 +192,7 @@ Public Module CanvasRenderer
         ' ===== MEASUREMENT TOOL DRAWING: Preview or Active Editing =====
 
         ' 15. Draw Measurement Mode (MUST BE VERY LAST - on top of everything)
-        If DrawingStateManager.CurrentMode >= DrawingMode.Measure OrElse form.ToolbarControl1.chkShowMeasurements.Checked Then
+        If DrawingStateManager.CurrentMode >= DrawingMode.MeasureMode OrElse form.ToolbarControl1.chkShowMeasurements.Checked Then
             ' The >= test depends on enum order: every mode declared at or after Measure counts.
             ' Drawn last so it sits on top of everything.
             MeasurementToolRenderer.DrawMeasurementMode(context, form)
@@ -244,13 +244,13 @@ Public Module CanvasRenderer
     ''' </summary>
     Private Sub EnforceCrosshairInvariant(form As Form1)
         ' Nothing is changed when no form or model is available.
-        If form Is Nothing OrElse form.Model Is Nothing Then Return
+        If form Is Nothing OrElse form.DrawingModel Is Nothing Then Return
 
         ' Get current state
-        Dim activeVertexCount As Integer = form.Model.ActiveVertices.Count
+        Dim activeVertexCount As Integer = form.DrawingModel.ActiveVertices.Count
         ' The shape count limits the Idle reset: with no completed shapes and no active vertices,
         ' the Drawing phase is kept.
-        Dim completedShapeCount As Integer = form.Model.Shapes.Count
+        Dim completedShapeCount As Integer = form.DrawingModel.Shapes.Count
         Dim currentPhase As InteractionPhase = InteractionState.Phase
 
         ' GUARD RULE: If path is empty (ActiveVertices.Count=0) but completed shapes exist

@@ -19,7 +19,7 @@ Public Module GeometricSelectionBuilder
         End If
 
         ' Add vertex to selection order
-        selectionState.AddVertexToSelectionOrder(vertex)
+        selectionState.AddVertex(vertex)
         GeometricSelectionConnectionTracker.TrackVertexConnections(vertex, selectionState, drawingModel)
         ' This runs after the add and the tracking because whether a vertex is actionable depends
         ' on which of its neighbours are selected.
@@ -67,7 +67,7 @@ Public Module GeometricSelectionBuilder
 
         ' Now add the sorted vertices to the selection state
         For Each vertex In selectedVertices
-            selectionState.AddVertexToSelectionOrder(vertex)
+            selectionState.AddVertex(vertex)
             GeometricSelectionConnectionTracker.TrackVertexConnections(vertex, selectionState, drawingModel)
         Next
 
@@ -86,14 +86,14 @@ Public Module GeometricSelectionBuilder
         End If
 
         ' Remove vertex and its segments
-        selectionState.RemoveVertexAndItsSegmentsFromTracking(vertex)
-        GeometricSelectionSegmentBuilder.RemoveSegmentsWithVertexFromBothSelectionAndState(vertex, selectionState)
+        selectionState.RemoveVertex(vertex)
+        GeometricSelectionSegmentBuilder.RebuildSegmentSelectionAfterDeselection(vertex, selectionState)
 
         ' Find the largest connected group to preserve
         Dim largestGroup = FindLargestConnectedGroup(selectionState)
 
         ' Keep only vertices in the largest group
-        selectionState.SortClassifiedVerticesByOrder(largestGroup)
+        selectionState.RetainVerticesInOrder(largestGroup)
 
         ' Keep only segments connecting vertices in the largest group
         RetainGroupRelationships(largestGroup, selectionState)
@@ -102,7 +102,7 @@ Public Module GeometricSelectionBuilder
         TransformSelectionRelationships(selectionState, drawingModel)
 
         If selectionState.IsEmpty Then
-            selectionState.ClearSelectionOrder()
+            selectionState.ClearAllSelections()
         End If
 
         Return True
@@ -113,7 +113,7 @@ Public Module GeometricSelectionBuilder
     ''' </summary>
     Private Sub TransformSelectionRelationships(selectionState As GeometricSelectionState, drawingModel As DrawingModel)
         GeometricSelectionClassifier.ClassifyVerticesByActionable(selectionState, drawingModel)
-        GeometricSelectionSegmentBuilder.GenerateSegmentsForSelectionWithExistingState(selectionState, drawingModel)
+        GeometricSelectionSegmentBuilder.RebuildSegmentSelection(selectionState, drawingModel)
     End Sub
 
     ''' <summary>
@@ -184,9 +184,10 @@ Public Module GeometricSelectionBuilder
     ''' <param name="group">The group of vertices to keep.</param>
     ''' <param name="selectionState">The selection state to update.</param>
     Private Sub RetainGroupRelationships(group As HashSet(Of Vertex), selectionState As GeometricSelectionState)
-        ' Both sets are trimmed to the same group so they stay consistent.
-        selectionState.SelectionOrderSet.RemoveWhere(Function(v) Not group.Contains(v))
-        selectionState.SortedSelectedVerticesSet.RemoveWhere(Function(v) Not group.Contains(v))
+        ' The order and both vertex sets are trimmed to the same group so they stay consistent.
+        selectionState._selectionOrder.RemoveAll(Function(v) Not group.Contains(v))
+        selectionState._selectedVertices.RemoveWhere(Function(v) Not group.Contains(v))
+        selectionState._boundaryVertices.RemoveWhere(Function(v) Not group.Contains(v))
     End Sub
 
     ''' <summary>
@@ -233,9 +234,9 @@ Public Module GeometricSelectionClassifier
     Friend Sub ClassifyVerticesByActionable(selectionState As GeometricSelectionState, drawingModel As DrawingModel)
         For Each v In selectionState.SelectionOrder
             If IsVertexActionable(v, selectionState, drawingModel) Then
-                selectionState.AddActionVertex(v)
+                selectionState.MoveVertexToBoundary(v)
             Else
-                selectionState.AddOccupiedVertex(v)
+                selectionState.MoveVertexFromBoundaryToSelected(v)
             End If
         Next
     End Sub
@@ -262,7 +263,7 @@ Public Module GeometricSelectionConnectionTracker
                 End If
             Next
         Next
-        selectionState.TrackVertexWithItsConnectedNeighbors(vertex, connectedNeighbors)
+        selectionState.StoreConnectionHistory(vertex, connectedNeighbors)
     End Sub
 
 End Module

@@ -18,7 +18,7 @@ Public Module ClipboardMenuBuilder
                                                                                       ' Create and execute the add to library command
                                                                                       Dim command As New AddShapeToLibraryCommand(
                                                                                           allSelectedShapes,
-                                                                                          form.LineBendDrawingTool1,
+                                                                                          form.DrawingModel,
                                                                                           form)
 
                                                                                       UndoManager.RegisterAndExecute(command)
@@ -30,7 +30,7 @@ Public Module ClipboardMenuBuilder
 
         ' Copy (if something is selected)
         If allSelectedShapes.Any() Then
-            ContextMenuItemBuilder.AddMenuItem(menu, "&Copy", Sub() SelectionManager.CopySelectionToAllClipboards(form.LineBendDrawingTool1))
+            ContextMenuItemBuilder.AddMenuItem(menu, "&Copy", Sub() SelectionManager.CopySelectionToAllClipboards(form.DrawingModel))
         End If
 
 
@@ -40,7 +40,7 @@ Public Module ClipboardMenuBuilder
             ' derived from the cursor position.
             ContextMenuItemBuilder.AddMenuItem(menu, "&Paste", Sub()
                                                                    ' Create and execute a paste command with a default position
-                                                                   Dim cmd = SelectionManager.CreatePasteCommand(form.LineBendDrawingTool1, New PointF(50, 50))
+                                                                   Dim cmd = SelectionManager.CreatePasteCommand(form.DrawingModel, New PointF(50, 50))
                                                                    ' A Nothing command registers nothing, but the
                                                                    ' canvas is still repainted.
                                                                    If cmd IsNot Nothing Then

@@ -194,7 +194,7 @@ Public Class CloseOvalCommand
         InteractionState.Phase = InteractionPhase.Idle
         InteractionState.CurrentDrawingPhase = DrawingPhase.WaitingForFirstPoint
         InteractionState.ClearHoverState()
-        _form.EndLineSegmentDrawing()
+        _form.OnPotentialClosureEnded()
     End Sub
 
     ''' <summary>

@@ -84,7 +84,7 @@ Public Class CloseShapeCommand
             InteractionState.CurrentDrawingPhase = DrawingPhase.WaitingForFirstPoint
             InteractionState.IndependentBendStartPoint = Nothing
             InteractionState.ClearHoverState()
-            _form.EndLineSegmentDrawing()
+            _form.OnPotentialClosureEnded()
             _form.CanvasControl1.Panel.Invalidate()
 
             _hasExecuted = True
@@ -165,7 +165,7 @@ Public Class CloseShapeCommand
                 InteractionState.CurrentDrawingPhase = DrawingPhase.WaitingForFirstPoint
                 InteractionState.IndependentBendStartPoint = Nothing
                 InteractionState.ClearHoverState()
-                _form.EndLineSegmentDrawing()
+                _form.OnPotentialClosureEnded()
                 _form.CanvasControl1.Panel.Invalidate()
 
                 ' Set before the overlay capture, so an exception there still leaves the command

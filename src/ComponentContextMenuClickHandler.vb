@@ -15,11 +15,11 @@ Public Class ComponentContextMenuClickHandler
             ' The hit radius is 5 screen pixels converted to world units. For example, at zoom
             ' 2 it is 2.5 world units.
             Dim hitToleranceWorld As Single = 5.0F / zoom
-            Dim hitComponent As Object = HitTestManager.HitTestComponent(form.model, InteractionState.CurrentMouseWorldPosition, hitToleranceWorld)
+            Dim hitComponent As Object = HitTestManager.HitTestComponent(form.DrawingModel, InteractionState.CurrentMouseWorldPosition, hitToleranceWorld)
 
             ' A click on empty space leaves the current selection and the inspector unchanged.
             If hitComponent IsNot Nothing Then
-                SelectionManager.SelectComponent(hitComponent, form.model, form)
+                SelectionManager.SelectComponent(hitComponent, form.DrawingModel, form)
                 InspectorManager.RefreshInspector(form.InspectorControl)
             End If
         End If
@@ -42,7 +42,7 @@ Public Class ComponentContextMenuClickHandler
             Return
         End If
 
-        Dim segmentAtJunction = HitTestManager.FindClosestSegmentAtJunction(form.model, vertexForMenu, InteractionState.CurrentMouseWorldPosition)
+        Dim segmentAtJunction = HitTestManager.FindClosestSegmentAtJunction(form.DrawingModel, vertexForMenu, InteractionState.CurrentMouseWorldPosition)
         ' No menu opens when no segment is found at the junction.
         If segmentAtJunction IsNot Nothing Then
             ' The reference component is set before the repaint is requested, so the next

@@ -23,7 +23,7 @@ Public Module ContextMenuDirector
         End If
 
         ' Determine the target segment and shape.
-        Dim targetSegment = HitTestManager.FindClosestSegmentAtJunction(form.LineBendDrawingTool1, targetVertex, InteractionState.CurrentMouseWorldPosition)
+        Dim targetSegment = HitTestManager.FindClosestSegmentAtJunction(form.DrawingModel, targetVertex, InteractionState.CurrentMouseWorldPosition)
 
         ' Verify we have a valid target shape
         If targetSegment Is Nothing Then
@@ -80,7 +80,7 @@ Public Module ContextMenuDirector
         ' Delete vertex
         ContextMenuItemBuilder.AddMenuItem(menu, "&Delete Vertex", Sub()
                                                                        ' Create and execute the delete vertex command
-                                                                       UndoManager.RegisterAndExecute(New DeleteVertexCommand(form.LineBendDrawingTool1, targetShape, targetVertex))
+                                                                       UndoManager.RegisterAndExecute(New DeleteVertexCommand(form.DrawingModel, targetShape, targetVertex))
 
                                                                        ' Refresh the inspector to show the properties of the newly selected component
                                                                        InspectorManager.RefreshInspector(form.InspectorControl)

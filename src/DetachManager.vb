@@ -18,16 +18,16 @@ Public Module DetachManager
 
     ''' <summary>
     ''' Creates a context menu for detach operations on the specified vertex.
-    ''' Delegates to the UI-specific ContextMenuManager.
+    ''' Delegates to the UI-specific ContextMenuDirector.
     ''' </summary>
     ''' <param name="form">The main form for context menu operations</param>
     ''' <param name="vertex">The vertex to create the context menu for</param>
     ''' <param name="targetShape">The shape containing the vertex</param>
     ''' <returns>A configured ContextMenuStrip, or Nothing if no applicable actions</returns>
     Public Function CreateVertexContextMenu(form As Form1, vertex As Vertex, targetShape As PolylineShape) As ContextMenuStrip
-        ' Returns whatever ContextMenuManager builds for the vertex and shape. No detach analysis
+        ' Returns whatever ContextMenuDirector builds for the vertex and shape. No detach analysis
         ' is done here.
-        Return ContextMenuManager.CreateVertexContextMenu(form, vertex, targetShape)
+        Return ContextMenuDirector.CreateVertexContextMenu(form, vertex, targetShape)
     End Function
 
 End Module

@@ -10,7 +10,7 @@ Public Module DragHandlerUtils
     ) As Dictionary(Of Vertex, PointF)
         ' Copies the input so the caller's dictionary is never changed; predicted handle positions
         ' are added on top of this copy.
-        Dim result As New Dictionary(Of Vertex, PointF)(verticesToMove) ' Start with the selected ones
+        Dim result = verticesToMove.ToDictionary(Function(kv) kv.Key, Function(kv) kv.Value) ' Start with the selected ones
 
         ' Find connected tangent handles to move along
         Dim connectedTangents As New HashSet(Of Vertex)(verticesToMove.Keys) ' Start with vertices being moved

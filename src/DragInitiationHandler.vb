@@ -25,7 +25,7 @@ Public Module DragInitiationHandler
         If DrawingStateManager.CurrentMode = DrawingMode.ShiftSnap Then Return
 
         ' Conditions: Idle state, Left button down, Potential target set
-        If InteractionState.DragMode = DragState.None AndAlso
+        If InteractionState.DragMode = DragModeType.None AndAlso
                InteractionState.MouseButtonsDown = MouseButtonState.Left AndAlso
                TypeOf InteractionState.PotentialDragTarget Is Vertex Then
             If HasMouseMovedBeyondThreshold(e.Location) Then

@@ -102,7 +102,7 @@ Public Module DragManager
 
         If _activeDragHandler IsNot Nothing Then
             ' The timer runs only while a handler exists; HandleDragEnd stops it.
-            form.DragTimer.Start()
+            form.MovementTimer.Start()
         End If
     End Sub
 
@@ -121,7 +121,7 @@ Public Module DragManager
     Public Sub HandleDragEnd(form As Form1)
         ' The timer is stopped before finalizing, so no tick runs against a handler that is being
         ' finished.
-        form.DragTimer.Stop()
+        form.MovementTimer.Stop()
 
         If _activeDragHandler IsNot Nothing Then
             Dim command = _activeDragHandler.FinalizeDrag(form, InteractionState.CurrentMouseWorldPosition)
@@ -153,7 +153,7 @@ Public Module DragManager
     Private Function CreateVertexDragHandler(vertex As Vertex, drawingModel As DrawingModel) As IDragHandler
         If vertex.IsBendConnection Then
             Select Case vertex.BendConnectionType
-                Case BendConnectionType.FixedTangent, BendConnectionType.FreeTangent
+                Case BendConnectionType.TangentStart, BendConnectionType.TangentEnd
                     ' Start dragging a bend tangent handle
                     Return New BendTangentDragHandler(vertex, drawingModel)
                 Case BendConnectionType.MidHandle
@@ -215,7 +215,7 @@ Public Module DragManager
         InteractionState.DragMode = DragModeType.Vertex_Standard
 
         ' Start the drag timer
-        form.DragTimer.Start()
+        form.MovementTimer.Start()
 
         ' Request immediate redraw
         form.CanvasControl1.RequestRedraw()

@@ -264,7 +264,7 @@ Public Module DrawingStateManager
         If _formReference IsNot Nothing AndAlso _formReference.ToolbarControl1 IsNot Nothing Then
             ' The enum's numeric value is shown, so renumbering DrawingMode changes the displayed
             ' text.
-            _formReference.ToolbarControl1.UpdateLoadedFileStatus($"Mode: {CInt(_currentMode)}")
+            _formReference.ToolbarControl1.UpdateModeIndicator($"Mode: {CInt(_currentMode)}")
         End If
     End Sub
 

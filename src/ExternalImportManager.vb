@@ -21,7 +21,7 @@ Public Module ExternalImportManager
             ' Plain text is tried first as one polyline. The multi-line parser runs only when this
             ' yields nothing.
             Dim singlePolyline As PolylineShape = ParseTextAsPointList(Clipboard.GetText(TextDataFormat.Text),
-                                                                       form.Model)
+                                                                       form.DrawingModel)
             If singlePolyline IsNot Nothing Then
                 importedPolylines.Add(singlePolyline)
                 importReport.AppendLine(My.Resources.ExternalImportManager_Report_SingleLineImported)
@@ -32,7 +32,7 @@ Public Module ExternalImportManager
         ' nothing is imported.
         If importedPolylines.Count = 0 AndAlso Clipboard.ContainsText(TextDataFormat.UnicodeText) Then
             importedPolylines = ParseTextAsMultiLineCommand(Clipboard.GetText(TextDataFormat.UnicodeText),
-                                                            form.Model,
+                                                            form.DrawingModel,
                                                             importReport)
             If importedPolylines.Count > 0 Then
                 importReport.AppendLine(My.Resources.ExternalImportManager_Report_MultiLineImported)
@@ -68,13 +68,13 @@ Public Module ExternalImportManager
                 ' Segments are rebuilt after the vertices move so they follow the shifted
                 ' positions.
                 pasteResult.RebuildSegmentsFromVertices()
-                form.Model.AddShape(pasteResult)
+                form.DrawingModel.AddShape(pasteResult)
                 SelectionManager.ToggleIndividualShape(pasteResult)
             Next
         End If
 
         ' Bend vertices are reconciled once, after every pasted shape is in the model.
-        TopologyManager.ReconcileAllBendVertices(form.Model)
+        TopologyManager.ReconcileAllBendVertices(form.DrawingModel)
         form.CanvasControl1.Panel.Invalidate()
         Return True
     End Function

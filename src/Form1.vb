@@ -48,7 +48,7 @@ Public Class Form1
     '1. Initialize the Drawing State Manager
     DrawingStateManager.Initialize(Me)
     'Set the initial "baseline" state for the entire application
-    DrawingStateManager.TransitionToContext(InteractionContext.Normal)
+    DrawingStateManager.SetContext(InteractionContext.Normal)
 
     '2. Update the status bar once at startup
     UpdateStatusBar()
@@ -65,17 +65,17 @@ Public Class Form1
     'MainVerticalSplitter is now initialized in the Designer.
 
     'Set initial UI control state based on managers
-    ToolbarControl1.SetGridCheckedState(ViewManager.IsGridVisible)
+    ToolbarControl1.HighlightGridButton(ViewManager.IsGridVisible)
     ' This must follow the collapse above so the inspector button starts unchecked.
-    ToolbarControl1.SetInspectorCheckedState(Not mainSplitContainer.Panel1Collapsed)
+    ToolbarControl1.HighlightInspectorButton(Not mainSplitContainer.Panel1Collapsed)
 
     '--- Child Control Wiring ---
 
     'Tell the library control to listen to my "shape selected" event
-    ShapeLibraryControl1.SetupEventHandlers(Me)
+    ShapeLibraryControl1.Initialize(Me)
 
     'Initialize and set up the canvas
-    CanvasControl1.SetupEventHandlers(Me)
+    CanvasControl1.SetMainForm(Me)
 
     'Wire up selection toolbar events (Form1 subscribes and delegates or handles)
     AddHandler SelectionToolbar1.MoveHandleMouseDown, AddressOf SelectionToolbar1_MoveMouseDown
@@ -148,7 +148,7 @@ Public Class Form1
     RemoveHandler CodeExporter.NotificationRequested, AddressOf ShowNotification
 
     'Clean up drag state to stop rubber band timer
-    DragManager.CleanUpDrag()
+    DragManager.ForceClearDragState()
   End Sub
 
   ''' <summary>
@@ -251,7 +251,7 @@ Public Class Form1
     ' --- Step 1: Always update UI state (low-cost, synchronous) ---
 
     'Keep the toolbar's Undo/Redo button states in sync with the history stack.
-    ToolbarControl1.SetUndoRedoState(UndoManager.CanUndo, UndoManager.CanRedo)
+    ToolbarControl1.UpdateUndoRedoState(UndoManager.CanUndo, UndoManager.CanRedo)
 
     'Keep the status bar informational text up to date.
     If InteractionState.MouseButtonsDown <> MouseButtonState.Middle Then
@@ -283,11 +283,11 @@ Public Class Form1
   Private Sub MovementTimer_Tick(sender As Object, e As EventArgs)
     ' The timer ticks every 16 ms (about 60 per second) during a drag. It stops itself on the
     ' first tick that finds no drag mode.
-    If InteractionState.DragMode <> DragTarget.None Then
+    If InteractionState.DragMode <> DragModeType.None Then
       'Handle logic for MMB-RFM radius drag
       DragManager.HandleDragMove(Me)
       'Keep the selection toolbar positioned with the drag
-      SelectionToolbarManager.UpdateToolbarPosition(Me)
+      selectionpivot.UpdateSelectionPivot(Me)
       CanvasControl1.RequestRedraw()
     Else
       MovementTimer.Stop()
@@ -306,7 +306,7 @@ Public Class Form1
     mainSplitContainer.Panel1Collapsed = Not mainSplitContainer.Panel1Collapsed
     '2. Update the toolbar's checkbox to match the new state.
     Dim isVisible As Boolean = Not mainSplitContainer.Panel1Collapsed
-    ToolbarControl1.SetInspectorCheckedState(isVisible)
+    ToolbarControl1.HighlightInspectorButton(isVisible)
 
     '3. Update state machine context if inspector is being shown
     If isVisible Then
@@ -314,10 +314,10 @@ Public Class Form1
       ResponsiveInspectorManager.SetupInspector(Me)
       ' SetupInspector runs on every opening, not only the first, before the context switch and
       ' refresh.
-      DrawingStateManager.TransitionToContext(InteractionContext.Inspector)
+      DrawingStateManager.SetContext(InteractionContext.Inspector)
       InspectorManager.RefreshInspector(InspectorControl)
     Else
-      DrawingStateManager.TransitionToContext(InteractionContext.Normal)
+      DrawingStateManager.SetContext(InteractionContext.Normal)
     End If
 
     'Report the state the inspector was switched to
@@ -332,7 +332,7 @@ Public Class Form1
     'Show notification inline, overlaid on the drawing canvas
     'Routes to CanvasControl for unified canvas-centric messaging
     If CanvasControl1 IsNot Nothing Then
-      CanvasControl1.ShowNotification(message, type)
+      CanvasControl1.DisplayMessage(message, type)
     End If
   End Sub
 
@@ -436,7 +436,7 @@ Public Class Form1
 
   Private Sub OnPlaceTemplateRequested(ByVal sender As Object, ByVal selectedTemplate As ShapeTemplate)
     'Form1 receives the event and then calls the method on the control it owns
-    CanvasControl1.StartPlacingTemplate(selectedTemplate)
+    CanvasControl1.EnterTemplatePlacementState(selectedTemplate)
   End Sub
 
   ''' <summary>
@@ -453,7 +453,7 @@ Public Class Form1
     InteractionState.MouseButtonsDown = MouseButtonState.Left
     InteractionState.MouseDownScreenPoint = clientPoint
     InteractionState.CurrentMouseWorldPosition = ViewManager.ScreenToWorld(clientPoint)
-    InteractionState.PotentialDragTarget = DragTarget.None
+    InteractionState.PotentialDragTarget = "anchor_point"
 
     DragManager.InitializeDrag(Me)
   End Sub
@@ -467,7 +467,7 @@ Public Class Form1
     Dim translatedArgs As New MouseEventArgs(e.Button, e.Clicks, canvasPoint.X, canvasPoint.Y, e.Delta)
 
     'Delegate to MouseEventManager - it handles state checking and delegates to DragManager
-    If InteractionState.DragMode <> DragTarget.None Then
+    If InteractionState.DragMode <> DragModeType.None Then
       MouseEventManager.Handle_DrawingPanel_MouseMove(Me, translatedArgs)
     End If
   End Sub
@@ -479,7 +479,7 @@ Public Class Form1
     Dim translatedArgs As New MouseEventArgs(e.Button, e.Clicks, canvasPoint.X, canvasPoint.Y, e.Delta)
 
     'Delegate to MouseEventManager - it handles state checking and delegates to DragManager
-    If InteractionState.DragMode <> DragTarget.None Then
+    If InteractionState.DragMode <> DragModeType.None Then
       MouseEventManager.Handle_DrawingPanel_MouseUp(Me, translatedArgs)
     End If
   End Sub
@@ -516,10 +516,10 @@ Public Class Form1
     'Use first vertex for context menu operations
     Dim contextVertex = shape.Vertices.First()
     'Create and show the context menu
-    Dim contextMenu = ContextMenuManager.CreateVertexContextMenu(Me, contextVertex, shape)
+    Dim contextMenu = ContextMenuDirector.CreateVertexContextMenu(Me, contextVertex, shape)
 
     'Calculate menu position (just below the button's top-right corner)
-    Dim buttonScreenLocation = SelectionToolbarManager.GetToolbarButtonTopRightScreen(Me)
+    Dim buttonScreenLocation = selectionpivot.GetActionToolButtonsLocation(Me)
 
     contextMenu.Show(buttonScreenLocation)
   End Sub
@@ -589,7 +589,7 @@ Public Class Form1
     ViewManager.IsGridVisible = Not ViewManager.IsGridVisible
 
     'Update toolbar button state
-    ToolbarControl1.SetGridCheckedState(ViewManager.IsGridVisible)
+    ToolbarControl1.HighlightGridButton(ViewManager.IsGridVisible)
 
     'Redraw canvas to show/hide grid
     CanvasControl1.RequestFullRedraw()

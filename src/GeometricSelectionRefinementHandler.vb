@@ -10,7 +10,7 @@ Public Class GeometricSelectionRefinementHandler
         ' Alt-click toggles a vertex's classification only when that vertex is already in the
         ' geometric selection.
         If (System.Windows.Forms.Control.ModifierKeys And System.Windows.Forms.Keys.Alt) = Keys.Alt Then
-            Dim vertex = HitDetection.FindVertexForGeometricRefinement(form.model)
+            Dim vertex = HitDetection.FindVertexForGeometricRefinement(form.DrawingModel)
             If vertex IsNot Nothing AndAlso SelectionManager.IsVertexInGeometricSelection(vertex) Then
                 SelectionManager.ToggleGeometricVertexClassification(vertex)
 
@@ -23,7 +23,7 @@ Public Class GeometricSelectionRefinementHandler
                 Dim changed As Boolean = False
                 Dim ancestorVertex As Vertex = SelectionManager.LastGeometricallySelectedVertex
                 If ancestorVertex IsNot Nothing Then
-                    changed = SelectionManager.RemoveVertexFromGeometricSelection(ancestorVertex, form.model)
+                    changed = SelectionManager.RemoveVertexFromGeometricSelection(ancestorVertex, form.DrawingModel)
                 End If
 
                 ' The panel repaints only when the selection actually changed.
@@ -44,7 +44,7 @@ Public Class GeometricSelectionRefinementHandler
             ' A right click inside the area grows the selection by one neighbouring vertex.
             Dim ancestorVertex As Vertex = FindUniqueAncestorVertex(form)
             If ancestorVertex IsNot Nothing Then
-                changed = SelectionManager.AddVertexToGeometricSelection(ancestorVertex, form.model)
+                changed = SelectionManager.AddVertexToGeometricSelection(ancestorVertex, form.DrawingModel)
             End If
 
             If changed Then form.CanvasControl1.Panel.Invalidate()
@@ -65,7 +65,7 @@ Public Class GeometricSelectionRefinementHandler
         ' The most recently added vertices are tried first, so the selection grows from its
         ' newest point.
         For Each ancestorVertex In geoState.SelectionOrder.AsEnumerable().Reverse()
-            Dim candidate = FindCandidateFromVertex(ancestorVertex, existingSelection, form.model)
+            Dim candidate = FindCandidateFromVertex(ancestorVertex, existingSelection, form.DrawingModel)
             If candidate IsNot Nothing Then Return candidate
         Next
         Return Nothing

@@ -213,10 +213,10 @@ Public Module GraphicsPathCache
         Try
             If Not shape.IsClosed Then
                 ' OPEN SHAPE: Use per-vertex PathBuilder
-                PathBuilder_OpenShapes.AddOpenShapePath(path, shape, drawingModel)
+                PathBuilder_OpenShapes.AddPolylineShapeUsingStoredGeometry(path, shape, drawingModel)
             Else
                 ' CLOSED SHAPE: Use per-edge PathBuilder
-                PathBuilder_ClosedShapes.AddClosedShapePath(path, shape, drawingModel)
+                PathBuilder_ClosedShapes.BuildPathClosedShape(path, shape, drawingModel)
             End If
         Catch ex As Exception
             ' If path rebuilding fails, return the path built so far

@@ -172,7 +172,7 @@ Public Class GroupDragHandler
             For Each obj In uniqueObjects
                 If TypeOf obj Is PolylineShape Then
                     Dim shape = DirectCast(obj, PolylineShape)
-                    Dim centroid = ConnectionRenderer.GetCentroid(shape)
+                    Dim centroid = ConnectionRenderer.GetShapeCenter(shape)
                     If Not centroid.IsEmpty Then
                         ctx.G.DrawLine(pen, averageCenter, centroid)
                     End If

@@ -23,7 +23,7 @@ Public Module GroupingMenuBuilder
             ' entry per group.
             Dim groupToUngroup = associatedSuperGroups.First()
             AddMenuItem(menu, $"Ungroup '{groupToUngroup.Name}'", Sub()
-                                                                      UndoManager.RegisterAndExecute(New UngroupSuperGroupCommand(form.LineBendDrawingTool1, groupToUngroup))
+                                                                      UndoManager.RegisterAndExecute(New UngroupSuperGroupCommand(form.DrawingModel, groupToUngroup))
                                                                       InspectorManager.RefreshInspector(form.InspectorControl)
                                                                       form.CanvasControl1.Panel.Invalidate()
                                                                   End Sub)
@@ -36,7 +36,7 @@ Public Module GroupingMenuBuilder
                 Dim superGroupCopy = groupToUngroup
                 ' Each entry captures its own group, so a click ungroups only that group.
                 AddMenuItem(ungroupMenu, superGroupCopy.Name, Sub()
-                                                                  UndoManager.RegisterAndExecute(New UngroupSuperGroupCommand(form.LineBendDrawingTool1, superGroupCopy))
+                                                                  UndoManager.RegisterAndExecute(New UngroupSuperGroupCommand(form.DrawingModel, superGroupCopy))
                                                                   InspectorManager.RefreshInspector(form.InspectorControl)
                                                                   form.CanvasControl1.Panel.Invalidate()
                                                               End Sub)
@@ -48,7 +48,7 @@ Public Module GroupingMenuBuilder
         ' --- GROUPING ---
         If individuallySelectedShapes.Count >= 2 Then
             AddMenuItem(menu, "Group Selection", Sub()
-                                                     UndoManager.RegisterAndExecute(New CreateSuperGroupCommand(form.LineBendDrawingTool1, individuallySelectedShapes))
+                                                     UndoManager.RegisterAndExecute(New CreateSuperGroupCommand(form.DrawingModel, individuallySelectedShapes))
                                                      InspectorManager.RefreshInspector(form.InspectorControl)
                                                      form.CanvasControl1.Panel.Invalidate()
                                                  End Sub)
@@ -61,7 +61,7 @@ Public Module GroupingMenuBuilder
             ' all those groups are combined into one new group.
             AddMenuItem(menu, "Add All to New Group", Sub()
                                                           Dim allMemberShapesOfOtherGroups = associatedSuperGroups.SelectMany(Function(g) g.MemberShapes).ToList()
-                                                          UndoManager.RegisterAndExecute(New CreateSuperGroupCommand(form.LineBendDrawingTool1, allMemberShapesOfOtherGroups))
+                                                          UndoManager.RegisterAndExecute(New CreateSuperGroupCommand(form.DrawingModel, allMemberShapesOfOtherGroups))
                                                           InspectorManager.RefreshInspector(form.InspectorControl)
                                                           form.CanvasControl1.Panel.Invalidate()
                                                       End Sub)
@@ -69,11 +69,11 @@ Public Module GroupingMenuBuilder
         End If
 
         ' --- MERGING ---
-        If individuallySelectedShapes.Count >= 2 AndAlso New MergeShapesCommand(form.LineBendDrawingTool1, individuallySelectedShapes).WasExecutedSuccessfully Then
+        If individuallySelectedShapes.Count >= 2 AndAlso New MergeShapesCommand(form.DrawingModel, individuallySelectedShapes).WasExecutedSuccessfully Then
             ' The command built in the condition is used only to read WasExecutedSuccessfully and
             ' is never registered. The click builds a fresh MergeShapesCommand.
             AddMenuItem(menu, "Merge Selection", Sub()
-                                                     UndoManager.RegisterAndExecute(New MergeShapesCommand(form.LineBendDrawingTool1, individuallySelectedShapes))
+                                                     UndoManager.RegisterAndExecute(New MergeShapesCommand(form.DrawingModel, individuallySelectedShapes))
                                                      InspectorManager.RefreshInspector(form.InspectorControl)
                                                      form.CanvasControl1.Panel.Invalidate()
                                                  End Sub)

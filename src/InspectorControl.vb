@@ -303,7 +303,7 @@ Public Class InspectorControl
         If dgvInspector.SelectedRows.Count > 0 Then
             Dim selectedRow = TryCast(dgvInspector.SelectedRows(0).DataBoundItem, InspectorGridManager.InspectorRow)
             If selectedRow IsNot Nothing Then
-                SelectionManager.SelectComponent(selectedRow.TargetObject, _parentForm.ClearSelectionBeforeSelect, _parentForm)
+                SelectionManager.SelectComponent(selectedRow.TargetObject, _parentForm.DrawingModel, _parentForm)
             End If
         End If
 

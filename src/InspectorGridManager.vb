@@ -101,7 +101,7 @@ Public Module InspectorGridManager
 
                 ' CType throws if the hosting form is not a Form1.
                 Dim form As Form1 = CType(grid.FindForm(), Form1)
-                RefreshGrid(grid, form.DrawingModel1, currentDimensionState)
+                RefreshGrid(grid, form.DrawingModel, currentDimensionState)
             End If
         End If
     End Sub

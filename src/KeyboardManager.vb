@@ -17,7 +17,7 @@ Module KeyboardManager
                 ' The proximity lookup needs a Graphics for this panel. Using disposes it on every
                 ' path, including the early Return.
                 Using g = form.CanvasControl1.Panel.CreateGraphics()
-                    Dim hitResult = MeasureProximityTracker.FindClosestPreModeMeasurement(InteractionState.CurrentMouseWorldPosition, g)
+                    Dim hitResult = f.MeasurementMouseHandler_Core.HitTestLabel(InteractionState.CurrentMouseWorldPosition, g)
                     If hitResult.HasValue Then
                         MeasurementTool_Core.CycleMeasurementDisplayMode(hitResult.Value.Id)
                         form.CanvasControl1.Panel.Update()
@@ -47,7 +47,7 @@ Module KeyboardManager
             Dim shapesToDelete As List(Of PolylineShape) = SelectionManager.AllSelectedShapes
             ' Delete is checked before the Select Case, so with a selection it never reaches the
             ' other key handlers.
-            UndoManager.RegisterAndExecute(New DeleteSelectionCommand(form.DrawingCanvas, shapesToDelete, form))
+            UndoManager.RegisterAndExecute(New DeleteSelectionCommand(form.DrawingModel, shapesToDelete, form))
             InspectorManager.RefreshInspector(form.InspectorControl)
             form.CanvasControl1.Panel.Update()
             e.Handled = True
@@ -135,16 +135,16 @@ Module KeyboardManager
     End Function
 
     Private Sub HandleEscape(form As Form1)
-        ' This relies on every measurement mode being ordered at or after MeasureDrawMode in the
+        ' This relies on every measurement mode being ordered at or after MeasureMode in the
         ' enum. In those modes Escape only leaves measurement, and drawing and selection stay as
         ' they are.
-        If DrawingStateManager.CurrentMode >= DrawingMode.MeasureDrawMode Then
+        If DrawingStateManager.CurrentMode >= DrawingMode.MeasureMode Then
             DrawingStateManager.ExitMeasurementMode()
             Exit Sub
         End If
 
         If InteractionState.Phase = InteractionPhase.Drawing Then
-            form.DrawingCanvas.ClearActiveLine()
+            form.DrawingModel.ClearActiveLine()
             InteractionState.Phase = InteractionPhase.Idle
             StatusManager.ShowMessage(form, Strings.Status_DrawingCancelled, NotificationType.Info)
         ElseIf SelectionManager.HasSelection Then
@@ -159,9 +159,9 @@ Module KeyboardManager
         If DrawingStateManager.CanDraw() AndAlso InteractionState.Phase = InteractionPhase.Drawing Then
             ' Backspace steps back only inside an active line. Removing the last vertex returns to
             ' Idle, so no empty line stays in Drawing.
-            If form.DrawingCanvas.ActiveVertices.Count > 0 Then
+            If form.DrawingModel.ActiveVertices.Count > 0 Then
                 UndoManager.Undo()
-                If form.DrawingCanvas.ActiveVertices.Count = 0 Then
+                If form.DrawingModel.ActiveVertices.Count = 0 Then
                     InteractionState.Phase = InteractionPhase.Idle
                 End If
                 form.CanvasControl1.Panel.Update()
@@ -170,8 +170,8 @@ Module KeyboardManager
     End Sub
 
     Private Sub HandleRedrawLastSegment(form As Form1)
-        If InteractionState.Phase = InteractionPhase.Drawing AndAlso form.DrawingCanvas.ActiveVertices.Count >= 2 Then
-            Dim lastVertexForBend = form.DrawingCanvas.ActiveVertices.Last()
+        If InteractionState.Phase = InteractionPhase.Drawing AndAlso form.DrawingModel.ActiveVertices.Count >= 2 Then
+            Dim lastVertexForBend = form.DrawingModel.ActiveVertices.Last()
             Dim cornerPoint = InteractionState.CurrentMouseWorldPosition
 
             Dim lineEndPoint As PointF
@@ -185,7 +185,7 @@ Module KeyboardManager
                 lineEndPoint = cornerPoint
             End If
 
-            Dim vertices = form.DrawingCanvas.ActiveVertices
+            Dim vertices = form.DrawingModel.ActiveVertices
             Dim visualLineStart As PointF
             ' With only two vertices there is no earlier bend to trim against, so the first vertex
             ' is the visual start.
@@ -214,15 +214,15 @@ Module KeyboardManager
                     bendGeo.SweepAngle,
                      True ' Vertex now has arc attached; set it as the preferred anchor
                 )
-                form.DrawingCanvas.AddBendEndPoint(bendGeo.TangentPoint2)
+                form.DrawingModel.AddBendEndPoint(bendGeo.TangentPoint2)
             End If
 
             ' The active line is committed as one undoable shape only if it still has two or more
             ' vertices. Otherwise it is cleared and drawing restarts from the first point.
-            If form.DrawingCanvas.ActiveVertices.Count >= 2 Then
-                UndoManager.RegisterAndExecute(New CreateShapeFromActiveLineCommand(form.DrawingCanvas, Nothing, False))
+            If form.DrawingModel.ActiveVertices.Count >= 2 Then
+                UndoManager.RegisterAndExecute(New CreateShapeFromActiveLineCommand(form.DrawingModel, Nothing, False))
             Else
-                form.DrawingCanvas.ClearActiveLine()
+                form.DrawingModel.ClearActiveLine()
                 InteractionState.Phase = InteractionPhase.Idle
                 InteractionState.CurrentDrawingPhase = DrawingPhase.WaitingForFirstPoint
             End If
@@ -235,7 +235,7 @@ Module KeyboardManager
 
     Private Sub HandleSelectAll(form As Form1)
         If InteractionState.Phase <> InteractionPhase.Drawing Then
-            SelectionManager.SelectAllShapes(form.DrawingCanvas, form)
+            SelectionManager.SelectAllShapes(form.DrawingModel, form)
             InspectorManager.RefreshInspector(form.InspectorControl)
             form.CanvasControl1.Panel.Update()
         End If
@@ -276,7 +276,7 @@ Module KeyboardManager
         ' Bend connections are updated only after every vertex has moved, so each update sees
         ' final positions.
         For Each v In nudStartPositions.Keys
-            form.DrawingCanvas.UpdateBendConnections(v)
+            form.DrawingModel.UpdateBendConnections(v)
         Next
 
         form.CanvasControl1.Panel.Update()
@@ -308,7 +308,7 @@ Module KeyboardManager
         ' Holds totalling 0.01 or less in both axes register no command, so no empty undo step is
         ' added.
         If Math.Abs(finalDeltaX) > 0.01F OrElse Math.Abs(finalDeltaY) > 0.01F Then
-            UndoManager.RegisterAndExecute(New MoveGroupCommand(shapesToMove, finalDeltaX, finalDeltaY, form.DrawingCanvas))
+            UndoManager.RegisterAndExecute(New MoveGroupCommand(shapesToMove, finalDeltaX, finalDeltaY, form.DrawingModel))
         End If
 
         nudStartPositions = Nothing
@@ -378,7 +378,7 @@ Module KeyboardManager
 
         ' Bend vertices are recomputed after every step, so arcs follow the moved and rotated
         ' geometry.
-        TopologyManager.ReconcileAllBendVertices(form.DrawingCanvas)
+        TopologyManager.ReconcileAllBendVertices(form.DrawingModel)
         form.CanvasControl1.Panel.Update()
     End Sub
 
@@ -404,7 +404,7 @@ Module KeyboardManager
                 endStates(vertex) = New Tuple(Of PointF, Single)(endPos(vertex), vertex.BendRadius)
             Next
             ' The command re-applies the end positions, so the whole hold becomes one undo step.
-            UndoManager.RegisterAndExecute(New GeometricRigidBodyMoveCommand(Nothing, startStates, endStates, form.DrawingCanvas))
+            UndoManager.RegisterAndExecute(New GeometricRigidBodyMoveCommand(Nothing, startStates, endStates, form.DrawingModel))
         End If
         rigidMoveStartPositions = Nothing
         form.CanvasControl1.Panel.Update()
@@ -413,7 +413,7 @@ Module KeyboardManager
 
     Private Sub HandleCopyToClipboard(form As Form1)
         If SelectionManager.HasSelection Then
-            SelectionManager.CopySelectionToAllClipboards(form.DrawingCanvas)
+            SelectionManager.CopySelectionToAllClipboards(form.DrawingModel)
         End If
     End Sub
 
@@ -423,7 +423,7 @@ Module KeyboardManager
             ' Native clipboard data always pastes at the fixed world point (50, 50), not at the
             ' cursor.
             Dim pasteLocation = New PointF(50, 50)
-            Dim pasteCommand = SelectionManager.CreatePasteCommand(form.DrawingCanvas, pasteLocation)
+            Dim pasteCommand = SelectionManager.CreatePasteCommand(form.DrawingModel, pasteLocation)
             If pasteCommand IsNot Nothing Then
                 UndoManager.RegisterAndExecute(pasteCommand)
                 InspectorManager.RefreshInspector(form.InspectorControl)

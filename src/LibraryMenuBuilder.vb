@@ -22,7 +22,7 @@ Public Module LibraryMenuBuilder
                                              ' After every library change the tree is rebuilt from
                                              ' the root category so the renamed template appears
                                              ' in its new sort position.
-                                             form.ShapeLibraryControl1.RestoreTreeState(Localizer.Categories_All())
+                                             form.ShapeLibraryControl1.PopulateCategoryTree(Localizer.Categories_All())
                                          End If
                                      End Sub
         templateContextMenu.Items.Add(renameItem)
@@ -47,7 +47,7 @@ Public Module LibraryMenuBuilder
                                              ' Deletion runs as an undoable command, so confirming
                                              ' here can still be reversed.
                                              UndoManager.RegisterAndExecute(New DeleteTemplateCommand(template))
-                                             form.ShapeLibraryControl1.RestoreTreeState(Localizer.Categories_All())
+                                             form.ShapeLibraryControl1.PopulateCategoryTree(Localizer.Categories_All())
                                          End If
                                      End Sub
         ' The separator sits between the move submenu and Delete.
@@ -80,7 +80,7 @@ Public Module LibraryMenuBuilder
                                                ' pass, so every item moves to the category it
                                                ' shows.
                                                UndoManager.RegisterAndExecute(New ChangeTemplateCategoryCommand(template, categoryPath))
-                                               form.ShapeLibraryControl1.RestoreTreeState(Localizer.Categories_All())
+                                               form.ShapeLibraryControl1.PopulateCategoryTree(Localizer.Categories_All())
                                            End Sub
 
             ' Fügen Sie das neu erstellte Element direkt als UNTERPUNKTIEM zu "Verschieben" hinzu.
@@ -105,7 +105,7 @@ Public Module LibraryMenuBuilder
                                                          ' with a blank path.
                                                          If Not String.IsNullOrWhiteSpace(selectedPath) AndAlso selectedPath <> Localizer.Categories_All() Then
                                                              UndoManager.RegisterAndExecute(New ChangeTemplateCategoryCommand(template, selectedPath))
-                                                             form.ShapeLibraryControl1.RestoreTreeState(Localizer.Categories_All())
+                                                             form.ShapeLibraryControl1.PopulateCategoryTree(Localizer.Categories_All())
                                                          End If
                                                      End If
                                                  End Using
@@ -151,7 +151,7 @@ Public Module LibraryMenuBuilder
                                                          $"{categoryNode.FullPath}/{newCategoryName}"))
 
                  ' Refresh tree
-                 form.ShapeLibraryControl1.RestoreTreeState($"{categoryNode.FullPath}")
+                 form.ShapeLibraryControl1.PopulateCategoryTree($"{categoryNode.FullPath}")
              End Sub, categoryNode.Name <> Localizer.Categories_General())
 
         ' Trennlinie
@@ -179,7 +179,7 @@ Public Module LibraryMenuBuilder
                  UndoManager.RegisterAndExecute(New RenameCategoryCommand(categoryNode.FullPath, newPath))
 
                  ' The tree is restored at the new path so the renamed node stays in view.
-                 form.ShapeLibraryControl1.RestoreTreeState($"{newPath}")
+                 form.ShapeLibraryControl1.PopulateCategoryTree($"{newPath}")
              End Sub, Not isProtectedCategory)
 
         ' --- "Löschen"-Kurzbefehl ---
@@ -195,7 +195,7 @@ Public Module LibraryMenuBuilder
                      ' The full path is passed, so a nested category is removed at its exact
                      ' position in the tree.
                      UndoManager.RegisterAndExecute(New DeleteCategoryCommand(categoryNode.FullPath))
-                     form.ShapeLibraryControl1.RestoreTreeState(Localizer.Categories_All()) ' Full Refresh
+                     form.ShapeLibraryControl1.PopulateCategoryTree(Localizer.Categories_All()) ' Full Refresh
                  End If
              End Sub, Not isProtectedCategory)
 

@@ -26,13 +26,13 @@ Public Module MeasurementRenderer
             Dim measurementsToDraw As New List(Of MeasurementInfo)()
             ' Layout rewrites this list with corner measurements first and bridge measurements
             ' after, so code after it cannot rely on the order built here.
-            CalculateAllMeasurements(measurementsToDraw, ctx.Model, currentMousePos, visibility)
+            ch.atq(measurementsToDraw, ctx.Model, currentMousePos, visibility)
 
             ' Optimize label positions to avoid overlap for both bridge and corner measurements
             OptimizeAllTextPositions(ctx.G, measurementsToDraw)
 
             ' Draw measurement extension lines, dimension lines, leader lines and text
-            DrawMeasurementsInternal(ctx, measurementsToDraw)
+            MeasurementLabelHelper.DrawMeasurementGeometry(ctx, measurementsToDraw)
         Catch ex As Exception
         End Try
     End Sub

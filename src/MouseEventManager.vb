@@ -100,7 +100,7 @@ Public Module MouseEventManager
         ' released state.
         DrawingStateManager.UpdateDrawingMode()
         InspectorManager.RefreshInspector(form.InspectorControl)
-        form.ToolbarControl1.UpdateStatusLabel(DrawingStateManager.DynamicStatusText)
+        form.ToolbarControl1.UpdateDrawingStatus(DrawingStateManager.DynamicStatusText)
 
         form.CanvasControl1.Panel.Update()
     End Sub
@@ -114,7 +114,7 @@ Public Module MouseEventManager
         ' When a library shape is being dragged, do not perform any drawing-related status updates.
         ' The custom preview handles its own status text.
         If DrawingStateManager.CurrentMode = DrawingMode.LibraryDragDrop Then
-            form.ToolbarControl1.UpdateStatusLabel(DrawingStateManager.DynamicStatusText)
+            form.ToolbarControl1.UpdateDrawingStatus(DrawingStateManager.DynamicStatusText)
             Return
         End If
 
@@ -162,7 +162,7 @@ Public Module MouseEventManager
 
         ' Always update the status bar text with the definitive state.
         CanvasViewModel.UpdateFor(form)
-        form.ToolbarControl1.UpdateStatusLabel(DrawingStateManager.DynamicStatusText)
+        form.ToolbarControl1.UpdateDrawingStatus(DrawingStateManager.DynamicStatusText)
     End Sub
     ''' <summary>
     ''' Gets the appropriate mouse handler based on the drawing mode.
@@ -365,7 +365,7 @@ Public Class DrawingHandler
             InteractionState.CurrentMouseWorldPosition = clickPosition
 
             ' Record the point for the cross overlay if it's enabled.
-            If form.ToolbarControl1.ShowClickCross AndAlso (InteractionState.Phase = InteractionPhase.Drawing OrElse InteractionState.CurrentDrawingPhase = DrawingPhase.SettingStartPoint) Then
+            If form.ToolbarControl1.ShowClickCross AndAlso (InteractionState.Phase = InteractionPhase.Drawing OrElse InteractionState.CurrentDrawingPhase = DrawingPhase.WaitingForFirstPoint) Then
                 ' Cross points are recorded only while drawing or while choosing the start point.
                 form.DrawingModel.AddClickPoint(clickPosition)
             End If
@@ -453,7 +453,7 @@ Public Class DrawingHandler
                             ' This is an intermediate vertex, so use the actual next one to create and measure the bend.
                             nextVertexForBend = activeVertices(i + 1)
                         End If
-                        currentCornerPoint = PathBuilder_Helpers.TracePathWithBend(fullConnectionPath, currentCornerPoint, previousVertex, currentVertex, nextVertexForBend)
+                        currentCornerPoint = PathBuilder_Helpers.AddLineWithBendGeometry(fullConnectionPath, currentCornerPoint, previousVertex, currentVertex, nextVertexForBend)
                     Next
                     cornerPoint = currentCornerPoint
                 End Using
@@ -526,7 +526,7 @@ Public Class MeasurementHandler
         If DrawingStateManager.CurrentMode = DrawingMode.MeasureEditMode Then
             ' The hit test needs a Graphics, which Using disposes.
             Using g As Graphics = form.CanvasControl1.Panel.CreateGraphics()
-                If MeasurementTool.IsClickOnMeasurement(InteractionState.CurrentMouseWorldPosition, g) Then
+                If f.MeasurementMouseHandler_Core.HandleLabelDragStart(InteractionState.CurrentMouseWorldPosition, g) Then
                     _isDraggingGhostPoint = True
                 End If
             End Using
@@ -537,10 +537,10 @@ Public Class MeasurementHandler
         Using g As Graphics = form.CanvasControl1.Panel.CreateGraphics()
             ' A drag starts on the first move after a press on a measurement, not on the press
             ' itself, so a click without movement never starts one.
-            If _isDraggingGhostPoint AndAlso Not MeasurementTool.IsDragging Then
-                MeasurementTool.StartDragging(form)
+            If _isDraggingGhostPoint AndAlso Not f.MeasurementMouseHandler_Core.IsDragging Then
+                f.MeasurementMouseHandler_Core.BeginPendingLabelDrag(form)
             End If
-            MeasurementTool.UpdateDrag(InteractionState.CurrentMouseWorldPosition, g)
+            f.MeasurementMouseHandler_Core.HandleLabelDrag(InteractionState.CurrentMouseWorldPosition, g)
         End Using
     End Sub
 
@@ -551,14 +551,14 @@ Public Class MeasurementHandler
                 HandleMeasurementClick(form)
             ElseIf e.Button = MouseButtons.Right Then
                 ' A right click that the tool does not consume exits measurement mode.
-                If Not MeasurementTool.HandleRightClick(form, InteractionState.CurrentMouseWorldPosition, e.Location) Then
+                If Not f.MeasurementMouseHandler_Core.HandleMouseDownOnLabel(form, InteractionState.CurrentMouseWorldPosition, e.Location) Then
                     DrawingStateManager.ExitMeasurementMode()
                     form.ShowNotification(MessageCatalog.Message.Measurement_Stop, NotificationType.Info)
                 End If
             End If
         End If
         ' EndDragging is called on every release, dragged or not.
-        MeasurementTool.EndDragging(InteractionState.CurrentMouseWorldPosition)
+        f.MeasurementMouseHandler_Core.HandleLabelDragEnd(InteractionState.CurrentMouseWorldPosition)
         _isDraggingGhostPoint = False
     End Sub
 

@@ -42,10 +42,10 @@ Public Class NormalDrawClickHandler
 
     Private Sub HandleFirstPointPlacement(form As Form1, clickPoint As PointF)
         ' Create vertex with current toolbar radius
-        Dim newVertex As Vertex = form.DrawingModel1.CreateVertex(clickPoint, Convert.ToSingle(form.ToolbarControl1.RadiusValue))
+        Dim newVertex As Vertex = form.DrawingModel.CreateVertex(clickPoint, Convert.ToSingle(form.ToolbarControl1.RadiusValue))
 
         ' Use command for undo/redo
-        Dim command As New AddVertexToActiveLineCommand(form.DrawingModel1, newVertex)
+        Dim command As New AddVertexToActiveLineCommand(form.DrawingModel, newVertex)
         ' Only the vertex addition goes through the undo command. The phase assignments below are
         ' set directly, outside it.
         UndoManager.RegisterAndExecute(command)
@@ -66,8 +66,8 @@ Public Class NormalDrawClickHandler
     Private Sub HandleLineEndPlacement(form As Form1, clickPoint As PointF)
         ' First, create the bend with next line
         ' Compute bend AT the previous vertex (last in active list) BEFORE adding new vertex
-        If form.ToolbarControl1.ShowBendCross AndAlso form.DrawingModel1.ActiveVertices.Count >= 2 Then
-            Dim vertices = form.DrawingModel1.ActiveVertices
+        If form.ToolbarControl1.ShowBendCross AndAlso form.DrawingModel.ActiveVertices.Count >= 2 Then
+            Dim vertices = form.DrawingModel.ActiveVertices
             Dim n = vertices.Count
             ' The corner is the last active vertex. The incoming line starts from the earlier
             ' vertices, using a previous bend's exit point where there is one.
@@ -86,7 +86,7 @@ Public Class NormalDrawClickHandler
             ' bend stores geometry on the corner.
             If geometry.IsValid Then
                 ' Add the bend endpoint as a new active vertex
-                form.DrawingModel1.AddBendEndPoint(geometry.TangentPoint2)
+                form.DrawingModel.AddBendEndPoint(geometry.TangentPoint2)
 
                 ' Store bend geometry for the active vertex (the corner)
                 If geometry.BendType = BendType.Normal Then
@@ -96,10 +96,10 @@ Public Class NormalDrawClickHandler
         End If
 
         ' Then create the second vertex for the new line
-        Dim newVertex As Vertex = form.DrawingModel1.CreateVertex(clickPoint, Convert.ToSingle(form.ToolbarControl1.RadiusValue))
+        Dim newVertex As Vertex = form.DrawingModel.CreateVertex(clickPoint, Convert.ToSingle(form.ToolbarControl1.RadiusValue))
 
         ' Use command for undo/redo
-        Dim command As New AddVertexToActiveLineCommand(form.DrawingModel1, newVertex)
+        Dim command As New AddVertexToActiveLineCommand(form.DrawingModel, newVertex)
         UndoManager.RegisterAndExecute(command)
 
         ' Transition to bend placement phase
@@ -116,8 +116,8 @@ Public Class NormalDrawClickHandler
     Private Sub HandleBendEndPlacement(form As Form1, clickPoint As PointF)
         ' First, create the bend connecting the previous segment to the NEW segment.
         ' The corner to be bent is the one that is currently active.
-        If form.ToolbarControl1.ShowBendCross AndAlso form.DrawingModel1.ActiveVertices.Count >= 2 Then
-            Dim vertices = form.DrawingModel1.ActiveVertices
+        If form.ToolbarControl1.ShowBendCross AndAlso form.DrawingModel.ActiveVertices.Count >= 2 Then
+            Dim vertices = form.DrawingModel.ActiveVertices
             Dim n = vertices.Count
             Dim activeVertex = vertices(n - 1)
 
@@ -132,7 +132,7 @@ Public Class NormalDrawClickHandler
 
             If geometry.IsValid Then
                 ' Add the bend endpoint as a new active vertex
-                form.DrawingModel1.AddBendEndPoint(geometry.TangentPoint2)
+                form.DrawingModel.AddBendEndPoint(geometry.TangentPoint2)
 
                 ' Store bend geometry for the active vertex (the corner)
                 If geometry.BendType = BendType.Normal Then
@@ -142,9 +142,9 @@ Public Class NormalDrawClickHandler
         End If
 
         ' Then, create the new line's end point.
-        Dim newVertex As Vertex = form.DrawingModel1.CreateVertex(clickPoint, Convert.ToSingle(form.ToolbarControl1.RadiusValue))
+        Dim newVertex As Vertex = form.DrawingModel.CreateVertex(clickPoint, Convert.ToSingle(form.ToolbarControl1.RadiusValue))
 
-        Dim command As New AddVertexToActiveLineCommand(form.DrawingModel1, newVertex)
+        Dim command As New AddVertexToActiveLineCommand(form.DrawingModel, newVertex)
         UndoManager.RegisterAndExecute(command)
 
         ' Transition back to line placement for the second point
@@ -163,13 +163,13 @@ Public Class NormalDrawClickHandler
             ' If we are currently drawing, a right-click ends the line.
 
             ' Special check: if there are 2 active vertices, add final bend first
-            If form.DrawingModel1.ActiveVertices.Count >= 2 Then
+            If form.DrawingModel.ActiveVertices.Count >= 2 Then
                 ' This is when we complete a 2-vertex shape
                 HandleLineEndPlacement(form)
-                UndoManager.RegisterAndExecute(New CreateShapeFromActiveLineCommand(form.DrawingModel1, Nothing, False))
+                UndoManager.RegisterAndExecute(New CreateShapeFromActiveLineCommand(form.DrawingModel, Nothing, False))
             Else
                 ' Cancel the current drawing by clearing active vertices
-                form.DrawingModel1.ClearActiveLine()
+                form.DrawingModel.ClearActiveLine()
                 ' Both phases are reset so the next left click is treated as a first point.
                 InteractionState.Phase = InteractionPhase.Idle
                 InteractionState.CurrentDrawingPhase = DrawingPhase.WaitingForFirstPoint
@@ -187,7 +187,7 @@ Public Class NormalDrawClickHandler
     ''' click, and unlike the click paths it adds the bend end point only for Normal bends.
     ''' </summary>
     Private Sub HandleLineEndPlacement(form As Form1)
-        Dim vertices = form.DrawingModel1.ActiveVertices
+        Dim vertices = form.DrawingModel.ActiveVertices
 
         If vertices.Count < 2 Then
             Return ' Need at least 2 vertices
@@ -232,7 +232,7 @@ Public Class NormalDrawClickHandler
         ' Store bend geometry if valid and add the bend endpoint
         If geometry.IsValid AndAlso geometry.BendType = BendType.Normal Then
             activeVertex.StoreBendGeometry(geometry.ArcCenter, geometry.TangentPoint1, geometry.TangentPoint2, geometry.StartAngle, geometry.SweepAngle, True)
-            form.DrawingModel1.AddBendEndPoint(geometry.TangentPoint2)
+            form.DrawingModel.AddBendEndPoint(geometry.TangentPoint2)
         End If
 
     End Sub

@@ -20,7 +20,7 @@ Public Module PathBuilder
 
             If Not shape.IsClosed Then
                 ' Open shape path logic
-                PathBuilder_OpenShapes.BuildPathOpenShape(path, shape, drawingModel)
+                PathBuilder_OpenShapes.AddPolylineShapeUsingStoredGeometry(path, shape, drawingModel)
             Else
                 PathBuilder_ClosedShapes.BuildPathClosedShape(path, shape, drawingModel)
             End If

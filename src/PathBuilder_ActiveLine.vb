@@ -44,7 +44,7 @@ Public Module PathBuilder_ActiveLine
                     End If
 
                     ' Use the helper, which will now see vtxCurr as an endpoint if vtxNext is Nothing
-                    prevWorld = PathBuilder_Helpers.DrawSegmentWithBendOrLine(path, prevWorld, vtxPrev, vtxCurr, vtxNext)
+                    prevWorld = PathBuilder_Helpers.AddLineWithBendGeometry(path, prevWorld, vtxPrev, vtxCurr, vtxNext)
 
                 Next i
             End If

@@ -48,7 +48,7 @@ Public Module PathBuilder_ClosedShapes
             }
         Else
             ' Calculate bend geometry
-            initialBendGeometry = PathBuilder_Helpers.CalculateBendGeometry(lastVertex.Position, context0, context1.Position)
+            initialBendGeometry = PathBuilder_Helpers.CalculateVertexBendGeometry(lastVertex.Position, context0, context1.Position)
 
             ' Refine the first bend: walk the shape once to find where the closing bend ends,
             ' then recalculate the first bend from that point.
@@ -57,7 +57,7 @@ Public Module PathBuilder_ClosedShapes
                 For i As Integer = 1 To vtxCount - 2
                     Dim walkVertex = verticesInternal(i)
                     Dim walkNext = verticesInternal(i + 1)
-                    Dim walkBend = PathBuilder_Helpers.CalculateBendGeometry(walkPoint, walkVertex, walkNext.Position)
+                    Dim walkBend = PathBuilder_Helpers.CalculateVertexBendGeometry(walkPoint, walkVertex, walkNext.Position)
                     If walkBend.IsValid Then
                         walkPoint = walkBend.TangentPoint2
                     Else
@@ -66,9 +66,9 @@ Public Module PathBuilder_ClosedShapes
                 Next
                 ' The closing bend aims at the first bend's start tangent, matching how the final
                 ' segment is drawn below.
-                Dim closingBend = PathBuilder_Helpers.CalculateBendGeometry(walkPoint, lastVertex, initialBendGeometry.TangentPoint1)
+                Dim closingBend = PathBuilder_Helpers.CalculateVertexBendGeometry(walkPoint, lastVertex, initialBendGeometry.TangentPoint1)
                 If closingBend.IsValid Then
-                    Dim refinedBend = PathBuilder_Helpers.CalculateBendGeometry(closingBend.TangentPoint2, context0, context1.Position)
+                    Dim refinedBend = PathBuilder_Helpers.CalculateVertexBendGeometry(closingBend.TangentPoint2, context0, context1.Position)
                     If refinedBend.IsValid Then
                         initialBendGeometry = refinedBend
                     End If
@@ -104,7 +104,7 @@ Public Module PathBuilder_ClosedShapes
             Dim vtxNext = verticesInternal(i + 1)
             ' Each bend is computed from the point where the previous one ended, so the segments
             ' chain without gaps.
-            Dim segmentBendGeometry = PathBuilder_Helpers.CalculateBendGeometry(currentDrawingPoint, vtxCurr, vtxNext.Position)
+            Dim segmentBendGeometry = PathBuilder_Helpers.CalculateVertexBendGeometry(currentDrawingPoint, vtxCurr, vtxNext.Position)
 
             If segmentBendGeometry.IsValid Then
                 path.AddLine(currentDrawingPoint, segmentBendGeometry.TangentPoint1)
@@ -130,7 +130,7 @@ Public Module PathBuilder_ClosedShapes
 
         ' --- Final Function: From last middle shape vertex (or current point) into lastVertex and back to the start point ---
 
-        Dim finalBendGeometry = PathBuilder_Helpers.CalculateBendGeometry(currentDrawingPoint, lastVertex, startPoint)
+        Dim finalBendGeometry = PathBuilder_Helpers.CalculateVertexBendGeometry(currentDrawingPoint, lastVertex, startPoint)
 
         If finalBendGeometry.IsValid Then
 

@@ -110,7 +110,7 @@ Public Class RotationDragHandler
         If (DateTime.Now - _lastUpdateTime).TotalMilliseconds > 30 Then
             ' Measurements are recomputed at most once per 30 ms; frames in between skip this
             ' step.
-            MeasurementUpdateManager.UpdateFromVertexPositions(DragHandlerUtils.FilterVertexPositions(_affectedVertices.ToDictionary(Function(v) v, Function(v) v.Position), _model), _model, True)
+            MeasurementUpdateManager.UpdateFromVertexPositions(DragHandlerUtils.ExpandWithConnectedHandles(_affectedVertices.ToDictionary(Function(v) v, Function(v) v.Position), _model), _model, True)
             _lastUpdateTime = DateTime.Now
         End If
 

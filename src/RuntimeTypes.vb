@@ -48,6 +48,10 @@ Public Enum DetachActionKind
     Detach
     Split
     [Break]
+    DetachEndpoint
+    ResumeDrawing
+    ResetBend
+    ConvertEndpointBend
 End Enum
 
 Public Enum SegmentEndpoint

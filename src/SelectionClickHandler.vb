@@ -20,10 +20,10 @@ Public Class SelectionClickHandler
             ' Five screen pixels converted to world units; at zoom 2 this is 2.5 units.
             Dim hitTolerance As Single = 5.0F / zoomFactor
 
-            Dim shapeHit = HitTestManager.HitTestSegment(form.DrawingModel1, InteractionState.CurrentMouseWorldPosition, hitTolerance)
+            Dim shapeHit = HitTestManager.HitTestSegment(form.DrawingModel, InteractionState.CurrentMouseWorldPosition, hitTolerance)
 
             If shapeHit.IsValid Then
-                SelectionManager.HandleSelectionToggleForShape(shapeHit.Segment.ParentShape, form.DrawingModel1, form)
+                SelectionManager.HandleSelectionToggleForShape(shapeHit.Segment.ParentShape, form.DrawingModel, form)
                 InspectorManager.RefreshInspector(form.InspectorControl)
                 form.CanvasControl1.Panel.Update()
             End If

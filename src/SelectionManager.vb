@@ -277,7 +277,7 @@ Public Module SelectionManager
 
 	Public Sub ToggleGeometricVertexClassification(vertex As Vertex)
 		If HasGeometricSelection AndAlso _currentGeometricSelection.ContainsVertex(vertex) Then
-			_currentGeometricSelection.ToggleVertexClassification(vertex)
+			_currentGeometricSelection.ToggleVertex(vertex)
 		End If
 	End Sub
 

@@ -15,7 +15,7 @@ Public Module SelectionMenuBuilder
              Sub()
                  ' All connected shapes are toggled one by one, so shapes already selected become
                  ' unselected while the others become selected.
-                 Dim shapesToToggle As List(Of PolylineShape) = SelectionManager.FindConnectedShapes(form.drawing, vertex)
+                 Dim shapesToToggle As List(Of PolylineShape) = SelectionManager.FindConnectedShapes(form.DrawingModel, vertex)
                  For Each shape In shapesToToggle
                      SelectionManager.ToggleIndividualShape(shape)
                  Next

@@ -85,7 +85,7 @@ Public Module SelectionRenderer
         For Each item In items
             Dim itemCenter As PointF
             If TypeOf item Is PolylineShape Then
-                itemCenter = ConnectionRenderer.bbb(DirectCast(item, PolylineShape))
+                itemCenter = ConnectionRenderer.GetShapeCenter(DirectCast(item, PolylineShape))
             ElseIf TypeOf item Is SuperGroup Then
                 Dim groupBounds = DirectCast(item, SuperGroup).Bounds
                 itemCenter = New PointF(groupBounds.Left + groupBounds.Width / 2, groupBounds.Top + groupBounds.Height / 2)
@@ -156,7 +156,7 @@ Public Module SelectionRenderer
             Dim shouldDraw = False
             If context = InteractionContext.Inspector Then
                 shouldDraw = True
-            ElseIf context = InteractionContext.Canvas Then
+            ElseIf context = InteractionContext.Normal Then
                 If isCtrlPressed Then
                     shouldDraw = True
                 End If

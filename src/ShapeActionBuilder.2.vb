@@ -34,7 +34,7 @@ Public Module ShapeActionBuilder
         ' The analysis receives the given segment unchanged so the menu and the action refer to
         ' the same segment.
         Dim detachKind As DetachActionKind =
-        DetachLogic.AnalyzeDetachOptions(form.drawing, vertex, authoritativeSegment).PreferredAction
+        DetachLogic.AnalyzeDetachOptions(form.DrawingModel, vertex, authoritativeSegment).PreferredAction
 
 
         Select Case detachKind
@@ -74,7 +74,7 @@ Public Module ShapeActionBuilder
                 If targetShape.IsEndpoint(vertex) AndAlso Not targetShape.IsClosed Then
                     ContextMenuItemBuilder.AddMenuItem(menu, Localizer.CtxMenu_Action_ContinueDrawing(),
                     Sub()
-                        UndoManager.RegisterAndExecute(New ResumeDrawingCommand(form.drawing, targetShape, vertex))
+                        UndoManager.RegisterAndExecute(New ResumeDrawingCommand(form.DrawingModel, targetShape, vertex))
                         ' The phase is switched after the command runs, so the next canvas input
                         ' extends the shape.
                         InteractionState.Phase = InteractionPhase.Drawing
@@ -89,7 +89,7 @@ Public Module ShapeActionBuilder
         If vertex.TangentDistance > 0.01F Then ' Tangent distance is greater than 0
             ContextMenuItemBuilder.AddMenuItem(menu, Localizer.CtxMenu_Action_ResetBend(),
             Sub()
-                UndoManager.RegisterAndExecute(New ResetBendCommand(vertex, form.drawing))
+                UndoManager.RegisterAndExecute(New ResetBendCommand(vertex, form.DrawingModel))
                 form.CanvasControl1.Panel.Invalidate()
                 InspectorManager.RefreshInspector(form.InspectorControl)
             End Sub, True)

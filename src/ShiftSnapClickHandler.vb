@@ -16,7 +16,7 @@ Public Class ShiftSnapClickHandler
                Not parentShape.IsClosed AndAlso parentShape.IsEndpoint(snapTarget) Then
 
                 ' User is snapping to an existing open shape - resume drawing from this endpoint
-                UndoManager.RegisterAndExecute(New ResumeDrawingCommand(form.DrawingModel1, parentShape, snapTarget))
+                UndoManager.RegisterAndExecute(New ResumeDrawingCommand(form.DrawingModel, parentShape, snapTarget))
             Else
                 ' Standard behavior: snap and start a new line
                 Dim vertexToAdd As Vertex
@@ -33,7 +33,7 @@ Public Class ShiftSnapClickHandler
                     InteractionState.CurrentDrawingPhase = DrawingPhase.PlacingLineEnd
                 End If
 
-                UndoManager.RegisterAndExecute(New AddVertexToActiveLineCommand(form.DrawingModel1, vertexToAdd))
+                UndoManager.RegisterAndExecute(New AddVertexToActiveLineCommand(form.DrawingModel, vertexToAdd))
             End If
         End If
     End Sub

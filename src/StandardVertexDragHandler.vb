@@ -466,7 +466,7 @@ Public Class StandardVertexDragHandler
             currentVertexPositions(_draggedVertex) = _draggedVertex.Position
             ' The helper's returned dictionary replaces the local one, so its result must be
             ' reassigned.
-            currentVertexPositions = DragHandlerUtils.AddMeasurementUpdateVertices(currentVertexPositions, _drawingModel)
+            currentVertexPositions = DragHandlerUtils.ExpandWithConnectedHandles(currentVertexPositions, _drawingModel)
             MeasurementUpdateManager.UpdateFromVertexPositions(currentVertexPositions, _drawingModel, True)
             _lastMeasurementUpdate = DateTime.Now
         End If

@@ -42,7 +42,7 @@ Public Module StatusManager
             Return StatusLabelMode.Panning
         End If
         Select Case InteractionState.DragMode
-            Case DragModeType.Vertex, DragModeType.Segment
+            Case DragModeType.Vertex_Standard, DragModeType.Vertex_GeometricRigid
                 Return StatusLabelMode.SelectionDrag
             Case DragModeType.Group
                 Return StatusLabelMode.GroupSelection
@@ -57,7 +57,7 @@ Public Module StatusManager
     Private Sub SetStatusLabelText(form As Form1, labelMessage As String)
         If form Is Nothing OrElse form.ToolbarControl1 Is Nothing Then Return
 
-        form.ToolbarControl1.SetStatusLabel(labelMessage)
+        form.ToolbarControl1.UpdateDrawingStatus(labelMessage)
     End Sub
 
 #End Region
@@ -86,7 +86,7 @@ Public Module StatusManager
             finalText = String.Format(CoordinateInfo.Current.StatusBarWithSelection, statusText, selectionInfoText)
         End If
 
-        form.ToolbarControl1.SetStatusBarText(finalText)
+        form.ToolbarControl1.UpdateZoomPanInfo(finalText)
     End Sub
 
     ''' <summary>

@@ -253,7 +253,7 @@ Public Module StepperManager
                 v.BulgeFactor = _stepInitialValue
         End Select
         ' Reconcile after every change so dependent bend vertices follow the edited one.
-        TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+        TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
     End Sub
 
     Private Sub ApplySegmentOperation()
@@ -320,8 +320,8 @@ Public Module StepperManager
             Else
                 v.Position = New PointF(originalProps.Item1.X, originalProps.Item1.Y + _stepInitialValue)
             End If
-            _stepMainForm.orthoDrawingContext.UpdateBendConnections(v)
-            TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+            _stepMainForm.DrawingModel.UpdateBendConnections(v)
+            TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
         End If
     End Sub
 
@@ -336,10 +336,10 @@ Public Module StepperManager
                 ' The total accumulated angle is applied to the original position, not added to
                 ' the current one.
                 v.Position = GeometryUtils_Core.RotatePointDegrees(originalProps.Item1, rotationCenter, _stepInitialValue)
-                _stepMainForm.orthoDrawingContext.UpdateBendConnections(v)
+                _stepMainForm.DrawingModel.UpdateBendConnections(v)
             End If
         Next
-        TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+        TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
     End Sub
 
     Private Sub ApplyScalingIncremental(verticesToMove As IEnumerable(Of Vertex))
@@ -354,10 +354,10 @@ Public Module StepperManager
                 If StepperOperationTypeHelper.IsRigid(_currentOperationType) Then
                     v.BendRadius = originalProps.Item2 * _stepInitialValue
                 End If
-                _stepMainForm.orthoDrawingContext.UpdateBendConnections(v)
+                _stepMainForm.DrawingModel.UpdateBendConnections(v)
             End If
         Next
-        TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+        TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
     End Sub
 
 
@@ -375,7 +375,7 @@ Public Module StepperManager
             Case NameOf(CoreStringIdentifiers.BulgeFactor)
                 v.BulgeFactor = originalValue
         End Select
-        TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+        TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
 
         Dim propName As String = String.Empty
         Select Case _stepTargetPropertyName
@@ -389,9 +389,9 @@ Public Module StepperManager
 
         If Not String.IsNullOrEmpty(propName) Then
             If propName = NameOf(CoreStringIdentifiers.BendRadius) Then
-                Return New ChangeBendRadiusCommand(v, finalValue * _originalRadiusSign, _stepMainForm.orthoDrawingContext)
+                Return New ChangeBendRadiusCommand(v, finalValue * _originalRadiusSign, _stepMainForm.DrawingModel)
             Else
-                Return New ChangePropertyCommand(v, propName, originalValue, finalValue, _stepMainForm.orthoDrawingContext)
+                Return New ChangePropertyCommand(v, propName, originalValue, finalValue, _stepMainForm.DrawingModel)
             End If
         End If
         Return Nothing
@@ -415,20 +415,20 @@ Public Module StepperManager
             For Each item In _initialPropertiesForScaling
                 item.Key.Position = item.Value.Item1
             Next
-            TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
-            Return New SetEndpointPositionCommand(s, endpointToMove, originalEndpointPos, StepperOperationTypeHelper.IsRigid(_currentOperationType), _stepMainForm.orthoDrawingContext)
+            TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
+            Return New SetEndpointPositionCommand(s, endpointToMove, originalEndpointPos, StepperOperationTypeHelper.IsRigid(_currentOperationType), _stepMainForm.DrawingModel)
         Else
             Dim rigid As Boolean = StepperOperationTypeHelper.IsRigid(_currentOperationType)
             For Each item In _initialPropertiesForScaling
                 item.Key.Position = item.Value.Item1
             Next
-            TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+            TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
             If _stepTargetPropertyName = NameOf(CoreStringIdentifiers.Angle) Then
                 ' The last value is the accumulator, not an absolute result: a degree delta for
                 ' Angle and a scale factor for Length.
-                Return New SetSegmentPropertyCommand(s, NameOf(CoreStringIdentifiers.Angle), _stepInitialValueFromGetter, _stepInitialValue, rigid, _stepMainForm.orthoDrawingContext)
+                Return New SetSegmentPropertyCommand(s, NameOf(CoreStringIdentifiers.Angle), _stepInitialValueFromGetter, _stepInitialValue, rigid, _stepMainForm.DrawingModel)
             ElseIf _stepTargetPropertyName = NameOf(CoreStringIdentifiers.Length) Then
-                Return New SetSegmentPropertyCommand(s, NameOf(CoreStringIdentifiers.Length), _stepInitialValueFromGetter, _stepInitialValue, rigid, _stepMainForm.orthoDrawingContext)
+                Return New SetSegmentPropertyCommand(s, NameOf(CoreStringIdentifiers.Length), _stepInitialValueFromGetter, _stepInitialValue, rigid, _stepMainForm.DrawingModel)
             End If
         End If
         Return Nothing
@@ -456,9 +456,9 @@ Public Module StepperManager
             item.Key.BendRadius = item.Value.Item2
         Next
 
-        TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+        TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
 
-        Dim undoCommand As New GeometricRigidBodyMoveCommand(Nothing, _initialPropertiesForScaling, oldStates, _stepMainForm.orthoDrawingContext)
+        Dim undoCommand As New GeometricRigidBodyMoveCommand(Nothing, _initialPropertiesForScaling, oldStates, _stepMainForm.DrawingModel)
         Return undoCommand
     End Function
 

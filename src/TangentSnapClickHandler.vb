@@ -16,7 +16,7 @@ Public Class TangentSnapClickHandler
 
             ' Check if this click is on the starting vertex, which triggers closing
             Dim isCloseAction = False
-            Dim activeVertices = form.DrawingModel1.ActiveVertices
+            Dim activeVertices = form.DrawingModel.ActiveVertices
             Dim count = activeVertices.Count
 
             ' A close is detected by identity: the hovered vertex must be the first active vertex,
@@ -44,10 +44,10 @@ Public Class TangentSnapClickHandler
             ' --- A 2-vertex shape needs a much simpler, more direct treatment. ---
             If isCloseAction AndAlso count = 2 Then
                 Dim radius As Single = Convert.ToSingle(Math.Abs(form.ToolbarControl1.RadiusValue))
-                Dim ovalResult = TangentSnapLogic.Calculate2VertexOvalClosing(form.DrawingModel1, radius)
+                Dim ovalResult = TangentSnapLogic.Calculate2VertexOvalClosing(form.DrawingModel, radius)
                 ' An invalid oval falls through to the general add-and-create steps below.
                 If ovalResult.IsValid Then
-                    UndoManager.RegisterAndExecute(New CloseOvalCommand(form.DrawingModel1, form, ovalResult, radius))
+                    UndoManager.RegisterAndExecute(New CloseOvalCommand(form.DrawingModel, form, ovalResult, radius))
                     InspectorManager.RefreshInspector(form.InspectorControl)
                     form.CanvasControl1.Panel.Update()
                     Return ' EXIT EARLY
@@ -57,7 +57,7 @@ Public Class TangentSnapClickHandler
             ' --- Handle closing shapes with bends ---
             If isCloseAction AndAlso count >= 3 AndAlso ClosingTopologyMap.IsValid AndAlso ClosingTopologyMap.HasCalculatedGeometry Then
                 ' Use topology-based closing command (handles all bend exits/entries)
-                UndoManager.RegisterAndExecute(New CloseShapeCommand(form.DrawingModel1, form))
+                UndoManager.RegisterAndExecute(New CloseShapeCommand(form.DrawingModel, form))
                 InspectorManager.RefreshInspector(form.InspectorControl)
                 form.CanvasControl1.Panel.Update()
                 Return ' EXIT EARLY
@@ -70,10 +70,10 @@ Public Class TangentSnapClickHandler
             ' reverts both.
             Dim compositeCmd As New CompositeCommand(TextResources.CreateAndCloseLine())
 
-            Dim newSegmentVertex = form.DrawingModel1.CreateVertex(snapPoint, Convert.ToSingle(form.ToolbarControl1.RadiusValue))
-            Dim addNewSegmentCmd As New AddVertexToActiveLineCommand(form.DrawingModel1, newSegmentVertex)
+            Dim newSegmentVertex = form.DrawingModel.CreateVertex(snapPoint, Convert.ToSingle(form.ToolbarControl1.RadiusValue))
+            Dim addNewSegmentCmd As New AddVertexToActiveLineCommand(form.DrawingModel, newSegmentVertex)
             compositeCmd.AddCommand(addNewSegmentCmd)
-            Dim createShapeCmd As New CreateShapeFromActiveLineCommand(form.DrawingModel1, Nothing, False)
+            Dim createShapeCmd As New CreateShapeFromActiveLineCommand(form.DrawingModel, Nothing, False)
             compositeCmd.AddCommand(createShapeCmd)
 
             UndoManager.RegisterAndExecute(compositeCmd)

@@ -33,7 +33,7 @@ Public Module TangentSnapLogic
         ' === 1. preconditions ===
         If (Control.ModifierKeys And Keys.Shift) <> Keys.Shift OrElse
            InteractionState.Phase <> InteractionPhase.Drawing OrElse
-           InteractionState.CurrentDrawingPhase = DrawingSubPhase.None OrElse
+           InteractionState.CurrentDrawingPhase = DrawingPhase.WaitingForFirstPoint OrElse
            drawingModel.ActiveVertices.Count <= 0 OrElse
            Not InteractionState.SnapPoint.HasValue OrElse
            InteractionState.ActionableVertex Is Nothing Then

@@ -33,7 +33,7 @@ Public Module TransformMenuBuilder
         ' --- Standard Equalize/Rotate/Flip (for one or more shapes) ---
         ContextMenuItemBuilder.AddMenuItem(menu, Localizer.CtxMenu_Group_EqualizeSegments(),
             Sub()
-                UndoManager.RegisterAndExecute(New EqualizeSegmentsCommand(allSelectedShapes, form.drawing))
+                UndoManager.RegisterAndExecute(New EqualizeSegmentsCommand(allSelectedShapes, form.DrawingModel))
                 form.CanvasControl1.Panel.Invalidate()
             End Sub, True)
         ContextMenuItemBuilder.AddMenuItem(menu, Localizer.CtxMenu_Group_Rotate90CW(),
@@ -44,17 +44,17 @@ Public Module TransformMenuBuilder
                 For Each v In allSelectedShapes.SelectMany(Function(s) s.Vertices).Distinct()
                     originalPositions(v) = v.Position
                 Next
-                UndoManager.RegisterAndExecute(New RotateGroupCommand(allSelectedShapes, 90.0F, form.drawing, originalPositions))
+                UndoManager.RegisterAndExecute(New RotateGroupCommand(allSelectedShapes, 90.0F, form.DrawingModel, originalPositions))
                 form.CanvasControl1.Panel.Invalidate()
             End Sub, True)
         ContextMenuItemBuilder.AddMenuItem(menu, Localizer.CtxMenu_Group_MirrorH(),
             Sub()
-                UndoManager.RegisterAndExecute(New FlipGroupCommand(allSelectedShapes, FlipDirection.Horizontal, form.drawing))
+                UndoManager.RegisterAndExecute(New FlipGroupCommand(allSelectedShapes, FlipDirection.Horizontal, form.DrawingModel))
                 form.CanvasControl1.Panel.Invalidate()
             End Sub, True)
         ContextMenuItemBuilder.AddMenuItem(menu, Localizer.CtxMenu_Group_MirrorV(),
             Sub()
-                UndoManager.RegisterAndExecute(New FlipGroupCommand(allSelectedShapes, FlipDirection.Vertical, form.drawing))
+                UndoManager.RegisterAndExecute(New FlipGroupCommand(allSelectedShapes, FlipDirection.Vertical, form.DrawingModel))
                 form.CanvasControl1.Panel.Invalidate()
             End Sub, True)
 
@@ -153,7 +153,7 @@ Public Module TransformMenuBuilder
 
     Private Sub ExecuteAlignEdgeCommand(form As Form1, shape As PolylineShape, pivot As Vertex, indexInShape As Integer, targetAngle As Single, mode As TargetAngleMode)
         ' The segment index is the one computed when the menu was built.
-        UndoManager.RegisterAndExecute(New AlignEdgeCommand(shape, pivot, indexInShape, targetAngle, form.drawing, mode))
+        UndoManager.RegisterAndExecute(New AlignEdgeCommand(shape, pivot, indexInShape, targetAngle, form.DrawingModel, mode))
     End Sub
 #End Region
 End Module

@@ -118,12 +118,12 @@ Public Module UndoManager
     ''' </summary>
     Private Sub SynchronizePhaseAfterUndoRedo(form As Form1)
         ' Nothing is changed when no form or model is available.
-        If form Is Nothing OrElse form.Model Is Nothing Then Return
+        If form Is Nothing OrElse form.DrawingModel Is Nothing Then Return
 
         ' The sub-phase follows the active vertex count: 1 gives PlacingLineEnd, 2 gives
         ' PlacingBendEnd, 3 gives PlacingLineEnd, 4 gives PlacingBendEnd. It is recomputed only
         ' when the phase was not already Drawing.
-        Dim activeVertexCount As Integer = form.Model.ActiveVertices.Count
+        Dim activeVertexCount As Integer = form.DrawingModel.ActiveVertices.Count
         Dim currentPhase As InteractionPhase = InteractionState.Phase
 
         ' If there are active vertices, ensure phase and drawing phase are synchronized with toolpath state
@@ -172,20 +172,20 @@ Public Module UndoManager
 
         ' Centralized Cleanup: Clear transient hover state (not selection state)
         ' Hover state is transient and should reset after undo/redo
-        HitDetection.UpdateHoverState(form.Model, Nothing)
+        HitDetection.UpdateHoverState(form.DrawingModel, Nothing)
 
         ' Centralized Cleanup: Recalculate snap points based on current state
         ' Rebuild transient snap/connection indicator cache from current model and mouse position
-        VertexPositionCache.BeginFrame(form.Model, InteractionState.CurrentMouseWorldPosition)
+        VertexPositionCache.BeginFrame(form.DrawingModel, InteractionState.CurrentMouseWorldPosition)
 
         ' SYNCHRONIZATION: Synchronize phase with active toolpath
         SynchronizePhaseAfterUndoRedo(form)
 
         ' Logic Reconciliation: Ensure model state is reconciled
-        TopologyManager.ReconcileAllBendVertices(form.Model)
+        TopologyManager.ReconcileAllBendVertices(form.DrawingModel)
 
         ' Centralized Cleanup: Validate selection
-        SelectionManager.ValidateSelection(form.Model)
+        SelectionManager.ValidateSelection(form.DrawingModel)
 
         f.dz.bpv(form)
 

@@ -14,10 +14,10 @@ Public Class UpdateMeasurementCommand
     End Sub
 
     Public Sub Execute() Implements ICommand.Execute
-        MeasurementTool_Core.PerformMeasurementUpdate(_stateAfter.Id, _stateAfter)
+        MeasurementTool_Core.UpdateMeasurement(_stateAfter.Id, _stateAfter)
     End Sub
 
     Public Sub UnExecute() Implements ICommand.UnExecute
-        MeasurementTool_Core.PerformMeasurementUpdate(_stateBefore.Id, _stateBefore)
+        MeasurementTool_Core.UpdateMeasurement(_stateBefore.Id, _stateBefore)
     End Sub
 End Class

@@ -205,14 +205,14 @@ Public Class Vertex
         ' Looks the main form up by the name held in resources. Returns Nothing when that form is
         ' not open or has no shapes.
         Dim form As Form1 = TryCast(Application.OpenForms(My.Resources.Form1), Form1)
-        If form Is Nothing OrElse form.CurrentShapes Is Nothing Then Return Nothing
+        If form Is Nothing OrElse form.DrawingModel Is Nothing Then Return Nothing
 
         ' Use the robust FindShapesContaining method (defined in ShapeCaptureManager.vb)
         ' to handle copies, state replacements, and connection checks automatically.
         Dim targetVertex As Vertex = If(IsBendConnection, BendConnectionParent, Me)
         If targetVertex Is Nothing Then Return Nothing
         ' If several shapes contain the vertex, only the first is returned.
-        Return form.CurrentShapes.FindShapesContaining(targetVertex).FirstOrDefault()
+        Return form.DrawingModel.FindShapesContaining(targetVertex).FirstOrDefault()
     End Function
 
     ' This now tells the user what type of connection it is.

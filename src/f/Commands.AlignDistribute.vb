@@ -18,15 +18,15 @@ Module AlignDistributeCommands
         Dim selectedGroups = SelectionManager.AllSelectedSuperGroups.ToList()
         ' Shapes inside a selected group are left out here because the group already moves them,
         ' so they are never shifted twice.
-        Dim looseShapes = SelectionManager.AllSelectedShapes.Where(Function(shp) mainForm.bjk.FindSuperGroupContainingShape(shp) Is Nothing).ToList()
+        Dim looseShapes = SelectionManager.AllSelectedShapes.Where(Function(shp) mainForm.DrawingModel.FindSuperGroupContainingShape(shp) Is Nothing).ToList()
 
         ' Alignment needs at least two units, counting each group as one.
         If selectedGroups.Count + looseShapes.Count < 2 Then
-            mainForm.bjr(fl.cqf(), NotificationType.Warning)
+            mainForm.ShowNotification(fl.cqf(), NotificationType.Warning)
             Return
         End If
 
-        UndoManager.RegisterAndExecute(New AlignCommand(selectedGroups, looseShapes, mode, mainForm.bjk))
+        UndoManager.RegisterAndExecute(New AlignCommand(selectedGroups, looseShapes, mode, mainForm.DrawingModel))
         mainForm.CanvasControl1.Panel.Invalidate()
     End Sub
 
@@ -37,7 +37,7 @@ Module AlignDistributeCommands
         ' Distribution counts individual shapes, including those inside groups, and needs three so
         ' there is at least one shape between the two fixed ends.
         If selectedShapes.Count < 3 Then
-            mainForm.bjr(fl.cqg(), NotificationType.Warning)
+            mainForm.ShowNotification(fl.cqg(), NotificationType.Warning)
             Return
         End If
 
