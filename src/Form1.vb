@@ -300,6 +300,35 @@ Public Class Form1
     StatusManager.UpdateStatusBar(Me)
   End Sub
 
+  ''' <summary>
+  ''' Called after a shape closes: ends the potential closure and brings the status bar, the
+  ''' undo/redo buttons and the inspector up to date.
+  ''' </summary>
+  Friend Sub UpdateUIState()
+    OnPotentialClosureEnded()
+    UpdateStatusBar()
+    ToolbarControl1.UpdateUndoRedoState(UndoManager.CanUndo, UndoManager.CanRedo)
+    InspectorManager.RefreshInspector(InspectorControl)
+  End Sub
+
+  ''' <summary>
+  ''' Called after a wheel zoom. The selection toolbar sits at a screen point that depends on the
+  ''' zoom, so it is placed again along with the zoom/pan text and a full redraw.
+  ''' </summary>
+  Friend Sub UpdateAllControlsOnZoomOrPan()
+    UpdateStatusBar()
+    selectionpivot.UpdateSelectionPivot(Me)
+    CanvasControl1.RequestFullRedraw()
+  End Sub
+
+  ''' <summary>
+  ''' The S key. The export reports its progress through CodeExporter.NotificationRequested, which
+  ''' Form1_Load forwards to ShowNotification.
+  ''' </summary>
+  Friend Sub HandleSave()
+    CodeExporter.SaveAllCodeToTextFile()
+  End Sub
+
   Friend Sub ToggleInspectorPane()
     'Toggle the visibility of the main inspector panel (left side)
     '1. Toggle the panel state.
