@@ -254,7 +254,7 @@ Public Module StepperManager
                 v.BulgeFactor = _stepInitialValue
         End Select
         ' Reconcile after every change so dependent bend vertices follow the edited one.
-        TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+        TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
     End Sub
 
     Private Sub ApplySegmentOperation()
@@ -321,8 +321,8 @@ Public Module StepperManager
             Else
                 v.Position = New PointF(originalProps.Item1.X, originalProps.Item1.Y + _stepInitialValue)
             End If
-            _stepMainForm.orthoDrawingContext.UpdateBendConnections(v)
-            TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+            _stepMainForm.DrawingModel.UpdateBendConnections(v)
+            TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
         End If
     End Sub
 
@@ -337,10 +337,10 @@ Public Module StepperManager
                 ' The total accumulated angle is applied to the original position, not added to
                 ' the current one.
                 v.Position = GeometryUtils_Core.RotatePointDegrees(originalProps.Item1, rotationCenter, _stepInitialValue)
-                _stepMainForm.orthoDrawingContext.UpdateBendConnections(v)
+                _stepMainForm.DrawingModel.UpdateBendConnections(v)
             End If
         Next
-        TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+        TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
     End Sub
 
     Private Sub ApplyScalingIncremental(verticesToMove As IEnumerable(Of Vertex))
@@ -355,10 +355,10 @@ Public Module StepperManager
                 If StepperOperationTypeHelper.IsRigid(_currentOperationType) Then
                     v.BendRadius = originalProps.Item2 * _stepInitialValue
                 End If
-                _stepMainForm.orthoDrawingContext.UpdateBendConnections(v)
+                _stepMainForm.DrawingModel.UpdateBendConnections(v)
             End If
         Next
-        TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+        TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
     End Sub
 
 
@@ -376,7 +376,7 @@ Public Module StepperManager
             Case NameOf(CoreStringIdentifiers.BulgeFactor)
                 v.BulgeFactor = originalValue
         End Select
-        TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+        TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
 
         Dim propName As String = String.Empty
         Select Case _stepTargetPropertyName
@@ -390,9 +390,9 @@ Public Module StepperManager
 
         If Not String.IsNullOrEmpty(propName) Then
             If propName = NameOf(CoreStringIdentifiers.BendRadius) Then
-                Return New ChangeBendRadiusCommand(v, finalValue * _originalRadiusSign, _stepMainForm.orthoDrawingContext)
+                Return New ChangeBendRadiusCommand(v, finalValue * _originalRadiusSign, _stepMainForm.DrawingModel)
             Else
-                Return New ChangePropertyCommand(v, propName, originalValue, finalValue, _stepMainForm.orthoDrawingContext)
+                Return New ChangePropertyCommand(v, propName, originalValue, finalValue, _stepMainForm.DrawingModel)
             End If
         End If
         Return Nothing
@@ -416,20 +416,20 @@ Public Module StepperManager
             For Each item In _initialPropertiesForScaling
                 item.Key.Position = item.Value.Item1
             Next
-            TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
-            Return New SetEndpointPositionCommand(s, endpointToMove, originalEndpointPos, StepperOperationTypeHelper.IsRigid(_currentOperationType), _stepMainForm.orthoDrawingContext)
+            TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
+            Return New SetEndpointPositionCommand(s, endpointToMove, originalEndpointPos, StepperOperationTypeHelper.IsRigid(_currentOperationType), _stepMainForm.DrawingModel)
         Else
             Dim rigid As Boolean = StepperOperationTypeHelper.IsRigid(_currentOperationType)
             For Each item In _initialPropertiesForScaling
                 item.Key.Position = item.Value.Item1
             Next
-            TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+            TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
             If _stepTargetPropertyName = NameOf(CoreStringIdentifiers.Angle) Then
                 ' The last value is the accumulator, not an absolute result: a degree delta for
                 ' Angle and a scale factor for Length.
-                Return New SetSegmentPropertyCommand(s, NameOf(CoreStringIdentifiers.Angle), _stepInitialValueFromGetter, _stepInitialValue, rigid, _stepMainForm.orthoDrawingContext)
+                Return New SetSegmentPropertyCommand(s, NameOf(CoreStringIdentifiers.Angle), _stepInitialValueFromGetter, _stepInitialValue, rigid, _stepMainForm.DrawingModel)
             ElseIf _stepTargetPropertyName = NameOf(CoreStringIdentifiers.Length) Then
-                Return New SetSegmentPropertyCommand(s, NameOf(CoreStringIdentifiers.Length), _stepInitialValueFromGetter, _stepInitialValue, rigid, _stepMainForm.orthoDrawingContext)
+                Return New SetSegmentPropertyCommand(s, NameOf(CoreStringIdentifiers.Length), _stepInitialValueFromGetter, _stepInitialValue, rigid, _stepMainForm.DrawingModel)
             End If
         End If
         Return Nothing
@@ -457,9 +457,9 @@ Public Module StepperManager
             item.Key.BendRadius = item.Value.Item2
         Next
 
-        TopologyManager.ReconcileAllBendVertices(_stepMainForm.orthoDrawingContext)
+        TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
 
-        Dim undoCommand As New GeometricRigidBodyMoveCommand(Nothing, _initialPropertiesForScaling, oldStates, _stepMainForm.orthoDrawingContext)
+        Dim undoCommand As New GeometricRigidBodyMoveCommand(Nothing, _initialPropertiesForScaling, oldStates, _stepMainForm.DrawingModel)
         Return undoCommand
     End Function
 
