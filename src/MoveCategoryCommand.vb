@@ -29,6 +29,7 @@ Public Class MoveCategoryCommand
     End Sub
 
     Public Sub UnExecute() Implements ICommand.UnExecute
-        ShapeLibraryManager.MoveCategory(_sourcePath, _originalParentPath)
+        ' After the move the category lives at new parent/leaf; "All/leaf" normalises to "leaf".
+        ShapeLibraryManager.MoveCategory(_targetParentPath & ShapeLibraryManager.CategoryPathSeparator & _sourcePath.Split("/"c).Last(), _originalParentPath)
     End Sub
 End Class

@@ -45,6 +45,28 @@ Public Class ShapeLibraryControl
         AddHandler tvCategories.DragOver, AddressOf HandleCategoryTreeNewDragOver
 
         AddHandler tvCategories.DragDrop, AddressOf HandleCategoryTreeNodeDrop
+
+        AddHandler ShapeLibraryManager.LibraryChanged, AddressOf HandleLibraryChanged
+        AddHandler Disposed, Sub() RemoveHandler ShapeLibraryManager.LibraryChanged, AddressOf HandleLibraryChanged
+        ' Nothing else fills the panel at startup.
+        PopulateCategoryTree(Loc.All)
+    End Sub
+
+    ''' <summary>
+    ''' Returns keyboard focus to the canvas, so its shortcuts keep working while the library is
+    ''' shown. The click-cycling state the callers pass is not needed here.
+    ''' </summary>
+    Friend Sub ClearFocus(state As Object)
+        _parentForm.CanvasControl1.Panel.Select()
+    End Sub
+
+    ''' <summary>
+    ''' Rebuilds the panel after every library change, undo and redo included. A selected category
+    ''' that no longer exists (deleted, renamed or moved) falls back to the root, so the gallery
+    ''' is not left empty under it.
+    ''' </summary>
+    Private Sub HandleLibraryChanged(sender As Object, e As EventArgs)
+        PopulateCategoryTree(If(ShapeLibraryManager.GetUniqueCategoryNames().Contains(_selectedCategoryPath, StringComparer.OrdinalIgnoreCase), _selectedCategoryPath, Loc.All))
     End Sub
 
     '             ---------------------------------------------------
