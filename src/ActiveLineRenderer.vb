@@ -159,7 +159,7 @@ Public Module ActiveLineRenderer
         bendPreviewPen.StartCap = LineCap.Round
         bendPreviewPen.EndCap = LineCap.Round
 
-        If geometry.BendType = BendType.Radius Then
+        If geometry.BendType = BendType.Circular Then
             ' A zero-size arc rectangle is skipped, so only the straight part before the bend
             ' shows.
             If geometry.ArcRectangle.Width > 0 AndAlso geometry.ArcRectangle.Height > 0 Then

@@ -108,7 +108,7 @@ Public Module ClosedShapeGeometryManager
     Private Sub StoreGeometryOnVertex(vertex As Vertex, geometry As BendGeometry, Optional asymmetric As Boolean = False)
         ' Arcs store their centre and angles. Other bend types put ControlPoint1 in the same
         ' slot with zero angles.
-        If geometry.BendType = Vertex.BendType.Arc Then
+        If geometry.BendType = BendType.Circular Then
             vertex.StoreBendGeometry(geometry.ArcCenter, geometry.TangentPoint1, geometry.TangentPoint2, geometry.StartAngle, geometry.SweepAngle, asymmetric)
         Else
             vertex.StoreBendGeometry(geometry.ControlPoint1, geometry.TangentPoint1, geometry.TangentPoint2, 0, 0, asymmetric)

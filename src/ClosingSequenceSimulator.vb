@@ -337,7 +337,7 @@ Public Module ClosingSequenceSimulator
 
                         ' Geometry is stored only for a valid bend of type Line. Any other result
                         ' leaves lastVertex without new stored geometry.
-                        If bendGeom.IsValid AndAlso bendGeom.BendType = BendType.Line Then
+                        If bendGeom.IsValid AndAlso bendGeom.BendType = BendType.Circular Then
                             lastVertex.StoreBendGeometry(bendGeom.ArcCenter, bendGeom.TangentPoint1, bendGeom.TangentPoint2, bendGeom.StartAngle, bendGeom.SweepAngle, True)
                             form1Instance.drawingModel.AddBendEndPoint(bendGeom.TangentPoint2)
                         End If

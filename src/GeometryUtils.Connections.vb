@@ -256,7 +256,7 @@ Public Module GeometryUtils_Connections
         connections.EndTangent = bendGeometry.TangentPoint2
 
         ' Calculate mid handle position based on bend type
-        If bendGeometry.BendType = BendType.Arc Then
+        If bendGeometry.BendType = BendType.Circular Then
             ' For arcs, midpoint is the middle of the arc
             connections.ArcCenter = bendGeometry.ArcCenter
             connections.StartAngle = bendGeometry.StartAngle

@@ -492,7 +492,7 @@ Public Module HitTestManager
         Dim dist As Single = Single.MaxValue
         ' For arcs the radius comes from the vertex, as an absolute value, while center and angles
         ' come from the bend geometry.
-        If bendGeo.BendType = GeometryUtils_Bends.BendConnectionType.ArcEnd Then
+        If bendGeo.BendType = BendType.Circular Then
             ' Arc bends: measure the distance to the arc around its center, using the vertex's bend radius.
             dist = GeometryUtils_Core.FindDistanceToArc(p, bendGeo.ArcCenter, Math.Abs(v.BendRadius), bendGeo.StartAngle, bendGeo.SweepAngle)
         Else ' JointedEnd

@@ -204,7 +204,7 @@ Module KeyboardManager
                  lastVertexForBend.BendRadius, lastVertexForBend.TangentDistance, lastVertexForBend.BulgeFactor
              )
 
-            If bendGeo.IsValid AndAlso bendGeo.BendType = GeometryUtils_Bends.BendType.ArcBend Then
+            If bendGeo.IsValid AndAlso bendGeo.BendType = BendType.Circular Then
                 ' Arc was applied directly to lastVertexForBend (now vertex[N-1]).
                 lastVertexForBend.StoreBendGeometry(
                     bendGeo.ArcCenter,

@@ -89,7 +89,7 @@ Public Class NormalDrawClickHandler
                 form.DrawingModel1.AddBendEndPoint(geometry.TangentPoint2)
 
                 ' Store bend geometry for the active vertex (the corner)
-                If geometry.BendType = BendType.Normal Then
+                If geometry.BendType = BendType.Circular Then
                     activeVertex.StoreBendGeometry(geometry.ArcCenter, geometry.TangentPoint1, geometry.TangentPoint2, geometry.StartAngle, geometry.SweepAngle, False)
                 End If
             End If
@@ -135,7 +135,7 @@ Public Class NormalDrawClickHandler
                 form.DrawingModel1.AddBendEndPoint(geometry.TangentPoint2)
 
                 ' Store bend geometry for the active vertex (the corner)
-                If geometry.BendType = BendType.Normal Then
+                If geometry.BendType = BendType.Circular Then
                     activeVertex.StoreBendGeometry(geometry.ArcCenter, geometry.TangentPoint1, geometry.TangentPoint2, geometry.StartAngle, geometry.SweepAngle, False)
                 End If
             End If
@@ -230,7 +230,7 @@ Public Class NormalDrawClickHandler
             activeVertex.BulgeFactor)
 
         ' Store bend geometry if valid and add the bend endpoint
-        If geometry.IsValid AndAlso geometry.BendType = BendType.Normal Then
+        If geometry.IsValid AndAlso geometry.BendType = BendType.Circular Then
             activeVertex.StoreBendGeometry(geometry.ArcCenter, geometry.TangentPoint1, geometry.TangentPoint2, geometry.StartAngle, geometry.SweepAngle, True)
             form.DrawingModel1.AddBendEndPoint(geometry.TangentPoint2)
         End If

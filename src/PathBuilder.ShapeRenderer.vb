@@ -58,10 +58,10 @@ Public Module ShapeRenderer
             If s Is hovered AndAlso Not SelectionManager.IsShapeSelected(s) Then
                 pen = hoverPen
             Else
-                ' Only Completed shapes use completedPen. Drawing and every other state use
+                ' Only Completed shapes use completedPen. Editable and every other state use
                 ' normalPen.
                 Select Case s.State
-                    Case ShapeState.Drawing
+                    Case ShapeState.Editable
                         pen = normalPen
                     Case ShapeState.Completed
                         pen = completedPen

@@ -338,7 +338,7 @@ Public Module SelectionManager
 				If Not foundShapes.Contains(connectedShape) Then
 					foundShapes.Add(connectedShape)
 
-					If connectedShape.State = AreaState.Unchanged Then
+					If connectedShape.State = ShapeState.Editable Then
 						For Each v In connectedShape.Vertices
 							If Not processedVertices.Contains(v) Then
 								queue.Enqueue(v)

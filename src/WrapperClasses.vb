@@ -44,7 +44,7 @@ Public Class VertexWrapper
         If geometryCache.HasValue AndAlso geometryCache.Value.BendGeometries.ContainsKey(wrappedVertex) Then
             Dim bendGeo = geometryCache.Value.BendGeometries(wrappedVertex)
             If bendGeo.IsValid Then
-                If bendGeo.BendType = GeometryUtils_Bends.BendGeometry.BendGeometryType.Arc Then
+                If bendGeo.BendType = BendType.Circular Then
 
 
                     Dim radius As Single = Math.Abs(wrappedVertex.BendRadius)
@@ -54,7 +54,7 @@ Public Class VertexWrapper
                     Dim arcLength As Double = radius * angleRad
                     lengthStr = String.Format(CPS.fmt_single_2dp, arcLength)
                 Else
-                    Dim bendLength As Single = MathHelper.ApproximateCubicBezierLength(
+                    Dim bendLength As Single = f.BendMeasurementUtilities.CalculateBezierArcLength(
                                                    bendGeo.TangentPoint1,
                                                    bendGeo.ControlPoint1,
                                                    bendGeo.ControlPoint2,
@@ -78,7 +78,7 @@ Public Class VertexWrapper
         If geometryCache.HasValue AndAlso geometryCache.Value.BendGeometries.ContainsKey(wrappedVertex) Then
             Dim bendGeo = geometryCache.Value.BendGeometries(wrappedVertex)
             If bendGeo.IsValid Then
-                If bendGeo.BendType = GeometryUtils_Bends.BendGeometry.BendGeometryType.Arc Then
+                If bendGeo.BendType = BendType.Circular Then
 
                     angleStr = String.Format(CPS.fmt_single_2dp, bendGeo.SweepAngle)
                     Return angleStr

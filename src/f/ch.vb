@@ -319,7 +319,7 @@ Module ch
         End If
 
         ' Return midpoint of bend arc
-        If geom.BendType = GeometryUtils_Core.BendType.Arc Then
+        If geom.BendType = BendType.Circular Then
             ' For arcs, return the point at the middle of the sweep angle
             Dim centerX As Single = geom.ArcCenter.X
             Dim centerY As Single = geom.ArcCenter.Y
@@ -369,7 +369,7 @@ Module ch
         Dim bendText As String
 
         If showBendRadius AndAlso showAngle Then
-            If bendGeom.BendType = GeometryUtils_Core.BendType.Arc Then
+            If bendGeom.BendType = BendType.Circular Then
                 ' For arcs, use the bend radius from the vertex
                 bendText = String.Format(c.fl.chm(), cg.atp(bendVertex.BendRadius), angle)
             Else
@@ -378,7 +378,7 @@ Module ch
                 bendText = String.Format(c.fl.chn(), curveLength, angle)
             End If
         ElseIf showBendRadius Then
-            If bendGeom.BendType = GeometryUtils_Core.BendType.Arc Then
+            If bendGeom.BendType = BendType.Circular Then
                 ' For arcs, use the bend radius from the vertex
                 bendText = cg.atp(bendVertex.BendRadius)
             Else
@@ -404,7 +404,7 @@ Module ch
         Dim bendText As String
 
         If showBendRadius AndAlso showAngle Then
-            If bendGeom.BendType = GeometryUtils_Core.BendType.Arc Then
+            If bendGeom.BendType = BendType.Circular Then
                 ' For arcs, use the bend radius
                 bendText = String.Format(c.fl.chm(), cg.atp(radius), angle)
             Else
@@ -413,7 +413,7 @@ Module ch
                 bendText = String.Format(c.fl.chn(), curveLength, angle)
             End If
         ElseIf showBendRadius Then
-            If bendGeom.BendType = GeometryUtils_Core.BendType.Arc Then
+            If bendGeom.BendType = BendType.Circular Then
                 ' For arcs, use the bend radius
                 bendText = cg.atp(radius)
             Else
