@@ -14,7 +14,7 @@ Public Class DrawingModel
     Private ReadOnly _clickPoints As New List(Of PointF)
     Private ReadOnly _bendEndPoints As New List(Of PointF)
     Private _spatialIndexDirty As Boolean = True
-    Private _spatialIndexStamp As DateTime
+    Private _spatialIndexKey As New List(Of Double)
 
     ''' <summary>Finished shapes in z-order, top-most last.</summary>
     Public ReadOnly Property Shapes As IReadOnlyList(Of PolylineShape)
@@ -192,15 +192,15 @@ Public Class DrawingModel
         Next
     End Sub
 
-    ''' <summary>Rebuilds the spatial index when shapes were added or removed or a vertex moved since the last build.</summary>
+    ''' <summary>Rebuilds the spatial index when shapes were added or removed, a vertex changed, or it holds another model.</summary>
     Public Sub EnsureSpatialIndexCurrent()
-        If _spatialIndexDirty OrElse SpatialIndex.Owner IsNot Me OrElse LatestVertexChange() <> _spatialIndexStamp Then RebuildSpatialIndex()
+        If _spatialIndexDirty OrElse SpatialIndex.Owner IsNot Me OrElse Not SpatialIndexKey().SequenceEqual(_spatialIndexKey) Then RebuildSpatialIndex()
     End Sub
 
     ''' <summary>Rebuilds the spatial index from the current shapes.</summary>
     Public Sub RebuildSpatialIndex()
         SpatialIndex.Rebuild(Me)
-        _spatialIndexStamp = LatestVertexChange()
+        _spatialIndexKey = SpatialIndexKey()
         _spatialIndexDirty = False
     End Sub
 
@@ -284,8 +284,18 @@ Public Class DrawingModel
         GraphicsPathCache.Clear()
     End Sub
 
-    ''' <summary>Newest LastUpdatedTimestamp over the shapes' vertices, to tell when the spatial index went stale.</summary>
-    Private Function LatestVertexChange() As DateTime
-        Return _shapes.SelectMany(Function(s) s.Vertices).Select(Function(v) v.LastUpdatedTimestamp).DefaultIfEmpty().Max()
+    ''' <summary>
+    ''' What the spatial index depends on: per shape its vertex count, then each vertex's position,
+    ''' bend radius and last update (timestamps alone miss changes within one clock tick).
+    ''' </summary>
+    Private Function SpatialIndexKey() As List(Of Double)
+        Dim key As New List(Of Double)
+        For Each s In _shapes
+            key.Add(s.VertexCount)
+            For Each v In s.Vertices
+                key.AddRange(New Double() {v.Position.X, v.Position.Y, v.BendRadius, v.LastUpdatedTimestamp.Ticks})
+            Next
+        Next
+        Return key
     End Function
 End Class
