@@ -307,7 +307,7 @@ Public Class InspectorControl
             End If
         End If
 
-        PropertyManager.UpdateAllProperties(_parentForm)
+        StatusManager.UpdateStatusBar(_parentForm)
         dgvInspector.Invalidate()
         _parentForm?.CanvasControl1?.Panel.Invalidate()
         UpdateStepperPosition()

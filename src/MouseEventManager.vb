@@ -161,7 +161,7 @@ Public Module MouseEventManager
         End If
 
         ' Always update the status bar text with the definitive state.
-        CanvasViewModel.UpdateFor(form)
+        StatusManager.UpdateStatusBar(form)
         form.ToolbarControl1.UpdateStatusLabel(DrawingStateManager.DynamicStatusText)
     End Sub
     ''' <summary>

@@ -179,7 +179,7 @@ Public Class NormalDrawClickHandler
             form.CanvasControl1.Panel.Update()
         Else
             ' If we are idle and not drawing, a right-click should show the creation menu.
-            CanvasUI_Core.RightClickContextService.GetContextMenuForCreation(form).Show(Cursor.Position)
+            CanvasMenuBuilder.CreateCanvasContextMenu(form).Show(Cursor.Position)
         End If
     End Sub
     ''' <summary>

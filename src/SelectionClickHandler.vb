@@ -41,13 +41,13 @@ Public Class SelectionClickHandler
             Dim clickedVertex = FindClosestVertexWithinShape(clickedShape, InteractionState.CurrentMouseWorldPosition)
 
             ' Create and show a context menu for the selection
-            Dim selectionContextMenu = CanvasUI_Core.RightClickContextService.GetContextMenuForSelection(form, clickedVertex, clickedShape)
+            Dim selectionContextMenu = ContextMenuDirector.CreateVertexContextMenu(form, clickedVertex, clickedShape)
             Dim mousePos = CanvasUI_Core.MouseCoordinateBridge.GetScreenMousePositionRelativeTo(form)
             selectionContextMenu.Show(mousePos)
         ElseIf (Control.ModifierKeys And Keys.Control) = Keys.Control Then
             ' Ctrl+right-click: show creation context menu
             ' This allows continuing to draw from anchors while keeping existing shapes selected
-            CanvasUI_Core.RightClickContextService.GetContextMenuForCreation(form).Show(Cursor.Position)
+            CanvasMenuBuilder.CreateCanvasContextMenu(form).Show(Cursor.Position)
         Else
             ' Right-click on empty space or an unselected item.
             ' Clear the selection as a convenience.

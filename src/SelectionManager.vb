@@ -237,6 +237,16 @@ Public Module SelectionManager
 		ApplySelectionColors(form)
 	End Sub
 
+	''' <summary>
+	''' Shows a selection change: repaints the canvas and places the selection handles and
+	''' toolbar. Without a form nothing is shown.
+	''' </summary>
+	Private Sub ApplySelectionColors(form As Form1)
+		If form Is Nothing Then Return
+		form.CanvasControl1.Panel.Invalidate()
+		selectionpivot.UpdateSelectionPivot(form)
+	End Sub
+
 	Public Sub SelectSuperGroup(group As SuperGroup)
 		If group Is Nothing OrElse _selectedSuperGroups.Contains(group) Then
 			Return

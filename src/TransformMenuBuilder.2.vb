@@ -155,5 +155,51 @@ Public Module TransformMenuBuilder
         ' The segment index is the one computed when the menu was built.
         UndoManager.RegisterAndExecute(New AlignEdgeCommand(shape, pivot, indexInShape, targetAngle, form.drawing, mode))
     End Sub
+
+    ''' <summary>
+    ''' Runs a group align or distribute operation on the selection. AlignH/AlignV line up the
+    ''' left/top edges, MaintainH/MaintainV the horizontal/vertical centres; DistH/DistV space
+    ''' the shapes evenly left to right or top to bottom.
+    ''' </summary>
+    Private Sub ExecuteDistributeDimensionally(form As Form1, op As String)
+        Select Case op
+            Case Localizer.GroupOp_AlignH()
+                f.AlignDistributeCommands.AlignSelection(form, c.fl.cxo())
+            Case Localizer.GroupOp_AlignV()
+                f.AlignDistributeCommands.AlignSelection(form, c.fl.cxr())
+            Case Localizer.GroupOp_MaintainH()
+                f.AlignDistributeCommands.AlignSelection(form, c.fl.cxp())
+            Case Localizer.GroupOp_MaintainV()
+                f.AlignDistributeCommands.AlignSelection(form, c.fl.cxs())
+            Case Localizer.GroupOp_DistH()
+                f.AlignDistributeCommands.DistributeSelection(form, c.fl.cxu())
+            Case Localizer.GroupOp_DistV()
+                ' Any direction other than the horizontal key distributes vertically.
+                f.AlignDistributeCommands.DistributeSelection(form, c.fl.cxr())
+        End Select
+    End Sub
+
+    ''' <summary>
+    ''' Equalizes across the selected shapes as one undo step: EqualizeLengths evens out the
+    ''' segment lengths, EqualizeBends gives every bend the mean bend radius, each keeping its
+    ''' direction.
+    ''' </summary>
+    Private Sub ExecuteEqualizationOperation(form As Form1, op As String)
+        Dim shapes = SelectionManager.AllSelectedShapes
+        Select Case op
+            Case Localizer.GroupOp_EqualizeLengths()
+                UndoManager.RegisterAndExecute(New EqualizeSegmentsCommand(shapes, form.DrawingModel))
+            Case Localizer.GroupOp_EqualizeBends()
+                Dim bends = shapes.SelectMany(Function(s) s.Vertices).Distinct().Where(Function(v) Math.Abs(v.BendRadius) > 0.01F).ToList()
+                If bends.Count = 0 Then Return
+                Dim meanRadius = bends.Average(Function(v) Math.Abs(v.BendRadius))
+                Dim composite As New CompositeCommand(op)
+                For Each v In bends
+                    composite.AddCommand(New ChangeBendRadiusCommand(v, Math.Sign(v.BendRadius) * meanRadius, form.DrawingModel))
+                Next
+                UndoManager.RegisterAndExecute(composite)
+        End Select
+        form.CanvasControl1.Panel.Invalidate()
+    End Sub
 #End Region
 End Module
