@@ -145,7 +145,7 @@ Public Module CanvasRenderer
             ' 8.6 Draw geometric selection border (dashed rectangle showing selection bounds)
             SelectionRenderer.DrawGeometricSelectionBorder(context)
 
-            f.dz.bpv(context)
+            selectionpivot.DrawSelectionPivot(context)
 
             ' 8.75 Draw persistent measurement overlays and active editing state
             InteractiveOverlayRenderer.DrawEditModeOverlays(context,

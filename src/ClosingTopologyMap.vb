@@ -125,6 +125,16 @@ Public Module ClosingTopologyMap
     '                           内部数据存储
     ' ============================================================================
 
+    ' Entry ids: active vertices use their index ("0".."n-1"), so the closing arc ends at vertex
+    ' "0" (P1) and the vertex after it is "1" (P2); P4 and P5 get ids of their own.
+    Private Const PointId_P1 As String = "P1"
+    Private Const PointId_P2 As String = "P2"
+    Private Const PointId_P3 As String = "P3"
+    Private Const PointId_P4LineStart As String = "P4"
+    Private Const PointId_P5ArcStart As String = "P5"
+    Private Const PointId_P5ArcEnd As String = "0"
+    Private Const PointId_P2SecondVertex As String = "1"
+
     Private ReadOnly _entries As New List(Of TopologyEntry)
     Private ReadOnly _entryByPointId As New Dictionary(Of String, TopologyEntry)
 

@@ -1,4 +1,7 @@
 Public Module MeasurementTool_Core
+    ''' <summary>Font family of the measurement labels.</summary>
+    Friend Const FONT_NAME As String = "Arial"
+
     Private Enum MeasurementMode
         None
         WaitingForSecondClick

@@ -10,6 +10,13 @@ Imports System.Diagnostics.CodeAnalysis
 Friend Module selectionpivot
     Private Const ROTATION_MARKER_DISTANCE As Single = 30.0F
     Private Const HANDLE_SIZE As Single = 10.0F
+    ' Handle keys; DragManager.InitializeDrag starts a rotation on "rotation_point".
+    Private Const BORNE_TOP_LEFT As String = "top_left"
+    Private Const BORNE_TOP_RIGHT As String = "top_right"
+    Private Const BORNE_BOTTOM_LEFT As String = "bottom_left"
+    Private Const BORNE_BOTTOM_RIGHT As String = "bottom_right"
+    Private Const ROTATION_MARKER As String = "rotation_point"
+    Private Const MODIFY_DROPDOWN As String = "btnMore"
 
     ' Dictionnaire pour stocker les positions des poignées 
     Private handlePositions As Dictionary(Of String, PointF) = New Dictionary(Of String, PointF)

@@ -187,7 +187,7 @@ Public Module UndoManager
         ' Centralized Cleanup: Validate selection
         SelectionManager.ValidateSelection(form.Model)
 
-        f.dz.bpv(form)
+        selectionpivot.UpdateSelectionPivot(form)
 
         ' UI Synchronization: The Inspector is updated to show current values
         InspectorManager.RefreshInspector(form.InspectorControl)

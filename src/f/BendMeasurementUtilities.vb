@@ -100,6 +100,13 @@ Friend Module BendMeasurementUtilities
     End Function
 
     ''' <summary>
+    ''' Formats an arc bend radius for display.
+    ''' </summary>
+    Public Function FormatBendRadius(radius As Single) As String
+        Return "R" & radius.ToString("0.##")
+    End Function
+
+    ''' <summary>
     ''' Calculates the length of a Bezier arc by flattening it.
     ''' </summary>
     Public Function CalculateBezierArcLength(startPoint As PointF, control1 As PointF, control2 As PointF, endPoint As PointF) As Single

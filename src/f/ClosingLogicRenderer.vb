@@ -194,7 +194,7 @@ Friend Module ClosingLogicRenderer
         result.TangentPoint = bestTangentPoint
 
         ' Reached only when CanUseCorrect is still True.
-        cy.azo(actionableVertex, firstVertex, P_last_vertex)
+        DiagnosticOverlayData.SetVertices(actionableVertex, firstVertex, P_last_vertex)
 
         Return result
     End Function

@@ -156,7 +156,7 @@ Friend Module GeometryUtils_Measurement
     Private Function OptimizeTextPosition(g As Graphics, info As MeasurementInfo) As MeasurementInfo
         ' A new font is created for each label and disposed after measuring. textSize is in the
         ' units MeasureString returns for this Graphics.
-        Dim textHeight As Single = cg.atp()
+        Dim textHeight As Single = BendMeasurementUtilities.GetMeasurementFontSize()
         Using font = New Font(c.fl.cht(), textHeight, FontStyle.Regular)
 
             Dim textSize = g.MeasureString(info.Text, font)

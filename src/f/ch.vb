@@ -371,19 +371,19 @@ Module ch
         If showBendRadius AndAlso showAngle Then
             If bendGeom.BendType = GeometryUtils_Core.BendType.Arc Then
                 ' For arcs, use the bend radius from the vertex
-                bendText = String.Format(c.fl.chm(), cg.atp(bendVertex.BendRadius), angle)
+                bendText = String.Format(c.fl.chm(), BendMeasurementUtilities.FormatBendRadius(bendVertex.BendRadius), angle)
             Else
                 ' For curves, use the curve length
-                Dim curveLength As Single = cg.atp(bendGeom.TangentPoint1, bendGeom.ControlPoint1, bendGeom.ControlPoint2, bendGeom.TangentPoint2)
+                Dim curveLength As Single = BendMeasurementUtilities.CalculateBezierArcLength(bendGeom.TangentPoint1, bendGeom.ControlPoint1, bendGeom.ControlPoint2, bendGeom.TangentPoint2)
                 bendText = String.Format(c.fl.chn(), curveLength, angle)
             End If
         ElseIf showBendRadius Then
             If bendGeom.BendType = GeometryUtils_Core.BendType.Arc Then
                 ' For arcs, use the bend radius from the vertex
-                bendText = cg.atp(bendVertex.BendRadius)
+                bendText = BendMeasurementUtilities.FormatBendRadius(bendVertex.BendRadius)
             Else
                 ' For curves, use the curve length
-                Dim curveLength As Single = cg.atp(bendGeom.TangentPoint1, bendGeom.ControlPoint1, bendGeom.ControlPoint2, bendGeom.TangentPoint2)
+                Dim curveLength As Single = BendMeasurementUtilities.CalculateBezierArcLength(bendGeom.TangentPoint1, bendGeom.ControlPoint1, bendGeom.ControlPoint2, bendGeom.TangentPoint2)
                 bendText = String.Format(c.fl.cho(), curveLength)
             End If
         ElseIf showAngle Then
@@ -406,19 +406,19 @@ Module ch
         If showBendRadius AndAlso showAngle Then
             If bendGeom.BendType = GeometryUtils_Core.BendType.Arc Then
                 ' For arcs, use the bend radius
-                bendText = String.Format(c.fl.chm(), cg.atp(radius), angle)
+                bendText = String.Format(c.fl.chm(), BendMeasurementUtilities.FormatBendRadius(radius), angle)
             Else
                 ' For curves, use the curve length
-                Dim curveLength As Single = cg.atp(bendGeom.TangentPoint1, bendGeom.ControlPoint1, bendGeom.ControlPoint2, bendGeom.TangentPoint2)
+                Dim curveLength As Single = BendMeasurementUtilities.CalculateBezierArcLength(bendGeom.TangentPoint1, bendGeom.ControlPoint1, bendGeom.ControlPoint2, bendGeom.TangentPoint2)
                 bendText = String.Format(c.fl.chn(), curveLength, angle)
             End If
         ElseIf showBendRadius Then
             If bendGeom.BendType = GeometryUtils_Core.BendType.Arc Then
                 ' For arcs, use the bend radius
-                bendText = cg.atp(radius)
+                bendText = BendMeasurementUtilities.FormatBendRadius(radius)
             Else
                 ' For curves, use the curve length
-                Dim curveLength As Single = cg.atp(bendGeom.TangentPoint1, bendGeom.ControlPoint1, bendGeom.ControlPoint2, bendGeom.TangentPoint2)
+                Dim curveLength As Single = BendMeasurementUtilities.CalculateBezierArcLength(bendGeom.TangentPoint1, bendGeom.ControlPoint1, bendGeom.ControlPoint2, bendGeom.TangentPoint2)
                 bendText = String.Format(c.fl.cho(), curveLength)
             End If
         ElseIf showAngle Then
