@@ -292,9 +292,9 @@ Public NotInheritable Class CoordinateInfo
 End Class
 
 ''' <summary>
-''' Library save, category and new-shape texts.
+''' Texts of the library and shape commands.
 ''' </summary>
-Public Module LibraryMessages
+Public Module CommandMessages
     Public ReadOnly Property Get_SHAPE_NAME_Message As String = "Name of the new library shape:"
     Public ReadOnly Property Get_COMMAND_Message As String = "Add to Library"
     Public ReadOnly Property Get_DEFAULT_NEW_SHAPE_Message As String = "New Shape"
