@@ -114,7 +114,7 @@ Namespace LineBendDrawer.Tests
             Dim corner = V(model, 100, 0, 20)
             Draw(model, {V(model, 0, 0), corner, V(model, 100, 100)})
             Dim helpers = Function() model.Vertices.Where(Function(x) x.BendConnectionParent Is corner).Select(Function(x) x.BendConnectionType).ToList()
-            Assert.Equal({BendConnectionType.TangentStart, BendConnectionType.MidHandle, BendConnectionType.TangentEnd}, helpers())
+            Assert.Equal(New BendConnectionType() {BendConnectionType.TangentStart, BendConnectionType.MidHandle, BendConnectionType.TangentEnd}, helpers().ToArray())
 
             UndoManager.RegisterAndExecute(New ChangeBendRadiusCommand(corner, 0, model))
             Assert.Empty(helpers())

@@ -36,7 +36,7 @@ Namespace LineBendDrawer.Tests
         <Fact>
         Public Sub LineCommandsBecomeShapesWithTheirClosedFlag()
             Dim text = "PLINE 10,20 30,40 50,60" & vbCrLf & "PLINE (0,0) (100,0) (100,100) Z" & vbCrLf
-            Dim shapes = DirectCast(ParseWith("ParseTextAsMultiLineCommand", text, New DrawingModel(), New Text.StringBuilder()), List(Of PolylineShape))
+            Dim shapes = DirectCast(ParseWith("ParseTextAsMultiLineCommand", text, New DrawingModel(), New System.Text.StringBuilder()), List(Of PolylineShape))
             Assert.Equal(2, shapes.Count)
             Assert.Equal(3, shapes(1).Vertices.Count)
             Assert.Equal(New PointF(100, 100), shapes(1).Vertices(2).Position)
@@ -70,7 +70,7 @@ Namespace LineBendDrawer.Tests
                 ' The same editable cell, once showing the not-applicable text and once a value.
                 For Each length In {UIStrings.NotApplicable, "12.50"}
                     inspector.Grid.DataSource = New List(Of InspectorGridManager.InspectorRow) From {
-                        New InspectorGridManager.InspectorRow() With {.Type = "Vertex", .Length = length}}
+                        New InspectorGridManager.InspectorRow() With {.Type = "Segment", .Length = length}}
                     inspector.Grid.CurrentCell = inspector.Grid.Rows(0).Cells("colLength")
                     Assert.Equal(length <> UIStrings.NotApplicable, stepper.Visible)
                 Next
