@@ -12,6 +12,7 @@ Namespace Global.LineBendDrawer.Tests
     ''' The parts issue: context menu, closing topology grid, group align/distribute/equalize,
     ''' copy and paste, dirty regions. Each goes through the path Form1 uses.
     ''' </summary>
+    <Collection("Program state")>
     Public Class PartsTests
 
         ''' <summary>Records every tool strip that paints, to see which menus opened.</summary>
@@ -23,15 +24,6 @@ Namespace Global.LineBendDrawer.Tests
                 MyBase.OnRenderToolStripBackground(e)
             End Sub
         End Class
-
-        Private Shared Function NewForm() As Form1
-            ViewManager.ResetZoom()
-            SelectionManager.ClearSelection()
-            Dim f As New Form1()
-            f.Show()
-            Application.DoEvents()
-            Return f
-        End Function
 
         Private Shared Function AddLine(f As Form1, ParamArray points As PointF()) As PolylineShape
             Dim shape As New PolylineShape()
@@ -61,7 +53,7 @@ Namespace Global.LineBendDrawer.Tests
 
         <Fact>
         Public Sub RightClickOnEmptyCanvasOpensCreationMenu()
-            Using f = NewForm()
+            Using f = ShowForm()
                 Dim seen As New SeenStrips()
                 ToolStripManager.Renderer = seen
                 InteractionState.Phase = InteractionPhase.Idle
@@ -80,7 +72,7 @@ Namespace Global.LineBendDrawer.Tests
 
         <Fact>
         Public Sub TopologyGridListsTheEntriesOfAClosableLine()
-            Using f = NewForm()
+            Using f = ShowForm()
                 Dim line = {New PointF(0, 0), New PointF(100, 0), New PointF(100, 100)}.
                     Select(Function(p) f.DrawingModel.CreateVertex(p, 0.0F)).ToList()
                 ClosingTopologyMap.BuildFromClosingPreview(line, New ClosingTopologyMap.ClosingPreviewData With {
@@ -100,7 +92,7 @@ Namespace Global.LineBendDrawer.Tests
 
         <Fact>
         Public Sub AlignLeftAndDistributeMoveShapesAndUndo()
-            Using f = NewForm()
+            Using f = ShowForm()
                 Dim a = AddLine(f, New PointF(10, 0), New PointF(50, 0))
                 Dim b = AddLine(f, New PointF(80, 40), New PointF(120, 40))
 
@@ -122,7 +114,7 @@ Namespace Global.LineBendDrawer.Tests
 
         <Fact>
         Public Sub EqualizeLengthsMakesSegmentLengthsEqual()
-            Using f = NewForm()
+            Using f = ShowForm()
                 Dim shapes = Enumerable.Range(0, 3).Select(Function(i) AddLine(f, New PointF(0, i * 100), New PointF(10, i * 100), New PointF(10, i * 100 + 30))).ToArray()
 
                 SelectOnly(shapes)
@@ -136,7 +128,7 @@ Namespace Global.LineBendDrawer.Tests
 
         <Fact>
         Public Sub CopyThenPasteDuplicatesAShape()
-            Using f = NewForm()
+            Using f = ShowForm()
                 Dim s = AddLine(f, New PointF(0, 0), New PointF(40, 0), New PointF(40, 40))
                 SelectOnly(s)
 
@@ -152,7 +144,7 @@ Namespace Global.LineBendDrawer.Tests
 
         <Fact>
         Public Sub DragMarksADirtyRegionInsideTheCanvas()
-            Using f = NewForm()
+            Using f = ShowForm()
                 ' With measurements shown the drag repaints everything instead.
                 For Each box In {f.ToolbarControl1.chkShowLengths, f.ToolbarControl1.ChkShowAngles, f.ToolbarControl1.chkShowBendRadius,
                                  f.ToolbarControl1.chkShowMeasurements, f.ToolbarControl1.chkShowLineAngles}
