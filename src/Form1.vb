@@ -558,7 +558,7 @@ Public Class Form1
     DrawingModel.ClearAll()
 
     'Clear the selection.
-    SelectionManager.ClearSelection(Nothing)
+    SelectionManager.ClearSelection(Me)
 
     'Update the inspector's list to show it's empty.
     InspectorManager.RefreshInspector(InspectorControl)

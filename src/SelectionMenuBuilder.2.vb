@@ -19,6 +19,7 @@ Public Module SelectionMenuBuilder
                  For Each shape In shapesToToggle
                      SelectionManager.ToggleIndividualShape(shape)
                  Next
+                 selectionpivot.UpdateSelectionPivot(form)
                  ' Aktualisieren Sie den Inspektor und die Leinwand.
                  InspectorManager.RefreshInspector(form.InspectorControl)
                  form.CanvasControl1.Panel.Invalidate()
@@ -32,6 +33,7 @@ Public Module SelectionMenuBuilder
                  Localizer.CtxMenu_Selection_RemoveFromSelection(),
                  Sub()
                      SelectionManager.ToggleIndividualShape(targetShape)
+                     selectionpivot.UpdateSelectionPivot(form)
                      InspectorManager.RefreshInspector(form.InspectorControl)
                      form.CanvasControl1.Panel.Invalidate()
                  End Sub, True)
@@ -44,7 +46,7 @@ Public Module SelectionMenuBuilder
                 menu,
                 String.Format(Localizer.CtxMenu_Selection_ClearCount(), SelectionManager.SelectionCount),
                 Sub()
-                    SelectionManager.ClearSelection()
+                    SelectionManager.ClearSelection(form)
                     InspectorManager.RefreshInspector(form.InspectorControl)
                     form.CanvasControl1.Panel.Invalidate()
                 End Sub, True)
