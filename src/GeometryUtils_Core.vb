@@ -199,8 +199,10 @@ Public Module GeometryUtils_Core
         For Each shape In shapes
             Dim shapeBounds As RectangleF = CalculateShapeBounds(shape)
             ' Shapes that are Nothing or have no vertices come back Empty and are skipped.
-            If Not shapeBounds.IsEmpty Then
-                builder.Include(shapeBounds)
+            ' A straight horizontal or vertical line has zero height or width and still counts.
+            If shapeBounds <> RectangleF.Empty Then
+                builder.Include(shapeBounds.Location)
+                builder.Include(New PointF(shapeBounds.Right, shapeBounds.Bottom))
             End If
         Next
 
@@ -239,7 +241,7 @@ Public Module GeometryUtils_Core
     Public Function ExpandBounds(bounds As RectangleF, margin As Single) As RectangleF
         ' A negative margin shrinks the rectangle. Example: (0, 0, 10, 10) with margin 2
         ' becomes (-2, -2, 14, 14).
-        If bounds.IsEmpty Then Return bounds
+        If bounds = RectangleF.Empty Then Return bounds
 
         Return New RectangleF(
             bounds.X - margin,

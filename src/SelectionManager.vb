@@ -370,7 +370,7 @@ Public Module SelectionManager
 
 		Dim totalBounds As RectangleF = GeometryUtils_Core.CalculateShapeListBounds(shapes)
 		' Empty bounds are returned without padding.
-		If totalBounds.IsEmpty Then
+		If totalBounds = RectangleF.Empty Then
 			Return RectangleF.Empty
 		End If
 

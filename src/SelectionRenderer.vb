@@ -130,12 +130,12 @@ Public Module SelectionRenderer
     End Sub
 
     ''' <summary>
-    ''' RectangleF.IsEmpty is true when the width or height is zero or less. A perfectly
-    ''' horizontal or vertical shape therefore gets no selection box.
+    ''' Only a shape without vertices gets no box; a perfectly horizontal or vertical shape has
+    ''' zero height or width and is still padded into a box.
     ''' </summary>
     Private Function GetPaddedShapeBounds(ctx As RenderContext, shape As PolylineShape) As RectangleF
         Dim bounds = GeometryUtils_Core.CalculateShapeBounds(shape)
-        If bounds.IsEmpty Then
+        If bounds = RectangleF.Empty Then
             Return RectangleF.Empty
         Else
             Dim padding = ctx.SelectionPadding()
