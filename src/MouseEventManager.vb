@@ -507,6 +507,7 @@ Public Class MarqueeSelectionHandler
             If worldRect.Width > 1.0F AndAlso worldRect.Height > 1.0F Then
                 ' Valid selection: Convert world rectangle to geometric selection state
                 SelectionManager.SelectGeometricRegion(InteractionState.SelectionRectangle.Value, form.DrawingModel)
+                selectionpivot.UpdateSelectionPivot(form)
             End If
         End If
         ' Clear the selection rectangle

@@ -123,6 +123,8 @@ Namespace LineBendDrawer.Tests
         Public Sub S4_MarqueeSelectsTheVerticesOfCrossedSegments()
             Using form = ShowForm()
                 Dim shapes = TwoShapes(form)
+                ClickShape(form, shapes(1))
+                Dim toolbarLeft = form.SelectionToolbar1.Left
                 Dim marquee As New MarqueeSelectionHandler()
                 Dim press As New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)
 
@@ -138,6 +140,8 @@ Namespace LineBendDrawer.Tests
                 Assert.True(geo.ContainsVertex(shapes(0).Vertices(1)))
                 Assert.False(geo.ContainsVertex(shapes(0).Vertices(2)))
                 Assert.False(shapes(1).Vertices.Any(Function(v) geo.ContainsVertex(v)))
+                ' The selection handles and toolbar move from the clicked shape onto the marquee selection.
+                Assert.Equal(toolbarLeft - 300, form.SelectionToolbar1.Left)
             End Using
         End Sub
 
