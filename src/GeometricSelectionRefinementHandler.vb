@@ -36,7 +36,7 @@ Public Class GeometricSelectionRefinementHandler
         ' A right click outside the area, or with no geometric selection, clears the whole
         ' selection and refreshes the inspector.
         If Not IsMouseInsideGeometricSelection() Then
-            SelectionManager.ClearSelection(Nothing)
+            SelectionManager.ClearSelection(form)
             InspectorManager.RefreshInspector(form.InspectorControl)
             form.CanvasControl1.Panel.Invalidate()
         Else

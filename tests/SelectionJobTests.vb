@@ -54,6 +54,17 @@ Namespace LineBendDrawer.Tests
             Return Nothing
         End Function
 
+        ''' <summary>Shift+Ctrl+drag from one world point to another.</summary>
+        Private Shared Sub Marquee(form As Form1, fromPoint As PointF, toPoint As PointF)
+            Dim marqueeHandler As New MarqueeSelectionHandler()
+            Dim press As New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)
+            InteractionState.CurrentMouseWorldPosition = fromPoint
+            marqueeHandler.HandleMouseDown(form, press)
+            InteractionState.CurrentMouseWorldPosition = toPoint
+            marqueeHandler.HandleMouseMove(form, press)
+            marqueeHandler.HandleMouseUp(form, press)
+        End Sub
+
         Private Shared Sub Key(form As Form1, keyData As Keys)
             KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(keyData))
         End Sub
@@ -125,14 +136,7 @@ Namespace LineBendDrawer.Tests
                 Dim shapes = TwoShapes(form)
                 ClickShape(form, shapes(1))
                 Dim toolbarLeft = form.SelectionToolbar1.Left
-                Dim marquee As New MarqueeSelectionHandler()
-                Dim press As New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)
-
-                InteractionState.CurrentMouseWorldPosition = New PointF(40, -20)
-                marquee.HandleMouseDown(form, press)
-                InteractionState.CurrentMouseWorldPosition = New PointF(60, 20)
-                marquee.HandleMouseMove(form, press)
-                marquee.HandleMouseUp(form, press)
+                Marquee(form, New PointF(40, -20), New PointF(60, 20))
 
                 Dim geo = SelectionManager.CurrentGeometricSelection
                 Assert.True(SelectionManager.HasGeometricSelection)
@@ -150,7 +154,7 @@ Namespace LineBendDrawer.Tests
             Using form = ShowForm()
                 Dim shapes = TwoShapes(form)
                 Dim corner = shapes(0).Vertices(1)
-                SelectionManager.SelectGeometricRegion(New RectangleF(40, -20, 20, 40), form.DrawingModel)
+                Marquee(form, New PointF(40, -20), New PointF(60, 20))
                 Dim refine As New GeometricSelectionRefinementHandler()
                 Dim inside = New PointF(50, 0)
 
@@ -169,6 +173,7 @@ Namespace LineBendDrawer.Tests
                 InteractionState.CurrentMouseWorldPosition = New PointF(200, 500)
                 refine.HandleRightClick(form)
                 Assert.False(SelectionManager.HasSelection)
+                Assert.False(form.SelectionToolbar1.Visible)
             End Using
         End Sub
 
