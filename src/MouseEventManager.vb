@@ -79,6 +79,8 @@ Public Module MouseEventManager
             ' Update status and request redraw only if not dragging
             UpdateMouseInteractionStatus(form)
             form.CanvasControl1.RequestRedraw()
+        Else ' During a drag only hover and snap follow, so a Shift snap can merge the dragged vertex
+            HitDetection.UpdateHoverState(form.DrawingModel, InteractionState.DraggedVertex)
         End If
     End Sub
 
