@@ -94,9 +94,9 @@ Public Module MouseEventManager
             GetCurrentHandler.HandleMouseUp(form, e)
         End If
 
-        ' Final cleanup for all actions
+        ' Final cleanup for all actions. The drag state is cleared by DragManager.HandleDragEnd, so
+        ' a drag that this release starts (a double-click detach) keeps following the mouse.
         InteractionState.ClearMouseDownState()
-        InteractionState.ClearDragState()
 
         ' The mode is recomputed after the state is cleared, so the status text reflects the
         ' released state.
