@@ -79,6 +79,8 @@ Public Module MouseEventManager
             ' Update status and request redraw only if not dragging
             UpdateMouseInteractionStatus(form)
             form.CanvasControl1.RequestRedraw()
+        Else ' During a drag only hover and snap follow, so a Shift snap can merge the dragged vertex
+            HitDetection.UpdateHoverState(form.DrawingModel, InteractionState.DraggedVertex)
         End If
     End Sub
 
@@ -92,9 +94,9 @@ Public Module MouseEventManager
             GetCurrentHandler.HandleMouseUp(form, e)
         End If
 
-        ' Final cleanup for all actions
+        ' Final cleanup for all actions. The drag state is cleared by DragManager.HandleDragEnd, so
+        ' a drag that this release starts (a double-click detach) keeps following the mouse.
         InteractionState.ClearMouseDownState()
-        InteractionState.ClearDragState()
 
         ' The mode is recomputed after the state is cleared, so the status text reflects the
         ' released state.
