@@ -134,6 +134,9 @@ Public Module DragManager
         ' This might be a redundant call to ClearDragState if FinalizeDrag calls it,
         ' but it's good to be safe.
         ClearDragState()
+        ' The command's own refresh ran while the handler was still active, so a rotation left the
+        ' handles turned about the old bounds.
+        selectionpivot.UpdateSelectionPivot(form)
     End Sub
 
     ''' <summary>
