@@ -63,7 +63,7 @@ Public Module DragManager
                 ' name leaves no handler, and the timer is not started.
                 Case "anchor_point"
                     ' With an empty selection, no handler is created and DragMode stays unchanged.
-                    If currentShapes.Any() Then
+                    If currentShapes.Any() OrElse SelectionManager.HasGeometricSelection Then
                         ' Check for Alt+Click on anchor to drag entire selected group
                         If (Control.ModifierKeys And Keys.Alt) = Keys.Alt Then
                             ' Alt + anchor drag = Drag entire selected group using virtual move
