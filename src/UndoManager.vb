@@ -208,7 +208,7 @@ Public Module UndoManager
     ''' Helper to get the form instance for cleanup operations.
     ''' </summary>
     Private Function GetFormInstance() As Form1
-        Return DirectCast(Application.OpenForms(FormNames.Form1), Form1)
+        Return DirectCast(Application.OpenForms(c.fl.caj()), Form1)
     End Function
 
     ''' <summary>
