@@ -147,6 +147,7 @@ Module KeyboardManager
             form.DrawingModel.ClearActiveLine()
             InteractionState.Phase = InteractionPhase.Idle
             StatusManager.ShowMessage(form, Strings.Status_DrawingCancelled, NotificationType.Info)
+            form.CanvasControl1.RequestFullRedraw()
         ElseIf SelectionManager.HasSelection Then
             SelectionManager.ClearSelection(form)
             InspectorManager.RefreshInspector(form.InspectorControl)
