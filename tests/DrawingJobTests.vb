@@ -1,0 +1,305 @@
+Imports System.Reflection
+Imports Xunit
+
+Namespace LineBendDrawer.Tests
+
+    ''' <summary>
+    ''' Drawing jobs D1-D9 and undo/redo U1, driven through the canvas mouse handlers, the click
+    ''' manager, the keyboard manager and the toolbar as Form1 joins them.
+    ''' </summary>
+    <Collection("Program state")>
+    Public Class DrawingJobTests
+
+        ''' <summary>Shows the form with an idle drawing state and the given toolbar radius.</summary>
+        Private Shared Function NewDrawing(radius As Decimal) As Form1
+            InteractionState.ClearAllState()
+            InteractionState.Phase = InteractionPhase.Idle
+            InteractionState.CurrentDrawingPhase = DrawingPhase.WaitingForFirstPoint
+            Dim form = ShowForm()
+            form.ToolbarControl1.RadiusValue = radius
+            Return form
+        End Function
+
+        ''' <summary>Moves the mouse over the canvas to a world point (the view is reset, so world = panel pixels).</summary>
+        Private Shared Sub MoveTo(form As Form1, x As Single, y As Single)
+            MouseEventManager.Handle_DrawingPanel_MouseMove(form, New MouseEventArgs(MouseButtons.None, 0, CInt(x), CInt(y), 0))
+        End Sub
+
+        ''' <summary>A left click as the drawing handler hands it on, at the current mouse position.</summary>
+        Private Shared Sub ClickAt(form As Form1, x As Single, y As Single)
+            MoveTo(form, x, y)
+            ClickManager.HandleLeftClick(form)
+        End Sub
+
+        Private Shared Sub Key(form As Form1, keyData As Keys)
+            KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(keyData))
+        End Sub
+
+        ''' <summary>
+        ''' Holds modifier keys the way the X11 driver of Mono's WinForms records them, so that
+        ''' Control.ModifierKeys reports them as a user holding the keys would.
+        ''' </summary>
+        Private Shared Sub Hold(modifiers As Keys, held As Boolean)
+            Dim driver = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI").
+                GetField("driver", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+            Dim keyboard = driver.GetType().GetField("Keyboard", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+            Dim table = DirectCast(keyboard.GetType().GetField("key_state_table", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(keyboard), Byte())
+            Dim state As Byte = If(held, CByte(&H80), CByte(0))
+            If (modifiers And Keys.Shift) = Keys.Shift Then table(Keys.ShiftKey) = state
+            If (modifiers And Keys.Control) = Keys.Control Then table(Keys.ControlKey) = state
+            If (modifiers And Keys.Alt) = Keys.Alt Then table(Keys.Menu) = state
+            DrawingStateManager.UpdateDrawingMode()
+        End Sub
+
+        <Fact>
+        Public Sub D1_ClicksPlaceVerticesWithTheToolbarRadius()
+            Using form = NewDrawing(20D)
+                ClickAt(form, 50, 50)
+                ClickAt(form, 250, 50)
+                ClickAt(form, 250, 200)
+
+                Dim active = form.DrawingModel.ActiveVertices
+                Assert.Equal(InteractionPhase.Drawing, InteractionState.Phase)
+                Assert.Equal({New PointF(50, 50), New PointF(250, 50), New PointF(250, 200)}, active.Select(Function(v) v.Position))
+                Assert.All(active, Sub(v) Assert.Equal(20.0F, v.BendRadius))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub D2_RightClickOrBackslashFinishesTheLine_ARightClickOnOnePointDiscardsIt()
+            Using form = NewDrawing(20D)
+                ClickAt(form, 50, 50)
+                ClickAt(form, 250, 50)
+                ClickAt(form, 250, 200)
+                ClickManager.HandleRightClick(form)
+                Assert.Equal(1, form.DrawingModel.Shapes.Count)
+                Assert.Equal(3, form.DrawingModel.Shapes(0).Vertices.Count)
+                Assert.Empty(form.DrawingModel.ActiveVertices)
+                Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
+
+                Key(form, Keys.Escape) ' the finished shape is selected; a plain click would only clear that
+                ClickAt(form, 50, 300)
+                ClickAt(form, 250, 300)
+                Key(form, Keys.OemBackslash)
+                Assert.Equal(2, form.DrawingModel.Shapes.Count)
+                Assert.Equal(2, form.DrawingModel.Shapes(1).Vertices.Count)
+
+                Key(form, Keys.Escape)
+                ClickAt(form, 300, 50)
+                ClickManager.HandleRightClick(form)
+                Assert.Equal(2, form.DrawingModel.Shapes.Count)
+                Assert.Empty(form.DrawingModel.ActiveVertices)
+                Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub D3_EscapeCancelsTheLine()
+            Using form = NewDrawing(20D)
+                ClickAt(form, 50, 50)
+                ClickAt(form, 250, 50)
+                Key(form, Keys.Escape)
+
+                Assert.Empty(form.DrawingModel.ActiveVertices)
+                Assert.Empty(form.DrawingModel.Shapes)
+                Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub D4_BackspaceRemovesTheLastPoint_AndTheLastOneEndsDrawing()
+            Using form = NewDrawing(20D)
+                ClickAt(form, 50, 50)
+                ClickAt(form, 250, 50)
+                Key(form, Keys.Back)
+                Assert.Equal({New PointF(50, 50)}, form.DrawingModel.ActiveVertices.Select(Function(v) v.Position))
+                Assert.Equal(InteractionPhase.Drawing, InteractionState.Phase)
+
+                Key(form, Keys.Back)
+                Assert.Empty(form.DrawingModel.ActiveVertices)
+                Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub D5_CtrlConstrainsTheNextPointTo45Degrees()
+            Using form = NewDrawing(0D)
+                ClickAt(form, 50, 50)
+                Try
+                    Hold(Keys.Control, True)
+                    ClickAt(form, 250, 60)  ' 2.9° off the horizontal
+                    ClickAt(form, 330, 150) ' 48° off the horizontal, from (250,50)
+                Finally
+                    Hold(Keys.Control, False)
+                End Try
+
+                Dim active = form.DrawingModel.ActiveVertices
+                Assert.Equal(3, active.Count)
+                Assert.Equal(50.0F, active(1).Position.Y, 3)
+                Dim d = GeometryUtils_Core.SubtractPoints(active(2).Position, active(1).Position)
+                Assert.Equal(d.X, d.Y, 3)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub D6_AltWithMousePressesChangesTheRadiusAsOneUndoStep()
+            Using form = NewDrawing(20D)
+                ClickAt(form, 50, 50)
+                ClickAt(form, 250, 50)
+                Dim last = form.DrawingModel.ActiveVertices.Last()
+                Try
+                    Hold(Keys.Alt, True)
+                    Assert.Equal(DrawingMode.AltAdjustRadius, DrawingStateManager.CurrentMode)
+                    Dim press As New MouseEventArgs(MouseButtons.Right, 1, 250, 50, 0)
+                    MouseEventManager.Handle_DrawingPanel_MouseDown(form, press)
+                    Pump(300) ' holding repeats through the stepper timer
+                    MouseEventManager.Handle_DrawingPanel_MouseUp(form, press)
+                Finally
+                    Hold(Keys.Alt, False)
+                End Try
+
+                Assert.True(last.BendRadius > 21.0F)
+                Assert.Equal(CDec(last.BendRadius), form.ToolbarControl1.RadiusValue)
+                Assert.Equal(2, form.DrawingModel.ActiveVertices.Count) ' the presses placed no point
+
+                Key(form, Keys.Control Or Keys.Z)
+                Assert.Equal(20.0F, last.BendRadius)
+                Assert.Equal(2, form.DrawingModel.ActiveVertices.Count)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub D7_ShiftClickResumesAnOpenShape_OrConnectsTheLineToAVertex()
+            Using form = NewDrawing(20D)
+                Dim shape = DrawLine(form.DrawingModel, New PointF(50, 50), New PointF(250, 50), New PointF(250, 200))
+                Dim first = shape.Vertices(0)
+                Try
+                    Hold(Keys.Shift, True)
+                    ClickAt(form, 52, 51)
+                Finally
+                    Hold(Keys.Shift, False)
+                End Try
+                Assert.DoesNotContain(shape, form.DrawingModel.Shapes)
+                Assert.Same(first, form.DrawingModel.ActiveVertices.Last())
+                Assert.Equal(3, form.DrawingModel.ActiveVertices.Count)
+                Assert.Equal(InteractionPhase.Drawing, InteractionState.Phase)
+
+                MoveTo(form, 150, 150)
+                ClickManager.HandleRightClick(form)
+                Key(form, Keys.Escape)
+                Dim middle = form.DrawingModel.Shapes.Last().Vertices(1)
+                ClickAt(form, 400, 300)
+                Try
+                    Hold(Keys.Shift, True)
+                    ClickAt(form, middle.Position.X + 2, middle.Position.Y + 2)
+                Finally
+                    Hold(Keys.Shift, False)
+                End Try
+                Assert.Same(middle, form.DrawingModel.ActiveVertices.Last())
+            End Using
+        End Sub
+
+        ''' <summary>Shift locks onto the start vertex, a paint stores the closing preview, then the click closes.</summary>
+        Private Shared Sub CloseOnStart(form As Form1)
+            Dim start = form.DrawingModel.ActiveVertices(0).Position
+            Try
+                Hold(Keys.Shift, True)
+                MoveTo(form, start.X + 2, start.Y + 2)
+                form.CanvasControl1.Panel.Refresh()
+                ClickManager.HandleLeftClick(form)
+            Finally
+                Hold(Keys.Shift, False)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub D8_ClickOnTheStartVertexClosesTheShape_TwoVerticesMakeAnOval()
+            Using form = NewDrawing(20D)
+                ClickAt(form, 50, 50)
+                ClickAt(form, 250, 50)
+                ClickAt(form, 250, 200)
+                ClickAt(form, 60, 220)
+                CloseOnStart(form)
+                Dim closed = form.DrawingModel.Shapes.Single()
+                Assert.True(closed.IsClosed)
+                Assert.Empty(form.DrawingModel.ActiveVertices)
+                Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
+
+                Key(form, Keys.Escape)
+                ClickAt(form, 50, 350)
+                ClickAt(form, 250, 350)
+                CloseOnStart(form)
+                Dim oval = form.DrawingModel.Shapes.Last()
+                Assert.NotSame(closed, oval)
+                Assert.True(oval.IsClosed)
+                Assert.Equal(2, oval.Vertices.Count)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub D9_ShiftHoverOnABendSnapsTangentAndTheClickCommitsTheLine()
+            Using form = NewDrawing(20D)
+                Dim target = DrawLine(form.DrawingModel, New PointF(300, 50), New PointF(300, 250))
+                Key(form, Keys.Escape) ' the new shape is selected
+                ClickAt(form, 50, 300)
+                ClickAt(form, 150, 200)
+                Try
+                    Hold(Keys.Shift, True)
+                    MoveTo(form, 302, 52)
+                    form.CanvasControl1.Panel.Refresh()
+                    Assert.True(InteractionState.TangentSnapData.HasValue)
+                    Dim snapEnd = InteractionState.TangentSnapData.Value.EndPoint
+                    ClickManager.HandleLeftClick(form)
+
+                    Dim line = form.DrawingModel.Shapes.Last()
+                    Assert.NotSame(target, line)
+                    Assert.Equal(3, line.Vertices.Count)
+                    Assert.Equal(snapEnd, line.Vertices.Last().Position)
+                Finally
+                    Hold(Keys.Shift, False)
+                End Try
+                Assert.Empty(form.DrawingModel.ActiveVertices)
+                Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub U1_CtrlZYAndTheToolbarButtonsUndoAndRedo()
+            Using form = NewDrawing(20D)
+                ' Undo and redo of the first point also leave and re-enter the drawing state.
+                ClickAt(form, 50, 50)
+                Key(form, Keys.Control Or Keys.Z)
+                Assert.Empty(form.DrawingModel.ActiveVertices)
+                Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
+                Key(form, Keys.Control Or Keys.Y)
+                Assert.Equal(InteractionPhase.Drawing, InteractionState.Phase)
+
+                ClickAt(form, 250, 50)
+                ClickManager.HandleRightClick(form)
+                Dim shape = form.DrawingModel.Shapes.Single()
+
+                Key(form, Keys.Control Or Keys.Z)
+                Assert.Empty(form.DrawingModel.Shapes)
+                Assert.Equal(2, form.DrawingModel.ActiveVertices.Count)
+                Key(form, Keys.Control Or Keys.Y)
+                Assert.Same(shape, form.DrawingModel.Shapes.Single())
+
+                Pump(300) ' the UI timer enables the buttons
+                form.ToolbarControl1.btnUndo.PerformClick()
+                Assert.Empty(form.DrawingModel.Shapes)
+                Pump(300)
+                form.ToolbarControl1.btnRedo.PerformClick()
+                Assert.Same(shape, form.DrawingModel.Shapes.Single())
+
+                ' Undoing every point from the toolbar also leaves the drawing state.
+                form.ToolbarControl1.btnUndo.PerformClick()
+                form.ToolbarControl1.btnUndo.PerformClick()
+                form.ToolbarControl1.btnUndo.PerformClick()
+                Assert.Empty(form.DrawingModel.ActiveVertices)
+                Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
+            End Using
+        End Sub
+
+    End Class
+
+End Namespace
