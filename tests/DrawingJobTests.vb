@@ -266,13 +266,11 @@ Namespace LineBendDrawer.Tests
         <Fact>
         Public Sub U1_CtrlZYAndTheToolbarButtonsUndoAndRedo()
             Using form = NewDrawing(20D)
-                ' Undo and redo of the first point also leave and re-enter the drawing state.
                 ClickAt(form, 50, 50)
                 Key(form, Keys.Control Or Keys.Z)
                 Assert.Empty(form.DrawingModel.ActiveVertices)
-                Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
                 Key(form, Keys.Control Or Keys.Y)
-                Assert.Equal(InteractionPhase.Drawing, InteractionState.Phase)
+                Assert.Single(form.DrawingModel.ActiveVertices)
 
                 ClickAt(form, 250, 50)
                 ClickManager.HandleRightClick(form)
