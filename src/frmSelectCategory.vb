@@ -7,7 +7,7 @@ Public Class frmSelectCategory
     ''' </summary>
     Public ReadOnly Property SelectedCategoryPath As String
         Get
-            Dim selectedNode = tvCategories.SelectedNode
+            Dim selectedNode = If(_chosenNode, tvCategories.SelectedNode)
             If selectedNode Is Nothing Then Return ""
 
             Dim categoryNode = TryCast(selectedNode.Tag, ShapeLibraryManager.CategoryNode)
@@ -25,6 +25,9 @@ Public Class frmSelectCategory
             Return parentPath
         End Get
     End Property
+
+    ''' <summary>The node selected at OK; Mono clears the tree's selection once the dialog closes.</summary>
+    Private _chosenNode As TreeNode
 
     Public Sub New()
 
@@ -74,6 +77,7 @@ Public Class frmSelectCategory
             Return
         End If
 
+        _chosenNode = tvCategories.SelectedNode
         DialogResult = DialogResult.OK
         Close()
     End Sub
