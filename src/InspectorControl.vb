@@ -33,6 +33,8 @@ Public Class InspectorControl
 
     Public Sub Initialize(mainForm As Form1)
         _parentForm = mainForm
+        ' Typed before binding: under Mono, columns bound to an empty source never read their values.
+        _bindingSource.DataSource = GetType(InspectorGridManager.InspectorRow)
         dgvInspector.DataSource = _bindingSource
         ' The panel overlays the grid, which fills the control, so it must be above it in z-order.
         pnlStepper.BringToFront()
