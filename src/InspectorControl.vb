@@ -98,7 +98,9 @@ Public Class InspectorControl
     End Sub
 
     Private Sub dgvInspector_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs) Handles dgvInspector.CellEndEdit
-        InspectorManager.HandleGridEdit(dgvInspector, e.RowIndex, e.ColumnIndex, _parentForm)
+        ' Run once the grid has moved its current cell: rebuilding the rows inside that move (Enter
+        ' or Tab after an edit) crashes Mono's grid.
+        BeginInvoke(New Action(Sub() InspectorManager.HandleGridEdit(dgvInspector, e.RowIndex, e.ColumnIndex, _parentForm)))
     End Sub
 
     Private Sub dgvInspector_KeyDown(sender As Object, e As KeyEventArgs) Handles dgvInspector.KeyDown

@@ -319,7 +319,7 @@ Public Module InspectorGridManager
         row.Type = row.Wrapper.TypeName
         ' A name that is already set, such as the preview label or a numbered child name, is kept
         ' when rows are updated in place.
-        If String.IsNullOrEmpty(row.Name) Then
+        If String.IsNullOrEmpty(row.Name) OrElse row.Name = UIStrings.NotApplicable Then
             row.Name = row.Wrapper.DisplayName
         End If
 
