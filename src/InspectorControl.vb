@@ -127,6 +127,18 @@ Public Class InspectorControl
         Cursor.Position = stepperToFocus.PointToScreen(New Point(stepperToFocus.Width \ 2, stepperToFocus.Height \ 2))
     End Sub
 
+    ''' <summary>
+    ''' Mono's grid moves on Tab before it raises KeyDown, so Tab is handed to the KeyDown handler here.
+    ''' </summary>
+    Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
+        If (keyData And Keys.KeyCode) = Keys.Tab AndAlso dgvInspector.ContainsFocus Then
+            Dim args As New KeyEventArgs(keyData)
+            dgvInspector_KeyDown(dgvInspector, args)
+            If args.Handled Then Return True
+        End If
+        Return MyBase.ProcessCmdKey(msg, keyData)
+    End Function
+
     Private Function FindNextEditableCell(startRow As Integer, startCol As Integer, moveForward As Boolean) As DataGridViewCell
         Dim totalRows = dgvInspector.RowCount
         Dim totalCols = dgvInspector.ColumnCount
