@@ -425,11 +425,11 @@ Public Module StepperManager
             Next
             TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
             If _stepTargetPropertyName = NameOf(CoreStringIdentifiers.Angle) Then
-                ' The last value is the accumulator, not an absolute result: a degree delta for
-                ' Angle and a scale factor for Length.
-                Return New SetSegmentPropertyCommand(s, NameOf(CoreStringIdentifiers.Angle), _stepInitialValueFromGetter, _stepInitialValue, rigid, _stepMainForm.DrawingModel)
+                ' The accumulator is a degree delta for Angle and a scale factor for Length; the
+                ' command takes the absolute value, as the cell shows it.
+                Return New SetSegmentPropertyCommand(s, NameOf(CoreStringIdentifiers.Angle), _stepInitialValueFromGetter, _stepInitialValueFromGetter + _stepInitialValue, rigid, _stepMainForm.DrawingModel)
             ElseIf _stepTargetPropertyName = NameOf(CoreStringIdentifiers.Length) Then
-                Return New SetSegmentPropertyCommand(s, NameOf(CoreStringIdentifiers.Length), _stepInitialValueFromGetter, _stepInitialValue, rigid, _stepMainForm.DrawingModel)
+                Return New SetSegmentPropertyCommand(s, NameOf(CoreStringIdentifiers.Length), _stepInitialValueFromGetter, _stepInitialValueFromGetter * _stepInitialValue, rigid, _stepMainForm.DrawingModel)
             End If
         End If
         Return Nothing
