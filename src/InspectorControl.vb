@@ -33,6 +33,8 @@ Public Class InspectorControl
 
     Public Sub Initialize(mainForm As Form1)
         _parentForm = mainForm
+        ' Typed before binding: under Mono, columns bound to an empty source never read their values.
+        _bindingSource.DataSource = GetType(InspectorGridManager.InspectorRow)
         dgvInspector.DataSource = _bindingSource
         ' The panel overlays the grid, which fills the control, so it must be above it in z-order.
         pnlStepper.BringToFront()
@@ -96,7 +98,9 @@ Public Class InspectorControl
     End Sub
 
     Private Sub dgvInspector_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs) Handles dgvInspector.CellEndEdit
-        InspectorManager.HandleGridEdit(dgvInspector, e.RowIndex, e.ColumnIndex, _parentForm)
+        ' Run once the grid has moved its current cell: rebuilding the rows inside that move (Enter
+        ' or Tab after an edit) crashes Mono's grid.
+        BeginInvoke(New Action(Sub() InspectorManager.HandleGridEdit(dgvInspector, e.RowIndex, e.ColumnIndex, _parentForm)))
     End Sub
 
     Private Sub dgvInspector_KeyDown(sender As Object, e As KeyEventArgs) Handles dgvInspector.KeyDown
@@ -122,6 +126,18 @@ Public Class InspectorControl
         ' position.
         Cursor.Position = stepperToFocus.PointToScreen(New Point(stepperToFocus.Width \ 2, stepperToFocus.Height \ 2))
     End Sub
+
+    ''' <summary>
+    ''' Mono's grid moves on Tab before it raises KeyDown, so Tab is handed to the KeyDown handler here.
+    ''' </summary>
+    Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
+        If (keyData And Keys.KeyCode) = Keys.Tab AndAlso dgvInspector.ContainsFocus Then
+            Dim args As New KeyEventArgs(keyData)
+            dgvInspector_KeyDown(dgvInspector, args)
+            If args.Handled Then Return True
+        End If
+        Return MyBase.ProcessCmdKey(msg, keyData)
+    End Function
 
     Private Function FindNextEditableCell(startRow As Integer, startCol As Integer, moveForward As Boolean) As DataGridViewCell
         Dim totalRows = dgvInspector.RowCount
