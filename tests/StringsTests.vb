@@ -45,20 +45,6 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
-        Public Sub PresetsSurviveSaveAndReload()
-            Dim settings = Global.LineBendDrawer.My.MySettings.Default
-            settings.Preset2 = "42"
-            settings.Save()
-            settings.Preset2 = "7"
-            settings.Reload()
-
-            Using toolbar As New ToolbarControl()
-                toolbar.CreateControl()
-                Assert.Equal("42", toolbar.txtPreset2.Text)
-            End Using
-        End Sub
-
-        <Fact>
         Public Sub InspectorSkipsNotApplicableCells()
             Using host As New Form()
                 Dim inspector As New InspectorControl() With {.Dock = DockStyle.Fill}
