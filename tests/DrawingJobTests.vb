@@ -31,10 +31,6 @@ Namespace LineBendDrawer.Tests
             ClickManager.HandleLeftClick(form)
         End Sub
 
-        Private Shared Sub Key(form As Form1, keyData As Keys)
-            KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(keyData))
-        End Sub
-
         ''' <summary>
         ''' Holds modifier keys the way the X11 driver of Mono's WinForms records them, so that
         ''' Control.ModifierKeys reports them as a user holding the keys would.

@@ -29,11 +29,6 @@ Namespace LineBendDrawer.Tests
             GetType(ShapeLibraryManager).GetField(name, BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, value)
         End Sub
 
-        ''' <summary>Calls a protected On... method, as the control's window message would.</summary>
-        Private Shared Sub Raise(target As Control, method As String, args As EventArgs)
-            target.GetType().GetMethod(method, BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {args.GetType()}, Nothing).Invoke(target, {args})
-        End Sub
-
         ''' <summary>Saves an L-shaped line from (10, 20) over (110, 20) to (110, 80) in the library.</summary>
         Private Shared Function AddLTemplate() As ShapeTemplate
             Dim vertices = {New PointF(10, 20), New PointF(110, 20), New PointF(110, 80)}.

@@ -65,10 +65,6 @@ Namespace LineBendDrawer.Tests
             marqueeHandler.HandleMouseUp(form, press)
         End Sub
 
-        Private Shared Sub Key(form As Form1, keyData As Keys)
-            KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(keyData))
-        End Sub
-
         <Fact>
         Public Sub S1_ClickTogglesAShape_AndAGroupMemberTogglesTheGroup()
             Using form = ShowForm()

@@ -35,6 +35,16 @@ Namespace LineBendDrawer.Tests
             Return model.Shapes.Last()
         End Function
 
+        ''' <summary>Sends a key press to the form's keyboard manager, as Form1's KeyDown does.</summary>
+        Public Sub Key(form As Form1, keyData As Keys)
+            KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(keyData))
+        End Sub
+
+        ''' <summary>Calls a protected On... method, as the control's window message would.</summary>
+        Public Sub Raise(target As Control, method As String, args As EventArgs)
+            target.GetType().GetMethod(method, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, {args.GetType()}, Nothing).Invoke(target, {args})
+        End Sub
+
     End Module
 
 End Namespace

@@ -11,10 +11,6 @@ Namespace LineBendDrawer.Tests
     <Collection("Program state")>
     Public Class TransformJobTests
 
-        Private Shared Sub Raise(target As Control, handler As String, e As EventArgs)
-            GetType(Control).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, {e})
-        End Sub
-
         Private Shared Function Mouse(p As Point) As MouseEventArgs
             Return New MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0)
         End Function
