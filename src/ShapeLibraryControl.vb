@@ -397,6 +397,8 @@ Public Class ShapeLibraryControl
 
             ' --- 在处理移动之前，获取原始索引 ---
             Dim originalIndex = ShapeLibraryManager.AllTemplates.ToList.FindIndex(Function(t) t.Id = draggedTemplate.Id)
+            ' The gap counts the dragged item still in place; ReorderTemplate takes the final index.
+            If targetIndex > originalIndex Then targetIndex -= 1
 
             ' 确保找到了原始索引 且 目标不等于原始的
             If originalIndex <> -1 AndAlso originalIndex <> targetIndex Then ' <-- 检查索引有效性和是否移动

@@ -166,6 +166,23 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub DraggingATemplateForwardInTheGallery_LandsOnTheDropGap_AndUndoRestoresTheOrder()
+            Dim a = AddToLibrary("A", "Pipes")
+            AddToLibrary("B", "Pipes")
+            AddToLibrary("C", "Valves")
+
+            Using form = ShowForm()
+                Dim gallery = FindControl(Of ListView)(form, "lvShapeGallery")
+                ' The upper half of C is the gap before it.
+                Dim drop = gallery.PointToScreen(gallery.Items(2).Bounds.Location + New Size(5, 5))
+                Raise(gallery, "OnDragDrop", New DragEventArgs(New DataObject(a), 0, drop.X, drop.Y, DragDropEffects.Move, DragDropEffects.Move))
+                Assert.Equal({"B", "A", "C"}, GalleryNames(form))
+                UndoManager.Undo()
+                Assert.Equal({"A", "B", "C"}, GalleryNames(form))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub RenameTemplate_AndUndo()
             Dim template = AddToLibrary("Old", "Pipes")
 
