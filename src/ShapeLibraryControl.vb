@@ -303,7 +303,6 @@ Public Class ShapeLibraryControl
         If targetNode Is Nothing OrElse targetNode Is draggedNode OrElse (targetNode.Tag IsNot Nothing AndAlso (TryCast(targetNode.Tag, ShapeLibraryManager.CategoryNode).FullPath.StartsWith(sourceCategoryNode.FullPath & ShapeLibraryManager.CategoryPathSeparator))) Then
             ' 目标节点为空、是自己、或是自己的子节点
             e.Effect = DragDropEffects.None
-            tvCategories.SelectedNode = Nothing
         Else
             ' 允许放置到目标节点
             e.Effect = DragDropEffects.Move
