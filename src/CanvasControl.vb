@@ -5,6 +5,7 @@ Partial Public Class CanvasControl
     Private mainForm As Form1
     Private _placementState As TemplatePlacementState = TemplatePlacementState.Inactive
     Private _templateToPlace As ShapeTemplate = Nothing
+    Private _placedOnPress As Boolean = False
 
     Private _draggedTemplatePreview As ShapeTemplate = Nothing
 
@@ -307,6 +308,7 @@ Partial Public Class CanvasControl
 
         If _placementState = TemplatePlacementState.Placing AndAlso e.Button = MouseButtons.Left Then
             PlaceComponentAtMouse(e.Location)
+            _placedOnPress = True
             Return
 
         ElseIf e.Button = MouseButtons.Left Then
@@ -321,7 +323,9 @@ Partial Public Class CanvasControl
     End Sub
 
     Private Sub drawingPanel_MouseUp(sender As Object, e As MouseEventArgs) Handles drawingPanel.MouseUp
-        MouseEventManager.Handle_DrawingPanel_MouseUp(mainForm, e)
+        ' As a click, the release of a placing press would toggle off the copy just placed and selected.
+        If Not _placedOnPress Then MouseEventManager.Handle_DrawingPanel_MouseUp(mainForm, e)
+        _placedOnPress = False
     End Sub
 
     Private Sub drawingPanel_MouseMove(sender As Object, e As MouseEventArgs) Handles drawingPanel.MouseMove

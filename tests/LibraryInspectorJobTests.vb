@@ -67,6 +67,21 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub L3_ThePlacingClickLeavesTheCopySelected()
+            AddLTemplate()
+            Using form = ShowForm()
+                Dim gallery = DirectCast(form.ShapeLibraryControl1.Controls.Find("lvShapeGallery", True).Single(), ListView)
+                gallery.Items(0).Selected = True
+                Raise(gallery, "OnItemActivate", EventArgs.Empty)
+                ' The click point becomes the copy's own corner.
+                For Each method In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
+                    Raise(form.CanvasControl1.Panel, method, New MouseEventArgs(MouseButtons.Left, 1, 300, 200, 0))
+                Next
+                Assert.True(SelectionManager.IsShapeSelected(form.DrawingModel.Shapes.Single()))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub L4_DroppingATemplateOnTheCanvasPlacesItAtTheDropPoint()
             Dim template = AddLTemplate()
             Using form = ShowForm()
