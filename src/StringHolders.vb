@@ -94,7 +94,7 @@ Public NotInheritable Class Localizer
     Public Shared ReadOnly Property CtxMenu_Category_Rename_Prompt As String = "New name for the category '{0}':"
     Public Shared ReadOnly Property CtxMenu_Category_Rename_Title As String = "Rename Category"
     Public Shared ReadOnly Property CtxMenu_Category_Delete_Prompt As String = "Delete the category '{0}'?"
-    Public Shared ReadOnly Property CtxMenu_Category_Delete_ConsequenceWarning As String = vbCrLf & "Its subcategories and templates are deleted too."
+    Public Shared ReadOnly Property CtxMenu_Category_Delete_ConsequenceWarning As String = vbCrLf & "Its subcategories are deleted too; the templates in it move to General."
     Public Shared ReadOnly Property CtxMenu_Category_Delete_Title As String = "Delete Category"
     Public Shared ReadOnly Property CtxMenu_Group_Transforms As String = "Group Transforms"
     Public Shared ReadOnly Property CtxMenu_Group_AlignH As String = "Align Horizontally"
