@@ -303,7 +303,6 @@ Public Class ShapeLibraryControl
         If targetNode Is Nothing OrElse targetNode Is draggedNode OrElse (targetNode.Tag IsNot Nothing AndAlso (TryCast(targetNode.Tag, ShapeLibraryManager.CategoryNode).FullPath.StartsWith(sourceCategoryNode.FullPath & ShapeLibraryManager.CategoryPathSeparator))) Then
             ' 目标节点为空、是自己、或是自己的子节点
             e.Effect = DragDropEffects.None
-            tvCategories.SelectedNode = Nothing
         Else
             ' 允许放置到目标节点
             e.Effect = DragDropEffects.Move
@@ -397,6 +396,8 @@ Public Class ShapeLibraryControl
 
             ' --- 在处理移动之前，获取原始索引 ---
             Dim originalIndex = ShapeLibraryManager.AllTemplates.ToList.FindIndex(Function(t) t.Id = draggedTemplate.Id)
+            ' The gap counts the dragged item still in place; ReorderTemplate takes the final index.
+            If targetIndex > originalIndex Then targetIndex -= 1
 
             ' 确保找到了原始索引 且 目标不等于原始的
             If originalIndex <> -1 AndAlso originalIndex <> targetIndex Then ' <-- 检查索引有效性和是否移动
