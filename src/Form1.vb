@@ -554,8 +554,11 @@ Public Class Form1
   End Sub
 
   Private Sub OnToolbarClearAllClicked(ByVal sender As Object, ByVal e As EventArgs)
-    ' The clear is applied straight to the model; no command goes through UndoManager here.
+    ' The clear is applied straight to the model; no command goes through UndoManager here, so the
+    ' history that refers to the cleared things and any line being drawn go with it.
     DrawingModel.ClearAll()
+    UndoManager.Clear()
+    InteractionState.ClearAllState()
 
     'Clear the selection.
     SelectionManager.ClearSelection(Me)

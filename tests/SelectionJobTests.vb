@@ -304,6 +304,24 @@ Namespace LineBendDrawer.Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub S12_AfterClearAllUndoBringsNothingBack_AndTheNextClickStartsANewLine()
+            Using form = ShowForm()
+                TwoShapes(form)
+                InteractionState.CurrentMouseWorldPosition = New PointF(200, 200)
+                ClickManager.HandleLeftClick(form) ' a line is being drawn
+                form.ToolbarControl1.btnClear.PerformClick()
+                Key(form, Keys.Control Or Keys.Z)
+                Key(form, Keys.Control Or Keys.Z)
+                Assert.Empty(form.DrawingModel.Shapes)
+                Assert.Empty(form.DrawingModel.ActiveVertices)
+
+                ClickManager.HandleLeftClick(form)
+                Assert.Single(form.DrawingModel.ActiveVertices)
+                Assert.Equal(DrawingPhase.PlacingLineEnd, InteractionState.CurrentDrawingPhase)
+            End Using
+        End Sub
+
     End Class
 
 End Namespace
