@@ -145,6 +145,7 @@ Module KeyboardManager
 
         If InteractionState.Phase = InteractionPhase.Drawing Then
             form.DrawingModel.ClearActiveLine()
+            UndoManager.DiscardActiveLine()
             InteractionState.Phase = InteractionPhase.Idle
             StatusManager.ShowMessage(form, Strings.Status_DrawingCancelled, NotificationType.Info)
             form.CanvasControl1.RequestFullRedraw()

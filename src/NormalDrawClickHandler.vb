@@ -170,6 +170,7 @@ Public Class NormalDrawClickHandler
             Else
                 ' Cancel the current drawing by clearing active vertices
                 form.DrawingModel.ClearActiveLine()
+                UndoManager.DiscardActiveLine()
                 ' Both phases are reset so the next left click is treated as a first point.
                 InteractionState.Phase = InteractionPhase.Idle
                 InteractionState.CurrentDrawingPhase = DrawingPhase.WaitingForFirstPoint

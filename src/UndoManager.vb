@@ -238,6 +238,17 @@ Public Module UndoManager
     End Sub
 
     ''' <summary>
+    ''' Forgets a cancelled line: the add-point commands on top of the undo history and the whole
+    ''' redo history, so that neither Undo nor Redo brings the line back.
+    ''' </summary>
+    Public Sub DiscardActiveLine()
+        While UndoStack.Count > 0 AndAlso TypeOf UndoStack.Peek() Is AddVertexToActiveLineCommand
+            UndoStack.Pop()
+        End While
+        RedoStack.Clear()
+    End Sub
+
+    ''' <summary>
     ''' Gets the description of the next undo action.
     ''' </summary>
     Public Function GetUndoDescription() As String

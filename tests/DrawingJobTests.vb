@@ -103,6 +103,26 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub D3_AfterEscapeUndoTakesBackTheShapeBefore_AndRedoLeavesTheCancelledLineOut()
+            Using form = NewDrawing(20D)
+                Dim shape = DrawLine(form.DrawingModel, New PointF(50, 50), New PointF(250, 50))
+                Key(form, Keys.Escape) ' the new shape is selected
+                ClickAt(form, 50, 300)
+                ClickAt(form, 250, 300)
+                ClickAt(form, 250, 400)
+                Key(form, Keys.Back)
+                Key(form, Keys.Escape)
+
+                Key(form, Keys.Control Or Keys.Z)
+                Assert.DoesNotContain(shape, form.DrawingModel.Shapes)
+                Key(form, Keys.Control Or Keys.Y)
+                Key(form, Keys.Control Or Keys.Y)
+                Assert.Contains(shape, form.DrawingModel.Shapes)
+                Assert.Empty(form.DrawingModel.ActiveVertices)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub D4_BackspaceRemovesTheLastPoint_AndTheLastOneEndsDrawing()
             Using form = NewDrawing(20D)
                 ClickAt(form, 50, 50)
