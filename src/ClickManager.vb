@@ -18,6 +18,14 @@ Public Module ClickManager
             ' The second click of a pair skips the single-click handler, while the first click has
             ' already run through it.
             If timeDiff < DoubleClickTimeMs Then
+                ' With nothing selected, the first click of the pair started a line on the vertex;
+                ' that line and its undo step are dropped.
+                If InteractionState.Phase = InteractionPhase.Drawing AndAlso form.DrawingModel.ActiveVertices.Count = 1 Then
+                    form.DrawingModel.ClearActiveLine()
+                    UndoManager.DiscardActiveLine()
+                    InteractionState.Phase = InteractionPhase.Idle
+                    InteractionState.CurrentDrawingPhase = DrawingPhase.WaitingForFirstPoint
+                End If
                 ' Double-click detected on vertex - detach or split directly
                 HandleVertexDoubleClick(form, vertexUnderMouse)
                 ' The reset makes a third quick click start a new pair instead of firing another

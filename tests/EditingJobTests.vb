@@ -138,8 +138,6 @@ Namespace LineBendDrawer.Tests
                 Assert.Equal(2, model.Shapes.Count)
                 Assert.Contains(model.Shapes, Function(s) s.Vertices.Any(Function(v) v.Position = New PointF(250, 200)))
                 Assert.Equal(1, model.FindShapesContaining(corner).Count)
-                ' The first click of the pair started a line; Escape drops it.
-                KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(Keys.Escape))
 
                 ' Vertex shared by two shapes: detach.
                 Dim a = DrawLine(model, New PointF(500, 100), New PointF(700, 100))
@@ -153,6 +151,23 @@ Namespace LineBendDrawer.Tests
                 Assert.Equal(1, model.FindShapesContaining(joint).Count)
                 Assert.Contains(model.Shapes, Function(s) s.Vertices.Any(Function(v) v.Position = New PointF(650, 250)))
                 KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(Keys.Escape))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub E4_ADoubleClickSplitWithNothingSelectedLeavesNoLineBeingDrawn()
+            Using form = ShowForm()
+                Dim corner = DrawLine(form.DrawingModel, New PointF(100, 100), New PointF(300, 100), New PointF(300, 300)).Vertices(1)
+                SelectionManager.ClearSelection(form)
+                For i = 1 To 2
+                    InteractionState.CurrentMouseWorldPosition = corner.Position
+                    MouseEventManager.Handle_DrawingPanel_MouseUp(form, Args(corner.Position, 1))
+                Next
+                MoveAndRelease(form, New PointF(250, 200))
+
+                Assert.Equal(2, form.DrawingModel.Shapes.Count)
+                Assert.Empty(form.DrawingModel.ActiveVertices)
+                Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
             End Using
         End Sub
 
