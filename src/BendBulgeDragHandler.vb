@@ -12,6 +12,7 @@ Public Class BendBulgeDragHandler
     Private ReadOnly _draggedHandle As Vertex
     Private ReadOnly _drawingModel As DrawingModel
     Private ReadOnly _originalBulgeFactor As Single
+    Private ReadOnly _originalTangentDistance As Single
     Private ReadOnly _parentShape As PolylineShape
 
     ' Throttling for real-time measurement updates during drag
@@ -30,6 +31,7 @@ Public Class BendBulgeDragHandler
         ' Captured before InitializeDefaultTangentDistance can reset bulge to 1.0, so finalizing
         ' restores the value from before that reset.
         Me._originalBulgeFactor = Me._draggedHandle.BulgeFactor
+        Me._originalTangentDistance = Me._draggedHandle.TangentDistance
         Me._parentShape = Me._drawingModel.FindShapesContaining(Me._draggedHandle).FirstOrDefault()
 
         ' Ensure the bend has a tangent distance set - calculate default if needed
@@ -146,10 +148,12 @@ Public Class BendBulgeDragHandler
 
         ' Get the final bulge factor that was set during the drag
         Dim finalBulgeFactor As Single = Me._draggedHandle.BulgeFactor
+        Dim finalTangentDistance As Single = Me._draggedHandle.TangentDistance
 
         ' Reset the handle to its original state BEFORE we create the final command
         ' The command's Execute() method will apply the final state.
         Me._draggedHandle.BulgeFactor = Me._originalBulgeFactor
+        Me._draggedHandle.TangentDistance = Me._originalTangentDistance
 
         ' Update the bend connections to reflect the restored original state
         UpdateBendConnectionsForDrag()
@@ -159,8 +163,13 @@ Public Class BendBulgeDragHandler
 
         ' Only create a command if the value actually changed
         If Math.Abs(finalBulgeFactor - Me._originalBulgeFactor) > 0.01F Then
-            ' Create and return a command for the bend bulge adjustment
-            Return MoveVertexCommand.CreateForBulgeAdjust(Me._draggedHandle, Me._originalBulgeFactor, finalBulgeFactor, Me._drawingModel)
+            ' Create and return a command for the bend bulge adjustment, with the tangent distance
+            ' the drag gave a plain radius bend
+            Dim bulgeCommand = MoveVertexCommand.CreateForBulgeAdjust(Me._draggedHandle, Me._originalBulgeFactor, finalBulgeFactor, Me._drawingModel)
+            Dim command As New CompositeCommand(bulgeCommand.ToString())
+            command.AddCommand(MoveVertexCommand.CreateForTangentAdjust(Me._draggedHandle, Me._originalTangentDistance, finalTangentDistance, Me._drawingModel))
+            command.AddCommand(bulgeCommand)
+            Return command
         End If
 
         ' A change of 0.01 or less yields no command and leaves the original bulge in place.

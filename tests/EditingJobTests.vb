@@ -118,6 +118,20 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub E3_UndoAfterAMidHandleDragGivesBackTheRadiusArc()
+            Using form = ShowForm()
+                Dim corner = BentLine(form, 40.0F, New PointF(100, 100), New PointF(300, 100), New PointF(300, 300)).Vertices(1)
+                Dim mid = form.DrawingModel.Vertices.First(Function(v) v.BendConnectionParent Is corner AndAlso v.BendConnectionType = BendConnectionType.MidHandle).Position
+                Dim startPoint = StartDrag(form, mid)
+                MoveAndRelease(form, New PointF(startPoint.X + 3, startPoint.Y - 3))
+                Assert.True(corner.TangentDistance > 0F)
+
+                Key(form, Keys.Control Or Keys.Z)
+                Assert.Equal(0F, corner.TangentDistance)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub E4_DoubleClickSplitsOrDetachesAndTheNewVertexFollowsTheMouseUntilTheNextClick()
             Using form = ShowForm()
                 Dim model = form.DrawingModel
