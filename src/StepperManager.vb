@@ -259,15 +259,17 @@ Public Module StepperManager
 
     Private Sub ApplySegmentOperation()
         Dim s As Segment = CType(_stepTargetObject, Segment)
-        Dim verticesToMove As IEnumerable(Of Vertex) = Nothing
 
         Select Case _stepTargetPropertyName
             Case NameOf(CoreStringIdentifiers.Angle), NameOf(CoreStringIdentifiers.Length)
+                ' The same edit as SetSegmentPropertyCommand makes on release: the start stays put.
                 If _stepTargetPropertyName = NameOf(CoreStringIdentifiers.Angle) Then
-                    verticesToMove = New Vertex() {s.StartVertex, s.EndVertex}
+                    s.SetAngle(_stepInitialValueFromGetter + _stepInitialValue, False)
                 Else
-                    verticesToMove = New Vertex() {s.StartVertex, s.EndVertex}
+                    s.SetLength(_stepInitialValueFromGetter * _stepInitialValue, False)
                 End If
+                _stepMainForm.DrawingModel.UpdateBendConnections(s.EndVertex)
+                TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
             Case NameOf(CoreStringIdentifiers.StartX)
                 ApplyEndpointDelta(s.StartVertex, True)
             Case NameOf(CoreStringIdentifiers.StartY)
@@ -276,17 +278,7 @@ Public Module StepperManager
                 ApplyEndpointDelta(s.EndVertex, True)
             Case NameOf(CoreStringIdentifiers.EndY)
                 ApplyEndpointDelta(s.EndVertex, False)
-            Case Else
-                verticesToMove = Nothing
         End Select
-
-        If verticesToMove IsNot Nothing Then
-            If _stepTargetPropertyName = NameOf(CoreStringIdentifiers.Angle) Then
-                ApplyRotationIncremental(verticesToMove)
-            Else
-                ApplyScalingIncremental(verticesToMove)
-            End If
-        End If
     End Sub
 
     Private Sub ApplyPolylineGroupOperation()
@@ -327,8 +319,7 @@ Public Module StepperManager
     End Sub
 
     Private Sub ApplyRotationIncremental(verticesToMove As IEnumerable(Of Vertex))
-        ' Centroid of the snapshot positions, so the pivot stays fixed while vertices move. For a
-        ' segment this is the midpoint: (0,0)-(10,0) scaled by 1.5 becomes (-2.5,0)-(12.5,0).
+        ' Centroid of the snapshot positions, so the pivot stays fixed while vertices move.
         Dim rotationCenter = CalculateCentroid(_initialPropertiesForScaling.Keys.ToList())
 
         For Each v As Vertex In verticesToMove

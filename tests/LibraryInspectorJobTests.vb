@@ -250,6 +250,24 @@ Namespace LineBendDrawer.Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub I8_HoldingALengthStepperKeepsTheSegmentsStartWhereItIs()
+            Dim shape As PolylineShape = Nothing
+            Using form = FormWithInspector(shape)
+                Dim grid = form.InspectorControl.Grid
+                Expand(grid, shape)
+                Dim segment = Targets(Of Segment)(grid).First()
+
+                StepperManager.BeginStepping(grid, form, 1, grid("colLength", RowOf(grid, segment)))
+                Pump(800)
+                Assert.Equal(PointF.Empty, segment.StartVertex.Position)
+                Dim shown = segment.EndVertex.Position.X
+                StepperManager.EndStepping()
+                Assert.Equal(PointF.Empty, segment.StartVertex.Position)
+                Assert.Equal(shown, segment.EndVertex.Position.X, 3)
+            End Using
+        End Sub
+
     End Class
 
 End Namespace
