@@ -154,7 +154,12 @@ Public Module DragManager
     ''' This keeps the drag handler creation logic well-structured and maintainable.
     ''' </summary>
     Private Function CreateVertexDragHandler(vertex As Vertex, drawingModel As DrawingModel) As IDragHandler
-        If vertex.IsBendConnection Then
+        ' A bend handle of a marquee-selected vertex drags the selection, as the vertex does.
+        Dim owner As Vertex = If(vertex.IsBendConnection, vertex.BendConnectionParent, vertex)
+        If SelectionManager.HasGeometricSelection AndAlso SelectionManager.IsVertexInGeometricSelection(owner) Then
+            ' GEOMETRIC RIGID DRAG SETUP: Geometric selection with clicked vertex -> rigid drag
+            Return New GeometricRigidDragHandler(owner, SelectionManager.CurrentGeometricSelection, drawingModel)
+        ElseIf vertex.IsBendConnection Then
             Select Case vertex.BendConnectionType
                 Case BendConnectionType.TangentStart, BendConnectionType.TangentEnd
                     ' Start dragging a bend tangent handle
@@ -168,9 +173,6 @@ Public Module DragManager
                     ' Default fallback to standard handler
                     Return New StandardVertexDragHandler(vertex.BendConnectionParent, InteractionState.CurrentMouseWorldPosition, drawingModel)
             End Select
-        ElseIf SelectionManager.HasGeometricSelection AndAlso SelectionManager.IsVertexInGeometricSelection(vertex) Then
-            ' GEOMETRIC RIGID DRAG SETUP: Geometric selection with clicked vertex -> rigid drag
-            Return New GeometricRigidDragHandler(vertex, SelectionManager.CurrentGeometricSelection, drawingModel)
         Else
             ' Standard vertex drag (String-Theory architecture)
             Return New StandardVertexDragHandler(vertex, InteractionState.CurrentMouseWorldPosition, drawingModel)
