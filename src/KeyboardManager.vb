@@ -380,7 +380,7 @@ Module KeyboardManager
         ' Bend vertices are recomputed after every step, so arcs follow the moved and rotated
         ' geometry.
         TopologyManager.ReconcileAllBendVertices(form.DrawingModel)
-        form.CanvasControl1.Panel.Update()
+        form.CanvasControl1.Panel.Refresh()
     End Sub
 
     Private Sub FinalizeRigidBodyMove(form As Form1)

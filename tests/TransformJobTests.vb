@@ -113,6 +113,44 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub T3_DraggingAMarqueeSelectedBentCornerMovesTheSelectionRigidly()
+            Using form = ShowForm()
+                Dim shape = DrawLine(form.DrawingModel, New PointF(0, 0), New PointF(100, 0), New PointF(100, 50))
+                Dim corner = shape.Vertices(1)
+                UndoManager.RegisterAndExecute(New ChangeBendRadiusCommand(corner, 3, form.DrawingModel))
+                SelectionManager.SelectGeometricRegion(New RectangleF(90, -10, 20, 20), form.DrawingModel)
+
+                ' The press hits the corner's tangent handle, which lies on it at tangent distance 0.
+                InteractionState.CurrentMouseWorldPosition = corner.Position
+                HitDetection.UpdateHoverState(form.DrawingModel)
+                DragInitiationHandler.CapturePotentialDragTarget(form)
+                DragManager.InitializeDrag(form)
+                Assert.IsType(Of GeometricRigidDragHandler)(DragManager.GetActiveDragHandler())
+                InteractionState.CurrentMouseWorldPosition = New PointF(120, -20)
+                DragManager.HandleDragEnd(form)
+                Assert.Equal(0F, corner.TangentDistance)
+                Assert.NotEqual(New PointF(100, 0), corner.Position)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub T3_EachCtrlArrowStepOfAMarqueeSelectionIsPaintedAtOnce()
+            Using form = ShowForm()
+                DrawLine(form.DrawingModel, New PointF(0, 0), New PointF(100, 0), New PointF(100, 50))
+                SelectionManager.SelectGeometricRegion(New RectangleF(-10, -10, 130, 80), form.DrawingModel)
+                Key(form, Keys.Control Or Keys.Up)
+                Pump(50)
+                Dim paints = 0
+                AddHandler form.CanvasControl1.Panel.Paint, Sub() paints += 1
+
+                ' The second step of the hold, with nothing else left to paint.
+                Key(form, Keys.Control Or Keys.Up)
+                Assert.Equal(1, paints)
+                KeyboardManager.Handle_Form_KeyUp(form, New KeyEventArgs(Keys.Up))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub T4_RotationHandleAndMenuTurnTheSelection()
             Using form = ShowForm()
                 Dim shape = DrawLine(form.DrawingModel, New PointF(0, 0), New PointF(100, 0), New PointF(100, 50))
