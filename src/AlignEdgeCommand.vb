@@ -120,8 +120,9 @@ Public Class AlignEdgeCommand
         For Each equivTarget In equivalentTargets
             Dim diff = Math.Abs(equivTarget - actualAngle)
             ' Gaps above 180 are measured the short way round. For example, candidate 180
-            ' against actual -170 gives 350, which becomes 10.
-            If diff > 180 Then diff = 360 - diff
+            ' against actual -170 gives 350, which becomes 10, and candidate 360 against -170
+            ' gives 530, which becomes 170.
+            If diff > 180 Then diff = Math.Abs(360 - diff)
 
             ' Strict less-than keeps the earlier candidate on a tie.
             If diff < minDifference Then

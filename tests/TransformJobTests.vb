@@ -204,6 +204,20 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub T9_AlignEdgeHorizontalTurnsAnEdgeNear180TheShortWay()
+            Using form = ShowForm()
+                ' Atan2 gives this edge -179.43 degrees.
+                Dim shape = DrawLine(form.DrawingModel, New PointF(100, 1), New PointF(0, 0), New PointF(0, -50))
+                Using menu As New ContextMenuStrip()
+                    TransformMenuBuilder.AddAlignEdgeMenuItems(menu, form, shape, shape.Vertices(0))
+                    Dim align = menu.Items.OfType(Of ToolStripMenuItem)().Single()
+                    align.DropDownItems.OfType(Of ToolStripMenuItem)().First(Function(i) i.Text = Localizer.CtxMenu_Segment_AlignEdge_Horizontal()).PerformClick()
+                End Using
+                Assert.Equal(180.0, Math.Abs(Direction(shape, 0)), 1)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub C1_C2_ToolbarCopyThenCanvasMenuPastePutsTheCopyAtTheClickedPoint()
             Using form = ShowForm()
                 Dim shape = DrawLine(form.DrawingModel, New PointF(10, 20), New PointF(110, 20), New PointF(110, 70))
