@@ -116,6 +116,15 @@ Public Module ClosedShapeGeometryManager
     End Sub
 
     ''' <summary>
+    ''' Turns the stored closing direction of a shape by the angle the shape was rotated by.
+    ''' </summary>
+    Public Sub RotateClosingDirection(shape As PolylineShape, angleDegrees As Single)
+        If _closingDirections.ContainsKey(shape) Then
+            _closingDirections(shape) = GeometryUtils_Core.RotatePointDegrees(_closingDirections(shape), PointF.Empty, angleDegrees)
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Efface compl√®tement la direction de fermeture et la tangente originale (utile pour le debug ou l'annulation)
     ''' </summary>
     ''' <param name="shape">La forme dont effacer la direction</param>

@@ -42,6 +42,9 @@ Public Class RotateGroupCommand
 
     Public Overrides Sub UnExecute()
         RestoreOriginalPositions()
+        For Each shape In _drawingModel.Shapes.Where(Function(s) s.Vertices.All(AddressOf _originalPositions.ContainsKey))
+            ClosedShapeGeometryManager.RotateClosingDirection(shape, -_angleDegrees)
+        Next
 
         ' Reconcile the bend connections of the group after restoring.
         UpdateAllBendConnectionsInGroup()
@@ -78,6 +81,11 @@ Public Class RotateGroupCommand
 
         For Each vtx In verticesToRotate
             vtx.Rotate(groupCentroid, angleRadians)
+        Next
+        ' A closed shape's stored closing direction turns with it, so the reconcile below does
+        ' not bend the first vertex from the old direction.
+        For Each shape In processedShapes
+            ClosedShapeGeometryManager.RotateClosingDirection(shape, angleDegrees)
         Next
 
         ApplyFinalNudge(verticesToRotate.ToList())

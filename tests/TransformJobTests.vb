@@ -152,6 +152,26 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub T4_RotationHandleAndUndoKeepTheBendsOfAClosedShape()
+            Using form = ShowForm()
+                Dim model = form.DrawingModel
+                For Each p In {New PointF(0, 0), New PointF(150, 0), New PointF(75, 150)}
+                    UndoManager.RegisterAndExecute(New AddVertexToActiveLineCommand(model, model.CreateVertex(p, 20.0F)))
+                Next
+                UndoManager.RegisterAndExecute(New CreateShapeFromActiveLineCommand(model, model.ActiveVertices(0), True))
+                Dim shape = model.Shapes.Single()
+                Dim drawn = shape.ActualDrawnLength
+                SelectionManager.SelectAllShapes(model, form)
+                Dim b = SelectionManager.GetOverallSelectionBounds()
+
+                DragOnCanvas(form, New PointF(b.Left + b.Width / 2, b.Top - 30), New PointF(300, 0))
+                Assert.Equal(drawn, shape.ActualDrawnLength, 1)
+                UndoManager.Undo()
+                Assert.Equal(drawn, shape.ActualDrawnLength, 1)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub T6_ToolbarAndMenuFlipMirrorAboutTheCentre()
             Using form = ShowForm()
                 ' The vertices average to (60, 20).
