@@ -13,18 +13,21 @@ Public Class RotateGroupCommand
     Inherits GroupTransformCommand
 
     Private ReadOnly _angleDegrees As Single
+    Private ReadOnly _center As PointF?
 
     ''' <summary>
     ''' originalPositions must hold a pre-rotation position for every vertex of the shapes and all
     ''' their descendants; the centroid lookup throws KeyNotFoundException for any vertex missing
-    ''' from it.
+    ''' from it. A given center (the rotation handle's) is turned about instead of that centroid.
     ''' </summary>
     Public Sub New(ByVal shapes As List(Of PolylineShape),
                                 ByVal angleDegrees As Single,
                                 ByVal drawingModel As DrawingModel,
-                                ByVal originalPositions As Dictionary(Of Vertex, PointF))
+                                ByVal originalPositions As Dictionary(Of Vertex, PointF),
+                                Optional ByVal center As PointF? = Nothing)
         MyBase.New(shapes, drawingModel)
         Me._angleDegrees = angleDegrees
+        Me._center = center
         Me._originalPositions = originalPositions
         For Each kvp In originalPositions
             Dim vtx = kvp.Key
@@ -75,7 +78,7 @@ Public Class RotateGroupCommand
         Next
         ' The centroid comes from the original positions, so it does not drift between runs. With
         ' no vertices, Average throws InvalidOperationException.
-        Dim groupCentroid As New PointF(verticesToRotate.Average(Function(v) _originalPositions(v).X), verticesToRotate.Average(Function(v) _originalPositions(v).Y))
+        Dim groupCentroid As PointF = If(_center, New PointF(verticesToRotate.Average(Function(v) _originalPositions(v).X), verticesToRotate.Average(Function(v) _originalPositions(v).Y)))
         ' Degrees to radians, e.g. 90 becomes about 1.5708.
         Dim angleRadians As Double = angleDegrees * Math.PI / 180.0
 

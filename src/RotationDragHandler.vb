@@ -138,8 +138,8 @@ Public Class RotationDragHandler
 
         MarkAffectedRegionsDirty()
 
-        ' The command receives the snapshot positions along with the angle in degrees.
-        Return New RotateGroupCommand(_slightToLongsToDrag, finalDelta, _model, _originalVertexPositions)
+        ' The command gets the snapshot positions, the angle in degrees and the centre turned about.
+        Return New RotateGroupCommand(_slightToLongsToDrag, finalDelta, _model, _originalVertexPositions, _groupRotationCenter)
     End Function
 
     Public Sub RenderPreview(ctx As RenderContext, form As Form1) Implements IDragHandler.RenderPreview

@@ -103,7 +103,7 @@ Public Class ScaleDragHandler
         MarkAffectedRegionsDirty()
 
         ' A command is returned even when the factor is exactly 1.
-        Return New ScaleGroupCommand(_chainsToDrag, _scaleFactor, _model)
+        Return New ScaleGroupCommand(_chainsToDrag, _scaleFactor, _model, _groupScaleCenter)
     End Function
 
     Public Sub RenderPreview(ctx As RenderContext, form As Form1) Implements IDragHandler.RenderPreview

@@ -14,6 +14,7 @@ Public Class ScaleGroupCommand
     Private ReadOnly _shapes As List(Of PolylineShape)
     Private ReadOnly _scaleFactor As Single
     Private ReadOnly _drawingModel As DrawingModel
+    Private ReadOnly _center As PointF?
     '### Vertex States ####################################################
 
     ''' <summary>
@@ -26,10 +27,12 @@ Public Class ScaleGroupCommand
 
     Public Sub New(ByVal shapes As List(Of PolylineShape),
                    ByVal scaleFactor As Single,
-                   ByVal drawingModel As DrawingModel)
+                   ByVal drawingModel As DrawingModel,
+                   Optional ByVal center As PointF? = Nothing)
         Me._shapes = shapes
         Me._scaleFactor = scaleFactor
         Me._drawingModel = drawingModel
+        Me._center = center
     End Sub
 
     ''' <summary>
@@ -43,8 +46,8 @@ Public Class ScaleGroupCommand
             RecordInitialStates()
         End If
 
-        ' Calculate the group's center for scaling
-        Dim groupCenter = CalculateGroupCenter()
+        ' Scale about the given center (the scale handle's), else the group's center
+        Dim groupCenter = If(_center, CalculateGroupCenter())
 
         For Each vtx In _originalVertexStates.Keys
             ' Restore vertex to its original state before scaling

@@ -152,6 +152,22 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub T4_T5_HandleDragsLandWhereThePreviewTurnedAndScaledAboutTheBoxCentre()
+            Using form = ShowForm()
+                ' The box centre stays (50, 25) through both; the vertices average elsewhere.
+                Dim shape = DrawLine(form.DrawingModel, New PointF(0, 0), New PointF(100, 0), New PointF(100, 50))
+                SelectionManager.SelectAllShapes(form.DrawingModel, form)
+                Dim b = SelectionManager.GetOverallSelectionBounds()
+
+                DragOnCanvas(form, New PointF(50, b.Top - 30), New PointF(250, 25))
+                Assert.InRange(GeometryUtils_Core.Distance(New PointF(75, -25), shape.Vertices(0).Position), 0, 0.1)
+                b = SelectionManager.GetOverallSelectionBounds()
+                DragOnCanvas(form, New PointF(b.Right, b.Bottom), New PointF(2 * b.Right - 50, 2 * b.Bottom - 25))
+                Assert.InRange(GeometryUtils_Core.Distance(New PointF(100, -75), shape.Vertices(0).Position), 0, 0.1)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub T4_RotationHandleAndUndoKeepTheBendsOfAClosedShape()
             Using form = ShowForm()
                 Dim model = form.DrawingModel
