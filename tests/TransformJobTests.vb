@@ -190,6 +190,42 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub T4_T5_HandleDragsLandWhereThePreviewTurnedAndScaledAboutTheBoxCentre()
+            Using form = ShowForm()
+                ' The box centre stays (50, 25) through both; the vertices average elsewhere.
+                Dim shape = DrawLine(form.DrawingModel, New PointF(0, 0), New PointF(100, 0), New PointF(100, 50))
+                SelectionManager.SelectAllShapes(form.DrawingModel, form)
+                Dim b = SelectionManager.GetOverallSelectionBounds()
+
+                DragOnCanvas(form, New PointF(50, b.Top - 30), New PointF(250, 25))
+                Assert.InRange(GeometryUtils_Core.Distance(New PointF(75, -25), shape.Vertices(0).Position), 0, 0.1)
+                b = SelectionManager.GetOverallSelectionBounds()
+                DragOnCanvas(form, New PointF(b.Right, b.Bottom), New PointF(2 * b.Right - 50, 2 * b.Bottom - 25))
+                Assert.InRange(GeometryUtils_Core.Distance(New PointF(100, -75), shape.Vertices(0).Position), 0, 0.1)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub T4_RotationHandleAndUndoKeepTheBendsOfAClosedShape()
+            Using form = ShowForm()
+                Dim model = form.DrawingModel
+                For Each p In {New PointF(0, 0), New PointF(150, 0), New PointF(75, 150)}
+                    UndoManager.RegisterAndExecute(New AddVertexToActiveLineCommand(model, model.CreateVertex(p, 20.0F)))
+                Next
+                UndoManager.RegisterAndExecute(New CreateShapeFromActiveLineCommand(model, model.ActiveVertices(0), True))
+                Dim shape = model.Shapes.Single()
+                Dim drawn = shape.ActualDrawnLength
+                SelectionManager.SelectAllShapes(model, form)
+                Dim b = SelectionManager.GetOverallSelectionBounds()
+
+                DragOnCanvas(form, New PointF(b.Left + b.Width / 2, b.Top - 30), New PointF(300, 0))
+                Assert.Equal(drawn, shape.ActualDrawnLength, 1)
+                UndoManager.Undo()
+                Assert.Equal(drawn, shape.ActualDrawnLength, 1)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub T6_ToolbarAndMenuFlipMirrorAboutTheCentre()
             Using form = ShowForm()
                 ' The vertices average to (60, 20).
@@ -238,6 +274,20 @@ Namespace LineBendDrawer.Tests
                     Assert.Equal(60.0, Direction(shape, 0), 1)
                     Assert.Equal(100.0, Length(shape, 0), 1)
                 End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub T9_AlignEdgeHorizontalTurnsAnEdgeNear180TheShortWay()
+            Using form = ShowForm()
+                ' Atan2 gives this edge -179.43 degrees.
+                Dim shape = DrawLine(form.DrawingModel, New PointF(100, 1), New PointF(0, 0), New PointF(0, -50))
+                Using menu As New ContextMenuStrip()
+                    TransformMenuBuilder.AddAlignEdgeMenuItems(menu, form, shape, shape.Vertices(0))
+                    Dim align = menu.Items.OfType(Of ToolStripMenuItem)().Single()
+                    align.DropDownItems.OfType(Of ToolStripMenuItem)().First(Function(i) i.Text = Localizer.CtxMenu_Segment_AlignEdge_Horizontal()).PerformClick()
+                End Using
+                Assert.Equal(180.0, Math.Abs(Direction(shape, 0)), 1)
             End Using
         End Sub
 
