@@ -50,7 +50,7 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
-        Public Sub L3_ActivatingAGalleryItemThenClickingTheCanvasPlacesTheTemplateThere()
+        Public Sub L3_ActivatingAGalleryItemThenClickingTheCanvasPlacesTheTemplateThereSelected()
             AddLTemplate()
             Using form = ShowForm()
                 Dim gallery = DirectCast(form.ShapeLibraryControl1.Controls.Find("lvShapeGallery", True).Single(), ListView)
@@ -59,24 +59,13 @@ Namespace LineBendDrawer.Tests
                 Assert.True(form.CanvasControl1.IsPlacingTemplate)
 
                 Dim click As New Point(300, 200)
-                Raise(form.CanvasControl1.Panel, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, click.X, click.Y, 0))
+                For Each method In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
+                    Raise(form.CanvasControl1.Panel, method, New MouseEventArgs(MouseButtons.Left, 1, click.X, click.Y, 0))
+                Next
 
                 AssertCornerAt(form.DrawingModel.Shapes.Single(), ViewManager.ScreenToWorld(click))
                 Assert.False(form.CanvasControl1.IsPlacingTemplate)
-            End Using
-        End Sub
-
-        <Fact>
-        Public Sub L3_ThePlacingClickLeavesTheCopySelected()
-            AddLTemplate()
-            Using form = ShowForm()
-                Dim gallery = DirectCast(form.ShapeLibraryControl1.Controls.Find("lvShapeGallery", True).Single(), ListView)
-                gallery.Items(0).Selected = True
-                Raise(gallery, "OnItemActivate", EventArgs.Empty)
-                ' The click point becomes the copy's own corner.
-                For Each method In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
-                    Raise(form.CanvasControl1.Panel, method, New MouseEventArgs(MouseButtons.Left, 1, 300, 200, 0))
-                Next
+                ' The release of the placing click, on the copy's own corner, leaves the copy selected.
                 Assert.True(SelectionManager.IsShapeSelected(form.DrawingModel.Shapes.Single()))
             End Using
         End Sub
