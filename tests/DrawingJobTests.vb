@@ -90,20 +90,7 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
-        Public Sub D3_EscapeCancelsTheLine()
-            Using form = NewDrawing(20D)
-                ClickAt(form, 50, 50)
-                ClickAt(form, 250, 50)
-                Key(form, Keys.Escape)
-
-                Assert.Empty(form.DrawingModel.ActiveVertices)
-                Assert.Empty(form.DrawingModel.Shapes)
-                Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
-            End Using
-        End Sub
-
-        <Fact>
-        Public Sub D3_AfterEscapeUndoTakesBackTheShapeBefore_AndRedoLeavesTheCancelledLineOut()
+        Public Sub D3_EscapeCancelsTheLine_AndItsStepsLeaveTheUndoHistory()
             Using form = NewDrawing(20D)
                 Dim shape = DrawLine(form.DrawingModel, New PointF(50, 50), New PointF(250, 50))
                 Key(form, Keys.Escape) ' the new shape is selected
@@ -113,11 +100,15 @@ Namespace LineBendDrawer.Tests
                 Key(form, Keys.Back)
                 Key(form, Keys.Escape)
 
+                Assert.Empty(form.DrawingModel.ActiveVertices)
+                Assert.Equal({shape}, form.DrawingModel.Shapes)
+                Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
+                ' Undo takes back the shape before; redo does not bring the cancelled line back.
                 Key(form, Keys.Control Or Keys.Z)
-                Assert.DoesNotContain(shape, form.DrawingModel.Shapes)
+                Assert.Empty(form.DrawingModel.Shapes)
                 Key(form, Keys.Control Or Keys.Y)
                 Key(form, Keys.Control Or Keys.Y)
-                Assert.Contains(shape, form.DrawingModel.Shapes)
+                Assert.Equal({shape}, form.DrawingModel.Shapes)
                 Assert.Empty(form.DrawingModel.ActiveVertices)
             End Using
         End Sub

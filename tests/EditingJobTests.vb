@@ -107,6 +107,8 @@ Namespace LineBendDrawer.Tests
                 Assert.NotEqual(bulge, corner.BulgeFactor)
                 UndoManager.Undo()
                 Assert.Equal(bulge, corner.BulgeFactor)
+                ' The tangent distance the drag gave the radius bend goes too, back to the arc.
+                Assert.Equal(0F, corner.TangentDistance)
 
                 Dim tangent = handle(BendConnectionType.TangentStart).Position
                 StartDrag(form, tangent)
@@ -114,20 +116,6 @@ Namespace LineBendDrawer.Tests
                 Assert.True(corner.HasAsymmetricTangents)
                 UndoManager.Undo()
                 Assert.False(corner.HasAsymmetricTangents)
-            End Using
-        End Sub
-
-        <Fact>
-        Public Sub E3_UndoAfterAMidHandleDragGivesBackTheRadiusArc()
-            Using form = ShowForm()
-                Dim corner = BentLine(form, 40.0F, New PointF(100, 100), New PointF(300, 100), New PointF(300, 300)).Vertices(1)
-                Dim mid = form.DrawingModel.Vertices.First(Function(v) v.BendConnectionParent Is corner AndAlso v.BendConnectionType = BendConnectionType.MidHandle).Position
-                Dim startPoint = StartDrag(form, mid)
-                MoveAndRelease(form, New PointF(startPoint.X + 3, startPoint.Y - 3))
-                Assert.True(corner.TangentDistance > 0F)
-
-                Key(form, Keys.Control Or Keys.Z)
-                Assert.Equal(0F, corner.TangentDistance)
             End Using
         End Sub
 
@@ -152,6 +140,8 @@ Namespace LineBendDrawer.Tests
                 Assert.Equal(2, model.Shapes.Count)
                 Assert.Contains(model.Shapes, Function(s) s.Vertices.Any(Function(v) v.Position = New PointF(250, 200)))
                 Assert.Equal(1, model.FindShapesContaining(corner).Count)
+                ' The line the first click of the pair started is gone.
+                Assert.Empty(model.ActiveVertices)
 
                 ' Vertex shared by two shapes: detach.
                 Dim a = DrawLine(model, New PointF(500, 100), New PointF(700, 100))
@@ -165,23 +155,6 @@ Namespace LineBendDrawer.Tests
                 Assert.Equal(1, model.FindShapesContaining(joint).Count)
                 Assert.Contains(model.Shapes, Function(s) s.Vertices.Any(Function(v) v.Position = New PointF(650, 250)))
                 KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(Keys.Escape))
-            End Using
-        End Sub
-
-        <Fact>
-        Public Sub E4_ADoubleClickSplitWithNothingSelectedLeavesNoLineBeingDrawn()
-            Using form = ShowForm()
-                Dim corner = DrawLine(form.DrawingModel, New PointF(100, 100), New PointF(300, 100), New PointF(300, 300)).Vertices(1)
-                SelectionManager.ClearSelection(form)
-                For i = 1 To 2
-                    InteractionState.CurrentMouseWorldPosition = corner.Position
-                    MouseEventManager.Handle_DrawingPanel_MouseUp(form, Args(corner.Position, 1))
-                Next
-                MoveAndRelease(form, New PointF(250, 200))
-
-                Assert.Equal(2, form.DrawingModel.Shapes.Count)
-                Assert.Empty(form.DrawingModel.ActiveVertices)
-                Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
             End Using
         End Sub
 

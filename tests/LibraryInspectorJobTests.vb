@@ -234,15 +234,19 @@ Namespace LineBendDrawer.Tests
                 Expand(grid, shape)
                 Dim segment = Targets(Of Segment)(grid).Last()
                 Dim startAngle = segment.Angle
+                Dim start = segment.StartVertex.Position
 
-                ' Up on an angle cell lowers the angle; the hold ends where the cell showed it.
+                ' Up on an angle cell lowers the angle; the hold ends where the cell showed it, and
+                ' the segment turns about its start, as the committed edit does.
                 Dim cell = grid("colAngle", RowOf(grid, segment))
                 StepperManager.BeginStepping(grid, form, 1, cell)
                 Pump(800)
+                Assert.Equal(start, segment.StartVertex.Position)
                 Dim shown = Single.Parse(CStr(cell.Value))
                 StepperManager.EndStepping()
                 Assert.True(shown < startAngle)
                 Assert.Equal(shown, segment.Angle, 1)
+                Assert.Equal(start, segment.StartVertex.Position)
                 UndoManager.Undo()
                 Assert.Equal(startAngle, segment.Angle, 1)
 
@@ -251,24 +255,6 @@ Namespace LineBendDrawer.Tests
                 StepperManager.BeginStepping(grid, form, 1, grid("colRadius", RowOf(grid, vertex)))
                 StepperManager.EndStepping()
                 Assert.Equal(1.0F, vertex.BendRadius)
-            End Using
-        End Sub
-
-        <Fact>
-        Public Sub I8_HoldingALengthStepperKeepsTheSegmentsStartWhereItIs()
-            Dim shape As PolylineShape = Nothing
-            Using form = FormWithInspector(shape)
-                Dim grid = form.InspectorControl.Grid
-                Expand(grid, shape)
-                Dim segment = Targets(Of Segment)(grid).First()
-
-                StepperManager.BeginStepping(grid, form, 1, grid("colLength", RowOf(grid, segment)))
-                Pump(800)
-                Assert.Equal(PointF.Empty, segment.StartVertex.Position)
-                Dim shown = segment.EndVertex.Position.X
-                StepperManager.EndStepping()
-                Assert.Equal(PointF.Empty, segment.StartVertex.Position)
-                Assert.Equal(shown, segment.EndVertex.Position.X, 3)
             End Using
         End Sub
 

@@ -92,7 +92,12 @@ Namespace LineBendDrawer.Tests
                 Dim before = Direction(shape, 0)
 
                 KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(Keys.Control Or Keys.Up))
+                Pump(50)
+                Dim paints = 0
+                AddHandler form.CanvasControl1.Panel.Paint, Sub() paints += 1
                 KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(Keys.Control Or Keys.Up))
+                ' The second step, with nothing else left to paint, is painted at once.
+                Assert.Equal(1, paints)
                 KeyboardManager.Handle_Form_KeyUp(form, New KeyEventArgs(Keys.Up))
                 Assert.Equal(before - 2.0, Direction(shape, 0), 2)
                 Assert.Equal(100.0, Length(shape, 0), 2)
@@ -134,23 +139,6 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
-        Public Sub T3_EachCtrlArrowStepOfAMarqueeSelectionIsPaintedAtOnce()
-            Using form = ShowForm()
-                DrawLine(form.DrawingModel, New PointF(0, 0), New PointF(100, 0), New PointF(100, 50))
-                SelectionManager.SelectGeometricRegion(New RectangleF(-10, -10, 130, 80), form.DrawingModel)
-                Key(form, Keys.Control Or Keys.Up)
-                Pump(50)
-                Dim paints = 0
-                AddHandler form.CanvasControl1.Panel.Paint, Sub() paints += 1
-
-                ' The second step of the hold, with nothing else left to paint.
-                Key(form, Keys.Control Or Keys.Up)
-                Assert.Equal(1, paints)
-                KeyboardManager.Handle_Form_KeyUp(form, New KeyEventArgs(Keys.Up))
-            End Using
-        End Sub
-
-        <Fact>
         Public Sub T4_RotationHandleAndMenuTurnTheSelection()
             Using form = ShowForm()
                 Dim shape = DrawLine(form.DrawingModel, New PointF(0, 0), New PointF(100, 0), New PointF(100, 50))
@@ -162,6 +150,8 @@ Namespace LineBendDrawer.Tests
                 DragOnCanvas(form, New PointF(centre.X, b.Top - 30), New PointF(centre.X + 200, centre.Y))
                 Assert.Equal(90.0, Direction(shape, 0), 0)
                 Assert.Equal(100.0, Length(shape, 0), 1)
+                ' It lands where the preview turned it: about the box centre, not the vertex mean.
+                Assert.InRange(GeometryUtils_Core.Distance(New PointF(75, -25), shape.Vertices(0).Position), 0, 0.1)
                 ' The handles sit on the turned selection again.
                 b = SelectionManager.GetOverallSelectionBounds()
                 Assert.Equal("rotation_point", selectionpivot.HandleTest(New PointF(b.Left + b.Width / 2, b.Top - 30)))
@@ -186,22 +176,8 @@ Namespace LineBendDrawer.Tests
                 DragOnCanvas(form, corner, New PointF(2 * corner.X - centre.X, 2 * corner.Y - centre.Y))
                 Assert.Equal(200.0, Length(shape, 0), 0)
                 Assert.Equal(100.0, Length(shape, 1), 0)
-            End Using
-        End Sub
-
-        <Fact>
-        Public Sub T4_T5_HandleDragsLandWhereThePreviewTurnedAndScaledAboutTheBoxCentre()
-            Using form = ShowForm()
-                ' The box centre stays (50, 25) through both; the vertices average elsewhere.
-                Dim shape = DrawLine(form.DrawingModel, New PointF(0, 0), New PointF(100, 0), New PointF(100, 50))
-                SelectionManager.SelectAllShapes(form.DrawingModel, form)
-                Dim b = SelectionManager.GetOverallSelectionBounds()
-
-                DragOnCanvas(form, New PointF(50, b.Top - 30), New PointF(250, 25))
-                Assert.InRange(GeometryUtils_Core.Distance(New PointF(75, -25), shape.Vertices(0).Position), 0, 0.1)
-                b = SelectionManager.GetOverallSelectionBounds()
-                DragOnCanvas(form, New PointF(b.Right, b.Bottom), New PointF(2 * b.Right - 50, 2 * b.Bottom - 25))
-                Assert.InRange(GeometryUtils_Core.Distance(New PointF(100, -75), shape.Vertices(0).Position), 0, 0.1)
+                ' Scaled about the box centre, as the preview was.
+                Assert.InRange(GeometryUtils_Core.Distance(New PointF(-50, -25), shape.Vertices(0).Position), 0, 0.1)
             End Using
         End Sub
 
