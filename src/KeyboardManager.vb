@@ -281,7 +281,7 @@ Module KeyboardManager
             form.DrawingModel.UpdateBendConnections(v)
         Next
 
-        form.CanvasControl1.Panel.Update()
+        form.CanvasControl1.Panel.Refresh()
     End Sub
 
     ' --- NEW: Finalizes a nudging operation ---
@@ -314,7 +314,7 @@ Module KeyboardManager
         End If
 
         nudStartPositions = Nothing
-        form.CanvasControl1.Panel.Update()
+        form.CanvasControl1.Panel.Refresh()
     End Sub
     ' --- END: Finalize nudging operation ---
 

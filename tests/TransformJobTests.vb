@@ -72,10 +72,15 @@ Namespace LineBendDrawer.Tests
         Public Sub T2_ArrowKeysNudgeTheSelectionAsOneUndoStep()
             Using form = ShowForm()
                 Dim shape = DrawLine(form.DrawingModel, New PointF(0, 0), New PointF(100, 0), New PointF(100, 50))
+                Pump(50)
+                Dim paints = 0
+                AddHandler form.CanvasControl1.Panel.Paint, Sub() paints += 1
                 For i = 1 To 3
                     KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(Keys.Right))
                 Next
                 KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(Keys.Shift Or Keys.Down))
+                ' Each step is painted at once.
+                Assert.Equal(4, paints)
                 KeyboardManager.Handle_Form_KeyUp(form, New KeyEventArgs(Keys.Down))
 
                 Assert.Equal(New PointF(103, 60), shape.Vertices(2).Position)
