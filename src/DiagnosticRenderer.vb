@@ -82,6 +82,7 @@ Public Module DiagnosticRenderer
                 _wasClosingReady = False
                 _wasClosingReady_TwoVertex_Final = False
                 _repeatClickCount = 0
+                DirectCast(Application.OpenForms(GetType(Form1).Name), Form1).OnPotentialClosureEnded()
             End If
             SimpleShapeCloser.ClearClosingGeometry()
             ' ★★★ v0.2: クロージングトポロジーキャッシュをクリア ★★★
@@ -104,6 +105,7 @@ Public Module DiagnosticRenderer
                 _repeatClickCount = 0
                 ' ★★★ v0.2: クロージング準備が解除された時にキャッシュをクリア ★★★
                 ClosingTopologyMap.Clear()
+                DirectCast(Application.OpenForms(GetType(Form1).Name), Form1).OnPotentialClosureEnded()
             End If
             ' Remembered so the next frame can detect the transition.
             _wasClosingReady_TwoVertex_Final = is2VertexOvalClosingReady

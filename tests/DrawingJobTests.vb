@@ -11,7 +11,7 @@ Namespace LineBendDrawer.Tests
     Public Class DrawingJobTests
 
         ''' <summary>Shows the form with an idle drawing state and the given toolbar radius.</summary>
-        Private Shared Function NewDrawing(radius As Decimal) As Form1
+        Friend Shared Function NewDrawing(radius As Decimal) As Form1
             InteractionState.ClearAllState()
             InteractionState.Phase = InteractionPhase.Idle
             InteractionState.CurrentDrawingPhase = DrawingPhase.WaitingForFirstPoint
@@ -21,12 +21,12 @@ Namespace LineBendDrawer.Tests
         End Function
 
         ''' <summary>Moves the mouse over the canvas to a world point (the view is reset, so world = panel pixels).</summary>
-        Private Shared Sub MoveTo(form As Form1, x As Single, y As Single)
+        Friend Shared Sub MoveTo(form As Form1, x As Single, y As Single)
             MouseEventManager.Handle_DrawingPanel_MouseMove(form, New MouseEventArgs(MouseButtons.None, 0, CInt(x), CInt(y), 0))
         End Sub
 
         ''' <summary>A left click as the drawing handler hands it on, at the current mouse position.</summary>
-        Private Shared Sub ClickAt(form As Form1, x As Single, y As Single)
+        Friend Shared Sub ClickAt(form As Form1, x As Single, y As Single)
             MoveTo(form, x, y)
             ClickManager.HandleLeftClick(form)
         End Sub
@@ -35,7 +35,7 @@ Namespace LineBendDrawer.Tests
         ''' Holds modifier keys the way the X11 driver of Mono's WinForms records them, so that
         ''' Control.ModifierKeys reports them as a user holding the keys would.
         ''' </summary>
-        Private Shared Sub Hold(modifiers As Keys, held As Boolean)
+        Friend Shared Sub Hold(modifiers As Keys, held As Boolean)
             Dim driver = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI").
                 GetField("driver", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
             Dim keyboard = driver.GetType().GetField("Keyboard", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)

@@ -6,7 +6,7 @@ Namespace LineBendDrawer.Tests
 
     ''' <summary>
     ''' Library placement paths that LibraryTests leaves out (L3, L4, the category dialog of L5/L7)
-    ''' and the inspector jobs (I1-I6, I8), driven through the controls and handlers of a shown
+    ''' and the inspector jobs (I1-I6, I8, I9), driven through the controls and handlers of a shown
     ''' Form1. The library lives in a temporary file, so the user's library is never touched.
     ''' </summary>
     <Collection("Program state")>
@@ -255,6 +255,49 @@ Namespace LineBendDrawer.Tests
                 StepperManager.BeginStepping(grid, form, 1, grid("colRadius", RowOf(grid, vertex)))
                 StepperManager.EndStepping()
                 Assert.Equal(1.0F, vertex.BendRadius)
+            End Using
+        End Sub
+
+        ''' <summary>
+        ''' The closing-topology grid shows by itself while Shift offers the closure on the start vertex,
+        ''' and closes when the offer ends without closing (Shift released, or Escape); opened with F11 it stays.
+        ''' </summary>
+        <Fact>
+        Public Sub I9_TheClosingGridShownByAPossibleClosureClosesWhenItEnds_AnF11GridStays()
+            Using form = DrawingJobTests.NewDrawing(20D)
+                form.ToggleInspectorPane()
+                ' Each triangle starts elsewhere: Escape leaves the cancelled line's vertices in the model.
+                Dim offerClosure = Sub(y As Single)
+                                       For Each p In {New PointF(50, y), New PointF(250, y), New PointF(250, y + 100)}
+                                           DrawingJobTests.ClickAt(form, p.X, p.Y)
+                                       Next
+                                       DrawingJobTests.Hold(Keys.Shift, True)
+                                       DrawingJobTests.MoveTo(form, 52, y + 2)
+                                       form.CanvasControl1.Panel.Refresh()
+                                       Pump(300)
+                                   End Sub
+                Try
+                    offerClosure(50)
+                    Assert.True(form.ClosingTopologyGrid1.Visible)
+                    DrawingJobTests.Hold(Keys.Shift, False)
+                    form.CanvasControl1.Panel.Refresh()
+                    Assert.False(form.ClosingTopologyGrid1.Visible)
+
+                    Key(form, Keys.Escape)
+                    offerClosure(200)
+                    Assert.True(form.ClosingTopologyGrid1.Visible)
+                    Key(form, Keys.Escape)
+                    form.CanvasControl1.Panel.Refresh()
+                    Assert.False(form.ClosingTopologyGrid1.Visible)
+
+                    Raise(form, "OnKeyDown", New KeyEventArgs(Keys.F11))
+                    offerClosure(350)
+                    Key(form, Keys.Escape)
+                    form.CanvasControl1.Panel.Refresh()
+                    Assert.True(form.ClosingTopologyGrid1.Visible)
+                Finally
+                    DrawingJobTests.Hold(Keys.Shift, False)
+                End Try
             End Using
         End Sub
 
