@@ -262,11 +262,13 @@ Public Module StepperManager
 
         Select Case _stepTargetPropertyName
             Case NameOf(CoreStringIdentifiers.Angle), NameOf(CoreStringIdentifiers.Length)
-                ' The same edit as SetSegmentPropertyCommand makes on release: the start stays put.
+                ' The same edit as SetSegmentPropertyCommand makes on release: the start stays put,
+                ' and with Shift the corners after the end move with it.
+                Dim rigid As Boolean = StepperOperationTypeHelper.IsRigid(_currentOperationType)
                 If _stepTargetPropertyName = NameOf(CoreStringIdentifiers.Angle) Then
-                    s.SetAngle(_stepInitialValueFromGetter + _stepInitialValue, False)
+                    s.SetAngle(_stepInitialValueFromGetter + _stepInitialValue, rigid)
                 Else
-                    s.SetLength(_stepInitialValueFromGetter * _stepInitialValue, False)
+                    s.SetLength(_stepInitialValueFromGetter * _stepInitialValue, rigid)
                 End If
                 _stepMainForm.DrawingModel.UpdateBendConnections(s.EndVertex)
                 TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
@@ -502,8 +504,8 @@ Public Module StepperManager
         If TypeOf target Is Vertex Then
             Return New Vertex() {CType(target, Vertex)}
         ElseIf TypeOf target Is Segment Then
-            Dim s As Segment = CType(target, Segment)
-            Return New Vertex() {s.StartVertex, s.EndVertex}
+            ' The whole shape, since a rigid Length or Angle step also moves the corners after the end.
+            Return CType(target, Segment).ParentShape.Vertices.ToList()
         ElseIf TypeOf target Is PolylineShape Then
             Return CType(target, PolylineShape).Vertices
         ElseIf TypeOf target Is SuperGroup Then

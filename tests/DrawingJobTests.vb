@@ -35,7 +35,7 @@ Namespace LineBendDrawer.Tests
         ''' Holds modifier keys the way the X11 driver of Mono's WinForms records them, so that
         ''' Control.ModifierKeys reports them as a user holding the keys would.
         ''' </summary>
-        Private Shared Sub Hold(modifiers As Keys, held As Boolean)
+        Friend Shared Sub Hold(modifiers As Keys, held As Boolean)
             Dim driver = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI").
                 GetField("driver", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
             Dim keyboard = driver.GetType().GetField("Keyboard", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)

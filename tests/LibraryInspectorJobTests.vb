@@ -258,6 +258,29 @@ Namespace LineBendDrawer.Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub I8_ShiftHoldOnASegmentsLengthShowsTheRigidEditThatReleaseCommitsOnce()
+            Dim shape As PolylineShape = Nothing
+            Using form = FormWithInspector(shape)
+                Dim grid = form.InspectorControl.Grid
+                Expand(grid, shape)
+                Dim segment = Targets(Of Segment)(grid).First()
+                Dim before = shape.Vertices.Select(Function(v) v.Position).ToList()
+
+                ' With Shift the corner after the segment's end moves with it while ▲ is held.
+                DrawingJobTests.Hold(Keys.Shift, True)
+                StepperManager.BeginStepping(grid, form, 1, grid("colLength", RowOf(grid, segment)))
+                DrawingJobTests.Hold(Keys.Shift, False)
+                Pump(800)
+                Dim held = shape.Vertices.Select(Function(v) v.Position).ToList()
+                Assert.NotEqual(before(2), held(2))
+                StepperManager.EndStepping()
+                Assert.Equal(held, shape.Vertices.Select(Function(v) v.Position))
+                UndoManager.Undo()
+                Assert.Equal(before, shape.Vertices.Select(Function(v) v.Position))
+            End Using
+        End Sub
+
     End Class
 
 End Namespace
