@@ -238,13 +238,15 @@ Public Module UndoManager
     End Sub
 
     ''' <summary>
-    ''' Forgets a cancelled line: the add-point commands on top of the undo history and the whole
+    ''' Forgets a cancelled line: its steps on top of the undo history (the add-point commands and
+    ''' the Alt radius changes between them, down to its first add-point command) and the whole
     ''' redo history, so that neither Undo nor Redo brings the line back.
     ''' </summary>
     Public Sub DiscardActiveLine()
-        While UndoStack.Count > 0 AndAlso TypeOf UndoStack.Peek() Is AddVertexToActiveLineCommand
+        Dim lineSteps = UndoStack.TakeWhile(Function(cmd) TypeOf cmd Is AddVertexToActiveLineCommand OrElse TypeOf cmd Is ChangePropertyCommand).ToList()
+        For i = 0 To lineSteps.FindLastIndex(Function(cmd) TypeOf cmd Is AddVertexToActiveLineCommand)
             UndoStack.Pop()
-        End While
+        Next
         RedoStack.Clear()
     End Sub
 

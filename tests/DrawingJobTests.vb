@@ -96,6 +96,14 @@ Namespace LineBendDrawer.Tests
                 Key(form, Keys.Escape) ' the new shape is selected
                 ClickAt(form, 50, 300)
                 ClickAt(form, 250, 300)
+                Try
+                    Hold(Keys.Alt, True) ' an Alt radius step is one of the line's steps too
+                    Dim press As New MouseEventArgs(MouseButtons.Right, 1, 250, 300, 0)
+                    MouseEventManager.Handle_DrawingPanel_MouseDown(form, press)
+                    MouseEventManager.Handle_DrawingPanel_MouseUp(form, press)
+                Finally
+                    Hold(Keys.Alt, False)
+                End Try
                 ClickAt(form, 250, 400)
                 Key(form, Keys.Back)
                 Key(form, Keys.Escape)
