@@ -396,8 +396,11 @@ Public Class ShapeLibraryControl
 
             ' --- 在处理移动之前，获取原始索引 ---
             Dim originalIndex = ShapeLibraryManager.AllTemplates.ToList.FindIndex(Function(t) t.Id = draggedTemplate.Id)
-            ' The gap counts the dragged item still in place; ReorderTemplate takes the final index.
-            If targetIndex > originalIndex Then targetIndex -= 1
+            ' The gap counts the shown items with the dragged one still in place, and the gallery may
+            ' show one category only. The dragged template takes the library index of the shown one
+            ' whose place it takes: the one after the gap when moving back, before it when moving on.
+            Dim shown = lvShapeGallery.Items.Cast(Of ListViewItem)().Select(Function(i) DirectCast(i.Tag, ShapeTemplate).Id).ToList()
+            targetIndex = ShapeLibraryManager.AllTemplates.ToList.FindIndex(Function(t) t.Id = shown(If(targetIndex > shown.IndexOf(draggedTemplate.Id), targetIndex - 1, targetIndex)))
 
             ' 确保找到了原始索引 且 目标不等于原始的
             If originalIndex <> -1 AndAlso originalIndex <> targetIndex Then ' <-- 检查索引有效性和是否移动

@@ -183,6 +183,26 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub DraggingATemplateInAFilteredGallery_LandsOnTheDropGap_AndUndoRestoresTheOrder()
+            AddToLibrary("Other", "Valves")
+            Dim rectA = AddToLibrary("Rect A", "Boxes")
+            AddToLibrary("Z Bend", "Boxes")
+            AddToLibrary("Step", "Boxes")
+
+            Using form = ShowForm()
+                Dim tree = FindControl(Of TreeView)(form, "tvCategories")
+                tree.SelectedNode = tree.Nodes(0).Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Boxes")
+                Dim gallery = FindControl(Of ListView)(form, "lvShapeGallery")
+                ' The upper half of Step is the gap after Z Bend.
+                Dim drop = gallery.PointToScreen(gallery.Items(2).Bounds.Location + New Size(5, 5))
+                Raise(gallery, "OnDragDrop", New DragEventArgs(New DataObject(rectA), 0, drop.X, drop.Y, DragDropEffects.Move, DragDropEffects.Move))
+                Assert.Equal({"Z Bend", "Rect A", "Step"}, GalleryNames(form))
+                UndoManager.Undo()
+                Assert.Equal({"Rect A", "Z Bend", "Step"}, GalleryNames(form))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub RenameTemplate_AndUndo()
             Dim template = AddToLibrary("Old", "Pipes")
 
