@@ -13,6 +13,8 @@ Public Class AlignEdgeCommand
     ' Stores original positions for undo and redo
     Private ReadOnly originalPositions As Dictionary(Of Vertex, PointF)
     Private ReadOnly _targetMode As TargetAngleMode
+    ' The turn Execute gave the shape, in degrees, taken back by UnExecute.
+    Private _turnDegrees As Single
 
     Public Sub New(shape As PolylineShape, pivotVertex As Vertex, referenceSegmentIndex As Integer,
                targetAngle As Single, drawingModel As DrawingModel, targetMode As TargetAngleMode)
@@ -71,6 +73,10 @@ Public Class AlignEdgeCommand
 
             vertex.Position = New PointF(CSng(newX), CSng(newY))
         Next
+        ' A closed shape's stored closing direction turns with it, so its first bend is rebuilt
+        ' from the turned direction.
+        _turnDegrees = CSng(deltaAngle * 180.0 / Math.PI)
+        ClosedShapeGeometryManager.RotateClosingDirection(shape, _turnDegrees)
 
         UpdateAllBendConnections()
     End Sub
@@ -79,6 +85,7 @@ Public Class AlignEdgeCommand
         For Each kvp In originalPositions
             kvp.Key.Position = kvp.Value
         Next
+        ClosedShapeGeometryManager.RotateClosingDirection(shape, -_turnDegrees)
         UpdateAllBendConnections()
     End Sub
 

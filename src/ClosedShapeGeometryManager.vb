@@ -125,6 +125,34 @@ Public Module ClosedShapeGeometryManager
     End Sub
 
     ''' <summary>
+    ''' Mirrors the stored closing direction of a shape as the shape was flipped: across a horizontal
+    ''' line when isVertical, else across a vertical one. The vertex order stays, so the direction
+    ''' still runs from vn to v0, and v0 bends the mirrored way.
+    ''' </summary>
+    Public Sub MirrorClosingDirection(shape As PolylineShape, isVertical As Boolean)
+        If _closingDirections.ContainsKey(shape) Then
+            Dim d = _closingDirections(shape)
+            _closingDirections(shape) = If(isVertical, New PointF(d.X, -d.Y), New PointF(-d.X, d.Y))
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' A copy of every stored closing direction, for RestoreClosingDirections to put back on undo.
+    ''' </summary>
+    Public Function SaveClosingDirections() As Dictionary(Of PolylineShape, PointF)
+        Return New Dictionary(Of PolylineShape, PointF)(_closingDirections)
+    End Function
+
+    ''' <summary>
+    ''' Puts back the closing directions that SaveClosingDirections copied.
+    ''' </summary>
+    Public Sub RestoreClosingDirections(saved As Dictionary(Of PolylineShape, PointF))
+        For Each kvp In saved
+            _closingDirections(kvp.Key) = kvp.Value
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Efface compl√®tement la direction de fermeture et la tangente originale (utile pour le debug ou l'annulation)
     ''' </summary>
     ''' <param name="shape">La forme dont effacer la direction</param>

@@ -13,6 +13,10 @@ Public Class EqualizeSegmentsCommand
     ''' already-equalized positions, and undo restores exact values.
     ''' </summary>
     Private ReadOnly _originalPositions As New Dictionary(Of Vertex, PointF)
+    ''' <summary>
+    ''' The closed shapes' stored closing directions before the first Execute, put back on undo.
+    ''' </summary>
+    Private _originalDirections As Dictionary(Of PolylineShape, PointF)
 
     Public Sub New(shapes As List(Of PolylineShape), drawingModel As DrawingModel)
         _shapesToAdjust = shapes
@@ -26,6 +30,7 @@ Public Class EqualizeSegmentsCommand
             For Each vertex In _shapesToAdjust.SelectMany(Function(s) s.Vertices).Distinct()
                 _originalPositions(vertex) = vertex.Position
             Next
+            _originalDirections = ClosedShapeGeometryManager.SaveClosingDirections()
         End If
 
         ' STEP 2: Apply the geometric transformation to each selected shape.
@@ -59,6 +64,7 @@ Public Class EqualizeSegmentsCommand
             ' the Single casts made during Execute.
             kvp.Key.Position = kvp.Value
         Next
+        ClosedShapeGeometryManager.RestoreClosingDirections(_originalDirections)
 
         ' Update the connections of every vertex that was reverted.
         For Each vertex In _originalPositions.Keys

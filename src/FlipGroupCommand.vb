@@ -24,6 +24,11 @@ Public Class FlipGroupCommand
             v.Flip(groupCenter, isVertical)
             newPositions(v) = v.Position
         Next
+        ' A closed shape's stored closing direction is mirrored with it, so the reconcile below
+        ' bends the first vertex the mirrored way.
+        For Each shape In _shapes
+            ClosedShapeGeometryManager.MirrorClosingDirection(shape, isVertical)
+        Next
 
         TopologyManager.ReconcileAllBendVertices(_drawingModel)
         ' Report the bulk position change to the measurement manager.
@@ -33,6 +38,9 @@ Public Class FlipGroupCommand
 
     Public Overrides Sub UnExecute()
         RestoreOriginalPositions()
+        For Each shape In _shapes
+            ClosedShapeGeometryManager.MirrorClosingDirection(shape, _direction = FlipDirection.Vertical)
+        Next
         UpdateAllBendConnectionsInGroup()
         RefreshUI()
     End Sub

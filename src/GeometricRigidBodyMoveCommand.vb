@@ -10,6 +10,8 @@ Public Class GeometricRigidBodyMoveCommand
     Private _originalGeometries As New Dictionary(Of Vertex, Vertex.StoredGeometryData)
     Private _finalGeometries As New Dictionary(Of Vertex, Vertex.StoredGeometryData)
     Private _drawingModel As DrawingModel
+    ' How far, in degrees, each closed shape of the move turns: the turn of its closing edge.
+    Private ReadOnly _turns As New Dictionary(Of PolylineShape, Single)
 
     Public Sub New(selectionState As GeometricSelectionState, originalStates As Dictionary(Of Vertex, Tuple(Of PointF, Single)), finalStates As Dictionary(Of Vertex, Tuple(Of PointF, Single)), drawingModel As DrawingModel)
         _selectionState = selectionState
@@ -23,6 +25,11 @@ Public Class GeometricRigidBodyMoveCommand
             If storedGeometry IsNot Nothing Then
                 _originalGeometries(vertex) = storedGeometry
             End If
+        Next
+        For Each shape In drawingModel.Shapes.Where(Function(s) s.IsClosed AndAlso finalStates.ContainsKey(s.Vertices(0)) AndAlso finalStates.ContainsKey(s.Vertices.Last()))
+            Dim a = originalStates(shape.Vertices.Last()).Item1, b = originalStates(shape.Vertices(0)).Item1
+            Dim c = finalStates(shape.Vertices.Last()).Item1, d = finalStates(shape.Vertices(0)).Item1
+            _turns(shape) = CSng((Math.Atan2(d.Y - c.Y, d.X - c.X) - Math.Atan2(b.Y - a.Y, b.X - a.X)) * 180.0 / Math.PI)
         Next
     End Sub
 
@@ -48,6 +55,10 @@ Public Class GeometricRigidBodyMoveCommand
             End If
         Next
 
+        ' A closed shape's stored closing direction turns with it, and back in UnExecute.
+        For Each kvp In _turns
+            ClosedShapeGeometryManager.RotateClosingDirection(kvp.Key, kvp.Value)
+        Next
         Dim verticesList = _finalStates.Keys.ToList
 
         UpdateAllBendConnections(verticesList)
@@ -73,6 +84,9 @@ Public Class GeometricRigidBodyMoveCommand
             End If
         Next
 
+        For Each kvp In _turns
+            ClosedShapeGeometryManager.RotateClosingDirection(kvp.Key, -kvp.Value)
+        Next
         Dim verticesList = _originalStates.Keys.ToList
 
         UpdateAllBendConnections(verticesList)

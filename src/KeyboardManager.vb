@@ -4,6 +4,7 @@ Module KeyboardManager
 
     Private nudStartPositions As Dictionary(Of Vertex, PointF) = Nothing
     Private rigidMoveStartPositions As Dictionary(Of Vertex, PointF) = Nothing
+    Private rigidMoveStartDirections As Dictionary(Of PolylineShape, PointF) = Nothing
 
     Public Sub Handle_Form_KeyDown(form As Form1, e As KeyEventArgs)
         ' Alt (Keys.Menu) does not refresh the drawing mode, so pressing Alt alone leaves the
@@ -331,6 +332,8 @@ Module KeyboardManager
             For Each vertex In geoSelection.SelectedVertices
                 rigidMoveStartPositions.Add(vertex, vertex.Position)
             Next
+            ' Each step's reconcile updates the closing directions, so they are saved with the positions.
+            rigidMoveStartDirections = ClosedShapeGeometryManager.SaveClosingDirections()
         End If
 
         If rigidMoveStartPositions.Count = 0 Then Return
@@ -396,6 +399,8 @@ Module KeyboardManager
         For Each kvp In rigidMoveStartPositions
             kvp.Key.Position = kvp.Value
         Next
+        ' The closing directions go back with the positions, as the command turns them itself.
+        ClosedShapeGeometryManager.RestoreClosingDirections(rigidMoveStartDirections)
         If hasMoved Then
             Dim startStates As New Dictionary(Of Vertex, Tuple(Of PointF, Single))()
             Dim endStates As New Dictionary(Of Vertex, Tuple(Of PointF, Single))()

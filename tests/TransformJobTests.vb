@@ -202,6 +202,44 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub T9_T6_T3_T7_AlignFlipRigidTurnAndEqualizeUndoKeepTheBendsOfAClosedShape()
+            Using form = ShowForm()
+                Dim model = form.DrawingModel
+                For Each p In {New PointF(150, 0), New PointF(75, 150), New PointF(0, 0)}
+                    UndoManager.RegisterAndExecute(New AddVertexToActiveLineCommand(model, model.CreateVertex(p, 20.0F)))
+                Next
+                UndoManager.RegisterAndExecute(New CreateShapeFromActiveLineCommand(model, model.ActiveVertices(0), True))
+                Dim shape = model.Shapes.Single()
+                Dim drawn = shape.ActualDrawnLength
+                Dim firstBend = shape.Vertices(0).StoredBendSweepAngle
+
+                ' Align edge turns the shape; the flip's reconcile rebuilds it mirrored.
+                Using menu As New ContextMenuStrip()
+                    TransformMenuBuilder.AddAlignEdgeMenuItems(menu, form, shape, shape.Vertices(1))
+                    menu.Items.OfType(Of ToolStripMenuItem)().Single().DropDownItems.OfType(Of ToolStripMenuItem)().First(Function(i) i.Text = Localizer.CtxMenu_Segment_AlignEdge_Vertical()).PerformClick()
+                End Using
+                SelectionManager.SelectAllShapes(model, form)
+                Raise(form.SelectionToolbar1.btnFlipHorizontal, "OnClick", EventArgs.Empty)
+                Assert.Equal(-firstBend, shape.Vertices(0).StoredBendSweepAngle, 0)
+                Assert.Equal(drawn, shape.ActualDrawnLength, 1)
+                UndoManager.Undo()
+                Assert.Equal(drawn, shape.ActualDrawnLength, 1)
+
+                SelectionManager.SelectGeometricRegion(New RectangleF(-100, -100, 400, 400), model)
+                Key(form, Keys.Control Or Keys.Shift Or Keys.Up)
+                KeyboardManager.Handle_Form_KeyUp(form, New KeyEventArgs(Keys.Up))
+                Assert.Equal(drawn, shape.ActualDrawnLength, 1)
+                UndoManager.Undo()
+                Assert.Equal(drawn, shape.ActualDrawnLength, 1)
+
+                SelectionManager.SelectAllShapes(model, form)
+                ClickTransformItem(form, Localizer.CtxMenu_Group_EqualizeSegments())
+                UndoManager.Undo()
+                Assert.Equal(drawn, shape.ActualDrawnLength, 1)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub T6_ToolbarAndMenuFlipMirrorAboutTheCentre()
             Using form = ShowForm()
                 ' The vertices average to (60, 20).
