@@ -29,7 +29,7 @@ Public Class GeometricRigidBodyMoveCommand
         For Each shape In drawingModel.Shapes.Where(Function(s) s.IsClosed AndAlso finalStates.ContainsKey(s.Vertices(0)) AndAlso finalStates.ContainsKey(s.Vertices.Last()))
             Dim a = originalStates(shape.Vertices.Last()).Item1, b = originalStates(shape.Vertices(0)).Item1
             Dim c = finalStates(shape.Vertices.Last()).Item1, d = finalStates(shape.Vertices(0)).Item1
-            _turns(shape) = CSng((Math.Atan2(d.Y - c.Y, d.X - c.X) - Math.Atan2(b.Y - a.Y, b.X - a.X)) * 180.0 / Math.PI)
+            _turns(shape) = MeasurementTool_Core.CalculateAngle(c, d) - MeasurementTool_Core.CalculateAngle(a, b)
         Next
     End Sub
 
