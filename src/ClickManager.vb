@@ -21,7 +21,7 @@ Public Module ClickManager
                 ' With nothing selected, the first click of the pair started a line on the vertex;
                 ' that line and its undo step are dropped.
                 If InteractionState.Phase = InteractionPhase.Drawing AndAlso form.DrawingModel.ActiveVertices.Count = 1 Then
-                    form.DrawingModel.ClearActiveLine()
+                    form.DrawingModel.DiscardActiveLine()
                     UndoManager.DiscardActiveLine()
                     InteractionState.Phase = InteractionPhase.Idle
                     InteractionState.CurrentDrawingPhase = DrawingPhase.WaitingForFirstPoint

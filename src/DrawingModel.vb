@@ -145,6 +145,13 @@ Public Class DrawingModel
         _activeVertices.Clear()
     End Sub
 
+    ''' <summary>Empties a cancelled active line and unregisters its vertices that nothing else uses.</summary>
+    Public Sub DiscardActiveLine()
+        While _activeVertices.Count > 0
+            RemoveLastActiveVertex()
+        End While
+    End Sub
+
     ''' <summary>Puts s on top (once) and registers any of its vertices the model lacks.</summary>
     Public Sub AddShape(s As PolylineShape)
         If Not _shapes.Contains(s) Then _shapes.Add(s)

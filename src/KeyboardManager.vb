@@ -145,7 +145,7 @@ Module KeyboardManager
         End If
 
         If InteractionState.Phase = InteractionPhase.Drawing Then
-            form.DrawingModel.ClearActiveLine()
+            form.DrawingModel.DiscardActiveLine()
             UndoManager.DiscardActiveLine()
             InteractionState.Phase = InteractionPhase.Idle
             StatusManager.ShowMessage(form, Strings.Status_DrawingCancelled, NotificationType.Info)

@@ -169,7 +169,7 @@ Public Class NormalDrawClickHandler
                 UndoManager.RegisterAndExecute(New CreateShapeFromActiveLineCommand(form.DrawingModel, Nothing, False))
             Else
                 ' Cancel the current drawing by clearing active vertices
-                form.DrawingModel.ClearActiveLine()
+                form.DrawingModel.DiscardActiveLine()
                 UndoManager.DiscardActiveLine()
                 ' Both phases are reset so the next left click is treated as a first point.
                 InteractionState.Phase = InteractionPhase.Idle

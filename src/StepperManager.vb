@@ -306,18 +306,22 @@ Public Module StepperManager
 
 
     Private Sub ApplyEndpointDelta(v As Vertex, isXProperty As Boolean)
-        If _initialPropertiesForScaling.ContainsKey(v) Then
-            Dim originalProps As Tuple(Of PointF, Single) = _initialPropertiesForScaling(v)
+        ' With Shift the vertices after the endpoint move with it, as SetEndpointPositionCommand's
+        ' rigid move does on release.
+        Dim shapeVertices = CType(_stepTargetObject, Segment).ParentShape.Vertices
+        Dim moved = If(StepperOperationTypeHelper.IsRigid(_currentOperationType), shapeVertices.Skip(shapeVertices.IndexOf(v)), {v})
+        For Each m In moved.Where(Function(x) _initialPropertiesForScaling.ContainsKey(x))
+            Dim originalProps As Tuple(Of PointF, Single) = _initialPropertiesForScaling(m)
             If isXProperty Then
                 ' Only one axis is offset from the original coordinate. StartX 10 with an
                 ' accumulated 2.5 gives 12.5.
-                v.Position = New PointF(originalProps.Item1.X + _stepInitialValue, originalProps.Item1.Y)
+                m.Position = New PointF(originalProps.Item1.X + _stepInitialValue, originalProps.Item1.Y)
             Else
-                v.Position = New PointF(originalProps.Item1.X, originalProps.Item1.Y + _stepInitialValue)
+                m.Position = New PointF(originalProps.Item1.X, originalProps.Item1.Y + _stepInitialValue)
             End If
-            _stepMainForm.DrawingModel.UpdateBendConnections(v)
-            TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
-        End If
+            _stepMainForm.DrawingModel.UpdateBendConnections(m)
+        Next
+        TopologyManager.ReconcileAllBendVertices(_stepMainForm.DrawingModel)
     End Sub
 
     Private Sub ApplyRotationIncremental(verticesToMove As IEnumerable(Of Vertex))

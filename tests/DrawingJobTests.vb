@@ -118,6 +118,14 @@ Namespace LineBendDrawer.Tests
                 Key(form, Keys.Control Or Keys.Y)
                 Assert.Equal({shape}, form.DrawingModel.Shapes)
                 Assert.Empty(form.DrawingModel.ActiveVertices)
+
+                ' The cancelled points left the model, so the same line drawn again closes on its start.
+                Key(form, Keys.Escape)
+                ClickAt(form, 50, 300)
+                ClickAt(form, 250, 300)
+                ClickAt(form, 250, 400)
+                CloseOnStart(form)
+                Assert.True(form.DrawingModel.Shapes.Last().IsClosed)
             End Using
         End Sub
 

@@ -266,32 +266,31 @@ Namespace LineBendDrawer.Tests
         Public Sub I9_TheClosingGridShownByAPossibleClosureClosesWhenItEnds_AnF11GridStays()
             Using form = DrawingJobTests.NewDrawing(20D)
                 form.ToggleInspectorPane()
-                ' Each triangle starts elsewhere: Escape leaves the cancelled line's vertices in the model.
-                Dim offerClosure = Sub(y As Single)
-                                       For Each p In {New PointF(50, y), New PointF(250, y), New PointF(250, y + 100)}
+                Dim offerClosure = Sub()
+                                       For Each p In {New PointF(50, 50), New PointF(250, 50), New PointF(250, 150)}
                                            DrawingJobTests.ClickAt(form, p.X, p.Y)
                                        Next
                                        DrawingJobTests.Hold(Keys.Shift, True)
-                                       DrawingJobTests.MoveTo(form, 52, y + 2)
+                                       DrawingJobTests.MoveTo(form, 52, 52)
                                        form.CanvasControl1.Panel.Refresh()
                                        Pump(300)
                                    End Sub
                 Try
-                    offerClosure(50)
+                    offerClosure()
                     Assert.True(form.ClosingTopologyGrid1.Visible)
                     DrawingJobTests.Hold(Keys.Shift, False)
                     form.CanvasControl1.Panel.Refresh()
                     Assert.False(form.ClosingTopologyGrid1.Visible)
 
                     Key(form, Keys.Escape)
-                    offerClosure(200)
+                    offerClosure()
                     Assert.True(form.ClosingTopologyGrid1.Visible)
                     Key(form, Keys.Escape)
                     form.CanvasControl1.Panel.Refresh()
                     Assert.False(form.ClosingTopologyGrid1.Visible)
 
                     Raise(form, "OnKeyDown", New KeyEventArgs(Keys.F11))
-                    offerClosure(350)
+                    offerClosure()
                     Key(form, Keys.Escape)
                     form.CanvasControl1.Panel.Refresh()
                     Assert.True(form.ClosingTopologyGrid1.Visible)
@@ -302,7 +301,7 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
-        Public Sub I8_ShiftHoldOnASegmentsLengthShowsTheRigidEditThatReleaseCommitsOnce()
+        Public Sub I8_ShiftHoldOnASegmentsLengthOrEndShowsTheRigidEditThatReleaseCommitsOnce()
             Dim shape As PolylineShape = Nothing
             Using form = FormWithInspector(shape)
                 Dim grid = form.InspectorControl.Grid
@@ -311,16 +310,18 @@ Namespace LineBendDrawer.Tests
                 Dim before = shape.Vertices.Select(Function(v) v.Position).ToList()
 
                 ' With Shift the corner after the segment's end moves with it while ▲ is held.
-                DrawingJobTests.Hold(Keys.Shift, True)
-                StepperManager.BeginStepping(grid, form, 1, grid("colLength", RowOf(grid, segment)))
-                DrawingJobTests.Hold(Keys.Shift, False)
-                Pump(800)
-                Dim held = shape.Vertices.Select(Function(v) v.Position).ToList()
-                Assert.NotEqual(before(2), held(2))
-                StepperManager.EndStepping()
-                Assert.Equal(held, shape.Vertices.Select(Function(v) v.Position))
-                UndoManager.Undo()
-                Assert.Equal(before, shape.Vertices.Select(Function(v) v.Position))
+                For Each column In {"colLength", "colEndX"}
+                    DrawingJobTests.Hold(Keys.Shift, True)
+                    StepperManager.BeginStepping(grid, form, 1, grid(column, RowOf(grid, segment)))
+                    DrawingJobTests.Hold(Keys.Shift, False)
+                    Pump(800)
+                    Dim held = shape.Vertices.Select(Function(v) v.Position).ToList()
+                    Assert.NotEqual(before(2), held(2))
+                    StepperManager.EndStepping()
+                    Assert.Equal(held, shape.Vertices.Select(Function(v) v.Position))
+                    UndoManager.Undo()
+                    Assert.Equal(before, shape.Vertices.Select(Function(v) v.Position))
+                Next
             End Using
         End Sub
 
