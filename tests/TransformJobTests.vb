@@ -32,6 +32,15 @@ Namespace LineBendDrawer.Tests
             End Using
         End Sub
 
+        ''' <summary>A triangle with radius-20 bends, closed on its first corner as the drawing tool closes it.</summary>
+        Private Shared Function ClosedTriangle(model As DrawingModel, ParamArray corners As PointF()) As PolylineShape
+            For Each p In corners
+                UndoManager.RegisterAndExecute(New AddVertexToActiveLineCommand(model, model.CreateVertex(p, 20.0F)))
+            Next
+            UndoManager.RegisterAndExecute(New CreateShapeFromActiveLineCommand(model, model.ActiveVertices(0), True))
+            Return model.Shapes.Single()
+        End Function
+
         Private Shared Function Direction(shape As PolylineShape, index As Integer) As Double
             Dim a = shape.Vertices(index).Position, b = shape.Vertices(index + 1).Position
             Return Math.Atan2(b.Y - a.Y, b.X - a.X) * 180.0 / Math.PI
@@ -190,11 +199,7 @@ Namespace LineBendDrawer.Tests
         Public Sub T4_RotationHandleAndUndoKeepTheBendsOfAClosedShape()
             Using form = ShowForm()
                 Dim model = form.DrawingModel
-                For Each p In {New PointF(0, 0), New PointF(150, 0), New PointF(75, 150)}
-                    UndoManager.RegisterAndExecute(New AddVertexToActiveLineCommand(model, model.CreateVertex(p, 20.0F)))
-                Next
-                UndoManager.RegisterAndExecute(New CreateShapeFromActiveLineCommand(model, model.ActiveVertices(0), True))
-                Dim shape = model.Shapes.Single()
+                Dim shape = ClosedTriangle(model, New PointF(0, 0), New PointF(150, 0), New PointF(75, 150))
                 Dim drawn = shape.ActualDrawnLength
                 SelectionManager.SelectAllShapes(model, form)
                 Dim b = SelectionManager.GetOverallSelectionBounds()
@@ -210,11 +215,7 @@ Namespace LineBendDrawer.Tests
         Public Sub T9_T6_T3_T7_AlignFlipRigidTurnAndEqualizeUndoKeepTheBendsOfAClosedShape()
             Using form = ShowForm()
                 Dim model = form.DrawingModel
-                For Each p In {New PointF(150, 0), New PointF(75, 150), New PointF(0, 0)}
-                    UndoManager.RegisterAndExecute(New AddVertexToActiveLineCommand(model, model.CreateVertex(p, 20.0F)))
-                Next
-                UndoManager.RegisterAndExecute(New CreateShapeFromActiveLineCommand(model, model.ActiveVertices(0), True))
-                Dim shape = model.Shapes.Single()
+                Dim shape = ClosedTriangle(model, New PointF(150, 0), New PointF(75, 150), New PointF(0, 0))
                 Dim drawn = shape.ActualDrawnLength
                 Dim firstBend = shape.Vertices(0).StoredBendSweepAngle
 
