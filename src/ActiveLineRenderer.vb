@@ -41,7 +41,7 @@ Public Module ActiveLineRenderer
         ' Use cached VISUAL points for drawing, as this function runs concurrently.
         Dim currentVisualPoint As PointF = VertexPositionCache.GetPosition(vertices(0))
         ' Determine final endpoint for drawing (snap point or CURRENT live mouse pos)
-        Dim endPointForLine As PointF
+        Dim endPointForLine As PointF?
 
         ' A tangent snap takes precedence over a plain snap, which takes precedence over the
         ' live mouse position.
@@ -55,7 +55,7 @@ Public Module ActiveLineRenderer
             endPointForLine = currentMousePos.Value
         Else
             ' Invariant: cannot draw preview without an end location.
-            endPointForLine = PointF.Empty
+            endPointForLine = Nothing
         End If
 
         ' Draw segments between subsequent vertices
@@ -74,8 +74,8 @@ Public Module ActiveLineRenderer
                 ' Check if this is the last segment being actively modified
                 If i = vertices.Count - 1 Then
                     ' Last segment's bend considers the global end point (snap/mouse)
-                    If endPointForLine <> PointF.Empty Then
-                        nextPointForBend = endPointForLine
+                    If endPointForLine.HasValue Then
+                        nextPointForBend = endPointForLine.Value
                     Else
                         ' No snap/mouse point, just draw straight line to the last segment's *visual* end
                         DrawSimpleLine(ctx, currentVisualPoint, VertexPositionCache.GetPosition(currentVertex))
@@ -98,10 +98,10 @@ Public Module ActiveLineRenderer
         End If
 
         ' Draw the guide line to the end point if available
-        If endPointForLine <> PointF.Empty Then
-            ' PointF.Empty is the origin, so a snap or mouse point exactly at (0,0) is treated
-            ' as absent here and in the last segment.
-            DrawVisualGuides(ctx, currentVisualPoint, endPointForLine) ' Using *visual* start (currentVisualPoint) and end point
+        If endPointForLine.HasValue Then
+            ' A snap or mouse point exactly at (0,0) is still a valid end point here and in
+            ' the last segment.
+            DrawVisualGuides(ctx, currentVisualPoint, endPointForLine.Value) ' Using *visual* start (currentVisualPoint) and end point
         End If
     End Sub
 
@@ -182,7 +182,7 @@ Public Module ActiveLineRenderer
 
     Private Sub DrawDimensionsOverlayAtCursor(graphics As Graphics, vertices As IReadOnlyList(Of Vertex), visualMousePos As PointF)
         ' Save graphics state
-        Dim originalTransform = graphics.Transform.Clone()
+        Dim originalTransform = graphics.Transform
 
         ' Finally restores the world transform even if DrawString throws, so later drawing in
         ' the frame keeps world coordinates.
@@ -243,6 +243,7 @@ Public Module ActiveLineRenderer
         Finally
             ' Restore original transform
             graphics.Transform = originalTransform
+            originalTransform.Dispose()
         End Try
     End Sub
 

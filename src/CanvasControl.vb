@@ -289,6 +289,7 @@ Partial Public Class CanvasControl
         End Using
 
         g.Transform = prevTransform
+        prevTransform.Dispose()
     End Sub
 
     Private Sub drawingPanel_MouseDown(sender As Object, e As MouseEventArgs) Handles drawingPanel.MouseDown
