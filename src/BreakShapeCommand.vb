@@ -112,6 +112,8 @@ Public Class BreakShapeCommand
             _newShape.SetVertexReferences(newOriginalVertexList, False)
             ' The result is always open, even when the source shape was closed.
             _newShape.IsClosed = False
+        Else
+            _breakVertex.Position = _stationaryPosition
         End If
 
         ' STEP 5: Update the DrawingModel with the new topology.
