@@ -115,11 +115,15 @@ Public Class CloseOvalCommand
         ' geometry is written again.
         If _createdShape IsNot Nothing Then
             ' --- This is a REDO operation ---
+            _startVertex.OriginalBendDirection = _geometryResult.BendAt2TurnSign
+            _endVertex.OriginalBendDirection = _geometryResult.BendAt2TurnSign
             _drawingModel.ClearActiveLine()
             _drawingModel.AddShape(_createdShape)
 
             ' Re-apply the geometry that was stored in this command instance.
             ApplyGeometryToVertices()
+            TopologyManager.ReconcileAllBendVertices(_drawingModel)
+            _drawingModel.RebuildSpatialIndex()
 
             ' Re-select the newly added shape.
             SelectionManager.ClearSelection(Nothing)
@@ -127,6 +131,9 @@ Public Class CloseOvalCommand
 
             ' Reset interaction state for the next operation.
             ResetInteractionState()
+
+            GraphicsPathCache.Invalidate(_createdShape)
+            _form.CanvasControl1.Panel.Invalidate()
 
             _hasExecuted = True
             Return

@@ -256,6 +256,17 @@ Namespace LineBendDrawer.Tests
                 Assert.NotSame(closed, oval)
                 Assert.True(oval.IsClosed)
                 Assert.Equal(2, oval.Vertices.Count)
+
+                ' Drawn right to left, the oval bends clockwise; redo bends it the same way.
+                Key(form, Keys.Escape)
+                ClickAt(form, 250, 500)
+                ClickAt(form, 50, 500)
+                CloseOnStart(form)
+                oval = form.DrawingModel.Shapes.Last()
+                Dim bends = oval.Vertices.Select(Function(v) (v.OriginalBendDirection, v.StoredBendCenter)).ToList()
+                Key(form, Keys.Control Or Keys.Z)
+                Key(form, Keys.Control Or Keys.Y)
+                Assert.Equal(bends, oval.Vertices.Select(Function(v) (v.OriginalBendDirection, v.StoredBendCenter)))
             End Using
         End Sub
 
