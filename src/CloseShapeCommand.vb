@@ -175,7 +175,20 @@ Public Class CloseShapeCommand
                 ' Capture the actual stored geometry of the closed shape.
                 ClosedShapeDebugOverlay.CaptureActualStoredGeometry(_closedShape, True)
             Catch ex As Exception
-                ' Error handled silently
+                ' The shape is complete at this point; only the overlay capture failed.
+                If _hasExecuted Then Return
+                ' Roll back the partial changes so the active line matches its state before execution.
+                If _closedShape IsNot Nothing Then _drawingModel.RemoveShape(_closedShape)
+                _closedShape = Nothing
+                If _newClosingVertex IsNot Nothing Then _drawingModel.RemoveVertex(_newClosingVertex)
+                If _newTangentVertex IsNot Nothing Then _drawingModel.RemoveVertex(_newTangentVertex)
+                _newClosingVertex = Nothing
+                _newTangentVertex = Nothing
+                _drawingModel.ClearActiveLine()
+                For Each v In _originalActiveVertices
+                    _drawingModel.AddVertexToActiveLine(v)
+                Next
+                Throw
             End Try
         End If
     End Sub
@@ -219,7 +232,7 @@ Public Class CloseShapeCommand
             _hasExecuted = False
 
         Catch ex As Exception
-            ' Error handled silently
+            Throw
         End Try
     End Sub
 
