@@ -183,7 +183,7 @@ Public Module ClosingSequenceSimulator
         Dim lastVertex As Vertex = newPersonVertex
 
         ' newPersonVertex is set only when a replay reached the drawing phase with two or more
-        ' active vertices. It is never reset, so a vertex from an earlier replay may be reported.
+        ' active vertices. It is cleared at the start of each replay's bend setup.
         If lastVertex IsNot Nothing Then
             ' Get the actual geometry values
             Dim geom As Vertex = lastVertex
@@ -261,6 +261,7 @@ Public Module ClosingSequenceSimulator
                 ' Prime the mouse world position for the simulation.
                 ' Critical to allow "P2_SecondVertex" to know what it has to snape on .
                 InteractionState.CurrentMouseWorldPosition = closingP1
+                newPersonVertex = Nothing
 
                 ' Bend setup needs the resume to have entered drawing with at least two active
                 ' vertices. Otherwise it is skipped, but the shape command below still runs.
