@@ -44,7 +44,7 @@ Public Module ConnectionRenderer
             Dim anchoredCenter As PointF = GetShapeCenter(anchoredShape) ' Anchor dot is at the anchored shape's center
 
             ' Draw line from source center to anchor point (anchored shape's center)
-            If Not sourceCenter.IsEmpty AndAlso Not anchoredCenter.IsEmpty Then
+            If sourceShape IsNot Nothing AndAlso sourceShape.Vertices.Count > 0 AndAlso anchoredShape IsNot Nothing AndAlso anchoredShape.Vertices.Count > 0 Then
                 ctx.G.DrawLine(indicatorLinePen, sourceCenter, anchoredCenter)
                 Dim anchorRadius As Single = ctx.IndicatorRadius()
                 ' Radius is converted to a bounding box, so the dot is centred on the anchored
@@ -59,7 +59,6 @@ Public Module ConnectionRenderer
     ''' <param name="shape">The shape to calculate the center for.</param>
     ''' <returns>A PointF representing the geometric center, or PointF.Empty if the shape is null or has no vertices.</returns>
     Friend Function GetShapeCenter(shape As PolylineShape) As PointF
-        ' Returning PointF.Empty here is what callers test for with IsEmpty.
         If shape Is Nothing OrElse shape.Vertices.Count = 0 Then Return PointF.Empty
 
         Dim avgX As Single = 0

@@ -173,7 +173,7 @@ Public Class GroupDragHandler
                 If TypeOf obj Is PolylineShape Then
                     Dim shape = DirectCast(obj, PolylineShape)
                     Dim centroid = ConnectionRenderer.GetShapeCenter(shape)
-                    If Not centroid.IsEmpty Then
+                    If shape.Vertices.Count > 0 Then
                         ctx.G.DrawLine(pen, averageCenter, centroid)
                     End If
                 ElseIf TypeOf obj Is SuperGroup Then
@@ -195,9 +195,7 @@ Public Class GroupDragHandler
 
                     If totalVertices_sg > 0 Then
                         Dim centroid = New PointF(totalX_sg / totalVertices_sg, totalY_sg / totalVertices_sg)
-                        If Not centroid.IsEmpty Then
-                            ctx.G.DrawLine(pen, averageCenter, centroid)
-                        End If
+                        ctx.G.DrawLine(pen, averageCenter, centroid)
                     End If
                 End If
             Next

@@ -92,9 +92,8 @@ Public Module SelectionRenderer
             Else
                 Continue For
             End If
-            ' PointF.IsEmpty is true exactly at (0, 0), so an item centred on the origin gets
-            ' no connector line.
-            If Not itemCenter.IsEmpty Then
+            ' A shape without vertices has no centre and gets no connector line.
+            If Not (TypeOf item Is PolylineShape AndAlso DirectCast(item, PolylineShape).Vertices.Count = 0) Then
                 ctx.G.DrawLine(armaturePen, center, itemCenter)
             End If
         Next
