@@ -218,6 +218,11 @@ Namespace LineBendDrawer.Tests
                 Click(VertexMenu(form, c).Items, "Add All to New Group")
                 Dim joined = form.DrawingModel.SuperGroups.Single()
                 Assert.Equal(4, joined.MemberShapes.Count)
+                ' Redo takes the two old groups, which undo brought back, away again.
+                Key(form, Keys.Control Or Keys.Z)
+                Assert.Equal(2, form.DrawingModel.SuperGroups.Count)
+                Key(form, Keys.Control Or Keys.Y)
+                Assert.Same(joined, form.DrawingModel.SuperGroups.Single())
             End Using
         End Sub
 
