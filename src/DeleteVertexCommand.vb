@@ -22,6 +22,8 @@ Public Class DeleteVertexCommand
     Private _vertexOriginalBendDirection As Integer
     Private _prevNeighborRadius As Single?
     Private _nextNeighborRadius As Single?
+    Private _vertexReferenceRemoved As Boolean = False ' Tracks if Execute removed the vertex reference
+    Private ReadOnly _forcedBendVertices As New List(Of Vertex) ' Vertices whose bend direction Execute set to 1
 
     ''' <summary>
     ''' Initializes a new instance of the DeleteVertexCommand class.
@@ -115,6 +117,7 @@ Public Class DeleteVertexCommand
 
         ' Proceed with deletion
         Me._shape.RemoveVertexReference(Me._vertex)
+        Me._vertexReferenceRemoved = True
 
         ' Dissolve logic performed during execute
         If shapeShouldBeDeleted Then
@@ -138,7 +141,10 @@ Public Class DeleteVertexCommand
                 ' ALWAYS force a standard convex bend (+1) for all vertices in this simple shape.
                 ' Adjacent convex bends naturally form a simple lens shape when closed.
                 For Each v In Me._shape.Vertices
-                    If v.OriginalBendDirection = 0 Then v.OriginalBendDirection = 1
+                    If v.OriginalBendDirection = 0 Then
+                        v.OriginalBendDirection = 1
+                        Me._forcedBendVertices.Add(v)
+                    End If
                 Next v
             End If
 
@@ -158,7 +164,19 @@ Public Class DeleteVertexCommand
 
         End If
     End Sub
+    Private Sub RestoreNeighborBendRadii()
+        Dim count = Me._shape.VertexCount
+        If _prevNeighborRadius.HasValue Then
+            Dim v = Me._shape.GetVertexAt(If(Me._vertexIndex > 0, Me._vertexIndex - 1, count - 1))
+            If v IsNot Nothing Then v.BendRadius = _prevNeighborRadius.Value
+        End If
+        If _nextNeighborRadius.HasValue Then
+            Dim v = Me._shape.GetVertexAt(If(Me._vertexIndex < count - 1, Me._vertexIndex + 1, 0))
+            If v IsNot Nothing Then v.BendRadius = _nextNeighborRadius.Value
+        End If
+    End Sub
     Public Sub UnExecute() Implements ICommand.UnExecute
+        If Not Me._vertexReferenceRemoved Then Return
         ' The shape and vertex go back into the model before the reference is reinserted and
         ' the segments are rebuilt.
         If Me._shapeWasDeleted Then
@@ -175,6 +193,8 @@ Public Class DeleteVertexCommand
             ' Reinserts at the index captured before the delete, so the vertex returns to its
             ' old place in the path.
             Me._shape.InsertVertexReference(Me._vertexIndex, Me._vertex) ' Re-insert reference directly
+            Me._vertexReferenceRemoved = False
+            RestoreNeighborBendRadii()
         End If
         If Me._vertex IsNot Nothing Then
             Me._vertex.BendRadius = _vertexBendRadius
@@ -184,6 +204,10 @@ Public Class DeleteVertexCommand
             ' use the old position and bend.
             Me._vertex.Position = _vertexPosition
         End If
+        For Each v In Me._forcedBendVertices
+            v.OriginalBendDirection = 0
+        Next v
+        Me._forcedBendVertices.Clear()
         Me._shape.RebuildSegmentsFromVertices()
         ' Update timestamps for restored vertices
         UpdateVertexTimestamps()

@@ -183,6 +183,23 @@ Namespace LineBendDrawer.Tests
                 Assert.DoesNotContain(corner, shape.Vertices)
                 UndoManager.Undo()
                 Assert.Same(corner, shape.Vertices(1))
+
+                ' A closed triangle drops to a lens; a delete there does nothing, and undo puts back the same vertices and bends.
+                Dim model = form.DrawingModel
+                For Each p In {New PointF(500, 100), New PointF(700, 100), New PointF(600, 300)}
+                    UndoManager.RegisterAndExecute(New AddVertexToActiveLineCommand(model, model.CreateVertex(p, 0F)))
+                Next
+                UndoManager.RegisterAndExecute(New CreateShapeFromActiveLineCommand(model, model.ActiveVertices(0), True))
+                Dim closed = model.Shapes.Last()
+                Dim vertices = closed.Vertices.ToList()
+                Dim directions = vertices.Select(Function(v) v.OriginalBendDirection).ToList()
+                Click(VertexMenu(form, closed, vertices(2)), "&Delete Vertex")
+                Click(VertexMenu(form, closed, vertices(1)), "&Delete Vertex")
+                Assert.Equal(2, closed.VertexCount)
+                UndoManager.Undo()
+                UndoManager.Undo()
+                Assert.Equal(vertices, closed.Vertices)
+                Assert.Equal(directions, vertices.Select(Function(v) v.OriginalBendDirection))
             End Using
         End Sub
 
