@@ -496,7 +496,7 @@ Public Module DiagnosticRenderer
 
         ' The world transform is saved so it can be restored in Finally, even if label drawing
         ' throws.
-        Dim originalTransform As Drawing2D.Matrix = ctx.G.Transform.Clone()
+        Dim originalTransform As Drawing2D.Matrix = ctx.G.Transform
         Try
             ' With the transform reset, the font size, offsets and point size below are all in
             ' screen pixels.
@@ -523,6 +523,7 @@ Public Module DiagnosticRenderer
             End Using
         Finally
             ctx.G.Transform = originalTransform
+            originalTransform.Dispose()
         End Try
     End Sub
     ''' <summary>
