@@ -98,7 +98,7 @@ Public Module DragHandlerUtils
         Next
 
         ' Reconcile any non-closed shapes that don't need special handling.
-        If visited.Count = 0 Then
+        If visited.Count = 0 OrElse verticesToUpdate.Count > 1 Then
             For Each v In verticesToUpdate : drawingModel.UpdateBendConnections(v) : Next
             TopologyManager.ReconcileAllBendVertices(drawingModel)
         End If
