@@ -124,10 +124,18 @@ Public Module DrawingStateManager
         Else
             ' If middle button released and we were in DrawingAndPanning mode, exit it
             If _currentMode = DrawingMode.DrawingAndPanning Then
-                ' This intermediate NormalDraw is compared against newMode below, so if the keys
-                ' also give NormalDraw, no redraw is requested from this method.
+                ' This intermediate NormalDraw is compared against newMode below, so a redraw is
+                ' requested here for leaving the combined mode.
                 SetMode(DrawingMode.NormalDraw) ' Will be adjusted below based on other keys
+                If _formReference?.CanvasControl1 IsNot Nothing Then
+                    _formReference.CanvasControl1.RequestFullRedraw()
+                End If
             End If
+        End If
+
+        ' Sticky right-click modes persist until ClearRightClickMode is called
+        If _currentMode = DrawingMode.NormalRightClick OrElse _currentMode = DrawingMode.CtrlSelect Then
+            Return
         End If
 
         ' Calculate current modifier states
