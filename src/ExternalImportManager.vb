@@ -47,7 +47,7 @@ Public Module ExternalImportManager
 
         ' --- PLACEMENT LOGIC ---
         Dim screenCenterWorld As PointF = ViewManager.ScreenToWorld(
-            form.CanvasControl1.Panel.PointToClient(New Point(form.Width \ 2, form.Height \ 2)))
+            form.CanvasControl1.Panel.PointToClient(New Point(form.Left + form.Width \ 2, form.Top + form.Height \ 2)))
 
         ' All pasted shapes move by one shared offset, so their layout relative to each other is
         ' kept. For example, x from 10 to 30 has centre 20; with the view centre at 100, deltaX is
@@ -113,7 +113,7 @@ Public Module ExternalImportManager
                     isClosed = True
                     PointList.RemoveAt(PointList.Count - 1)
                 Else
-                    isClosed = True
+                    isClosed = False
                 End If
             End If
             newPolyline.IsClosed = isClosed

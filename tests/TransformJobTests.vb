@@ -341,7 +341,7 @@ Namespace LineBendDrawer.Tests
                 Assert.True(ExternalImportManager.TryPasteFromExternalClipboard(form))
 
                 Dim shape = form.DrawingModel.Shapes.Single()
-                Assert.True(shape.IsClosed)
+                Assert.False(shape.IsClosed)
                 Assert.Equal(3, shape.VertexCount)
                 Assert.Equal(100.0, Length(shape, 0), 3)
                 Assert.Equal(50.0, Length(shape, 1), 3)
