@@ -402,8 +402,10 @@ Public Class Form1
         ShowNotification($"Closing Topology Grid closed", NotificationType.Info)
       Else
         ShowClosingTopologyGrid()
-        _closingGridExplicitlyOpened = True
-        ShowNotification($"Closing Topology Grid opened", NotificationType.Info)
+        If Not mainSplitContainer.Panel1Collapsed Then
+          _closingGridExplicitlyOpened = True
+          ShowNotification($"Closing Topology Grid opened", NotificationType.Info)
+        End If
       End If
     End If
   End Sub
