@@ -21,7 +21,7 @@ Public Module GeometryIntersection
         End If
 
         ' A segment with an endpoint inside the rectangle intersects it
-        If rect.Contains(start) OrElse rect.Contains(endPt) Then
+        If ContainsInclusive(rect, start) OrElse ContainsInclusive(rect, endPt) Then
             Return True
         End If
 
@@ -62,6 +62,11 @@ Public Module GeometryIntersection
         Dim u = -((a1.X - a2.X) * (a1.Y - b1.Y) - (a1.Y - a2.Y) * (a1.X - b1.X)) / denom
 
         Return t >= 0 AndAlso t <= 1 AndAlso u >= 0 AndAlso u <= 1
+    End Function
+
+    Private Function ContainsInclusive(rect As RectangleF, p As PointF) As Boolean
+        Return p.X >= rect.Left AndAlso p.X <= rect.Right AndAlso
+               p.Y >= rect.Top AndAlso p.Y <= rect.Bottom
     End Function
 
 End Module
