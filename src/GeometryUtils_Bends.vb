@@ -258,9 +258,9 @@ Public Module GeometryUtils_Bends
         ' Calculate angle between lines
         Dim dot = v1.X * v2.X + v1.Y * v2.Y
         ' v1 and v2 both point away from p1. A dot near 1 means both segments leave p1 the same
-        ' way and returns Single.MaxValue. A dot near -1 means p1 lies on a straight run and
+        ' way and returns 0. A dot near -1 means p1 lies on a straight run and
         ' returns 0.
-        If dot > 0.9999F Then Return Single.MaxValue ' Lines are parallel (same direction)
+        If dot > 0.9999F Then Return 0 ' Lines are parallel (same direction)
         If dot < -0.9999F Then Return 0 ' Lines are anti-parallel (opposite directions)
 
         Dim angle = Math.Acos(dot)
@@ -270,7 +270,7 @@ Public Module GeometryUtils_Bends
         ' This applies whether using formula or manual distances since both create arc-based geometry
         Dim tanHalfAngle = Math.Tan(angle / 2)
 
-        If tanHalfAngle < 0.0001F Then Return Single.MaxValue
+        If tanHalfAngle < 0.0001F Then Return 0
 
         ' Inverse of the setback formula: the radius whose setback r/tan(θ/2) equals the shorter
         ' segment. Example: 90° with minLen 10 gives 10; 60° gives 5.77.
