@@ -36,6 +36,11 @@ Public Module GraphicsPathCache
     Private pathsRebuiltThisFrame As Integer = 0
 
     ''' <summary>
+    ''' Shared empty path returned for shapes with fewer than two vertices.
+    ''' </summary>
+    Private ReadOnly emptyPath As New GraphicsPath()
+
+    ''' <summary>
     ''' Clears per-frame usage statistics and removes paths not used since the last call.
     '''
     ''' RATIONALE: If a cached path is not used in a frame, it is removed to free memory,
@@ -100,10 +105,10 @@ Public Module GraphicsPathCache
     ''' Caller must ensure single-threaded access (WinForms UI thread)
     ''' </summary>
     Public Function GetPath(shape As PolylineShape, drawingModel As DrawingModel) As GraphicsPath
-        ' Shapes with fewer than two vertices get a fresh empty path that is not stored in the
-        ' cache, and nothing in this module disposes it.
+        ' Shapes with fewer than two vertices get one shared empty path that is not stored in the
+        ' cache and stays owned by this module.
         If shape Is Nothing OrElse shape.VertexCount < 2 Then
-            Return New GraphicsPath()
+            Return emptyPath
         End If
 
         ' Get the max timestamp from all vertices in this shape
