@@ -20,9 +20,7 @@ Public Class IndependentBendClickHandler
         InteractionState.CurrentSnapPhase = SnapPhase.Inactive
 
         form.ShowNotification(notificationText, NotificationType.Info)
-        ' Update paints only regions already invalidated. It does not invalidate the panel
-        ' itself.
-        form.CanvasControl1.Panel.Update()
+        form.CanvasControl1.Panel.Invalidate()
     End Sub
 
     Public Sub HandleLeftClick(form As Form1) Implements IClickHandler.HandleLeftClick
