@@ -179,7 +179,7 @@ Public Class InspectorControl
     Private Function IsCellEditable(cell As DataGridViewCell) As Boolean
         If cell Is Nothing OrElse Not cell.Visible OrElse cell.ReadOnly Then Return False
         ' Cells showing the empty placeholder are skipped even in editable columns.
-        If CStr(cell.Value).Equals(DataConstants.EMPTY_PLACEHOLDER, StringComparison.OrdinalIgnoreCase) Then Return False
+        If String.Equals(Convert.ToString(cell.Value), DataConstants.EMPTY_PLACEHOLDER, StringComparison.OrdinalIgnoreCase) Then Return False
         Dim row = TryCast(dgvInspector.Rows(cell.RowIndex).DataBoundItem, InspectorGridManager.InspectorRow)
         If row Is Nothing Then Return False
         Dim propertyName = dgvInspector.Columns(cell.ColumnIndex).DataPropertyName
