@@ -353,9 +353,9 @@ Module KeyboardManager
             Dim keyDirection = If(e.KeyCode = Keys.Right, New PointF(1, 0), New PointF(-1, 0))
             Dim dotProduct = (keyDirection.X * referenceDirection.X) + (keyDirection.Y * referenceDirection.Y)
             Dim moveMultiplier As Integer = Math.Sign(dotProduct)
-            ' A vertical reference line gives a dot product of 0. Both keys then move in the same
-            ' direction, +referenceDirection.
-            If moveMultiplier = 0 Then moveMultiplier = 1
+            ' A vertical reference line gives a dot product of 0. Right then moves along
+            ' +referenceDirection and Left along -referenceDirection.
+            If moveMultiplier = 0 Then moveMultiplier = If(e.KeyCode = Keys.Right, 1, -1)
 
             Dim delta As New PointF(referenceDirection.X * moveAmount * moveMultiplier, referenceDirection.Y * moveAmount * moveMultiplier)
 

@@ -132,6 +132,21 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub T3_CtrlLeftAndRightSlideAlongAVerticalReferenceInOppositeWays()
+            Using form = ShowForm()
+                Dim shape = DrawLine(form.DrawingModel, New PointF(0, 0), New PointF(0, 100))
+                SelectionManager.SelectGeometricRegion(New RectangleF(-10, -10, 20, 120), form.DrawingModel)
+
+                KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(Keys.Control Or Keys.Right))
+                KeyboardManager.Handle_Form_KeyUp(form, New KeyEventArgs(Keys.Right))
+                Assert.Equal(1.0F, Math.Abs(shape.Vertices(0).Position.Y))
+                KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(Keys.Control Or Keys.Left))
+                KeyboardManager.Handle_Form_KeyUp(form, New KeyEventArgs(Keys.Left))
+                Assert.Equal(New PointF(0, 0), shape.Vertices(0).Position)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub T3_DraggingAMarqueeSelectedBentCornerMovesTheSelectionRigidly()
             Using form = ShowForm()
                 Dim shape = DrawLine(form.DrawingModel, New PointF(0, 0), New PointF(100, 0), New PointF(100, 50))
