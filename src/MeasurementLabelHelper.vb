@@ -189,7 +189,7 @@ Friend Module MeasurementLabelHelper
     Private Sub DrawMeasurementText(g As Graphics, text As String, worldPos As PointF, color As Color)
 
         ' Save current transform and reset to screen space
-        Dim savedTransform = g.Transform.Clone()
+        Dim savedTransform = g.Transform
 
         ' The identity transform lets the 8pt font and the box be measured and drawn in screen
         ' pixels, so labels keep one size at any zoom. Finally puts back the world transform even
@@ -233,6 +233,7 @@ Friend Module MeasurementLabelHelper
         Finally
             ' **CRITICAL: Restore transform so next measurement draws correctly**
             g.Transform = savedTransform
+            savedTransform.Dispose()
         End Try
     End Sub
 
@@ -244,7 +245,7 @@ Friend Module MeasurementLabelHelper
                                    rotation As Single, color As Color)
 
         ' Save current transform and reset to screen space
-        Dim savedTransform = g.Transform.Clone()
+        Dim savedTransform = g.Transform
 
         Try
             g.ResetTransform()
@@ -284,6 +285,7 @@ Friend Module MeasurementLabelHelper
         Finally
             ' Restore transform so next measurement draws correctly
             g.Transform = savedTransform
+            savedTransform.Dispose()
         End Try
     End Sub
 
