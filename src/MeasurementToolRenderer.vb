@@ -476,7 +476,7 @@ Public Module MeasurementToolRenderer
 
         ' The world transform is cleared so labels are laid out in screen pixels at a fixed 8 pt
         ' at any zoom. Finally restores the transform even if drawing throws.
-        Dim originalTransform = g.Transform.Clone()
+        Dim originalTransform = g.Transform
         Try
             g.ResetTransform()
             Dim screenPos = ViewManager.WorldToScreen(worldPosition)
@@ -505,6 +505,7 @@ Public Module MeasurementToolRenderer
             End Using
         Finally
             g.Transform = originalTransform
+            originalTransform.Dispose()
         End Try
     End Sub
 
@@ -512,7 +513,7 @@ Public Module MeasurementToolRenderer
                                               color As Color)
         ' Same screen-space approach as DrawMeasurementText, with an extra Save/Restore around the
         ' rotation. If drawing throws, Restore is skipped but Finally still resets the transform.
-        Dim originalTransform = g.Transform.Clone()
+        Dim originalTransform = g.Transform
         Try
             g.ResetTransform()
             Dim screenPos = ViewManager.WorldToScreen(worldPosition)
@@ -540,6 +541,7 @@ Public Module MeasurementToolRenderer
             g.Restore(savedState)
         Finally
             g.Transform = originalTransform
+            originalTransform.Dispose()
         End Try
     End Sub
 
