@@ -111,6 +111,7 @@ Public Module MeasurementTool_Core
         ' Matches by Id rather than by whole-structure equality, because the caller's copy may
         ' differ in hover state or label position.
         measurementList.RemoveAll(Function(m) m.Id = measurement.Id)
+        hiddenMeasurementIds.Remove(measurement.Id)
     End Sub
 
     ' Updates a measurement in the measurement list by ID
@@ -156,7 +157,8 @@ Public Module MeasurementTool_Core
     Public ReadOnly Property VisibleMeasurementCount As Integer
         Get
             ' Correct only while every Id in the hidden set still belongs to a measurement in
-            ' the list; DeleteMeasurement and ClearAllMeasurements remove the Id from both.
+            ' the list; DeleteMeasurement, RemoveMeasurement and ClearAllMeasurements remove the
+            ' Id from both.
             Return measurementList.Count - hiddenMeasurementIds.Count
         End Get
     End Property
