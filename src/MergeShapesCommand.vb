@@ -246,6 +246,15 @@ Public Class MergeShapesCommand
             Next
         Next
 
+        ' An end vertex shared by more than two shape ends is a branch point, even when every
+        ' shape still has at most two neighbours.
+        Dim endVertices As List(Of LineBendDrawer.Vertex) = Me._initialShapes.
+            SelectMany(Function(s) {s.Vertices.First(), s.Vertices.Last()}).ToList()
+        If endVertices.Any(Function(v) endVertices.Where(Function(o) o Is v).Count() > 2) Then
+            Me._isExecutable = False
+            Return
+        End If
+
         ' A valid chain must have 0 or 2 "ends". 0 means it's a closed loop.
         Dim endPointCount As Integer = adjacencyList.Values.
             Where(Function(neighbors) neighbors.Count <= 1).

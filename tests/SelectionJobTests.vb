@@ -240,6 +240,11 @@ Namespace LineBendDrawer.Tests
 
                 UndoManager.Undo()
                 Assert.Equal({a, b}, form.DrawingModel.Shapes)
+
+                ' Three arms meeting at one vertex are a branch, not a chain.
+                DrawFrom(form.DrawingModel, a.Vertices(1), New PointF(200, 0))
+                SelectionManager.SelectAllShapes(form.DrawingModel, form)
+                Assert.Null(FindItem(VertexMenu(form, a).Items, "Merge Selection"))
             End Using
         End Sub
 
