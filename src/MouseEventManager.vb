@@ -289,7 +289,7 @@ Public Class DrawingHandler
     End Sub
 
     Public Sub HandleMouseMove(form As Form1, e As MouseEventArgs) Implements IMouseInteractionHandler.HandleMouseMove
-        _constraintType = DrawingConstraintType.None ' Re-evaluate constraints on every move
+        If Not DrawingConstraintTypeHelper.IsRadiusAdjust(_constraintType) Then _constraintType = DrawingConstraintType.None ' Re-evaluate constraints on every move, except during a radius adjustment
 
         ' Grid snapping happens before the angle constraint. The constraint therefore projects
         ' from a grid point, and its result may be off the grid.
@@ -313,11 +313,12 @@ Public Class DrawingHandler
     End Sub
 
     Public Sub HandleMouseUp(form As Form1, e As MouseEventArgs) Implements IMouseInteractionHandler.HandleMouseUp
-        If DrawingConstraintTypeHelper.IsRadiusAdjust(_constraintType) Then
+        Dim wasRadiusAdjust As Boolean = DrawingConstraintTypeHelper.IsRadiusAdjust(_constraintType)
+        If wasRadiusAdjust Then
             FinalizeRadiusAdjustment(form)
         End If
 
-        If e.Button = MouseButtons.Left Then
+        If e.Button = MouseButtons.Left AndAlso Not wasRadiusAdjust Then
             FinalizeRightClickAdjustment(form, e)
         ElseIf e.Button = MouseButtons.Right Then
             ClickManager.HandleRightClick(form)

@@ -192,6 +192,32 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub D6_AMoveDuringTheAltPressKeepsAdjusting_AndTheLeftReleasePlacesNoClickCross()
+            Using form = NewDrawing(20D)
+                ClickAt(form, 50, 50)
+                ClickAt(form, 250, 50)
+                Dim last = form.DrawingModel.ActiveVertices.Last()
+                form.ToolbarControl1.ShowClickCross = True
+                Try
+                    Hold(Keys.Alt, True)
+                    Dim press As New MouseEventArgs(MouseButtons.Left, 1, 400, 300, 0)
+                    MouseEventManager.Handle_DrawingPanel_MouseDown(form, press)
+                    MouseEventManager.Handle_DrawingPanel_MouseMove(form, New MouseEventArgs(MouseButtons.Left, 0, 410, 300, 0))
+                    Pump(300)
+                    MouseEventManager.Handle_DrawingPanel_MouseUp(form, press)
+                Finally
+                    Hold(Keys.Alt, False)
+                End Try
+
+                Assert.True(last.BendRadius < 19.0F)
+                Assert.Empty(form.DrawingModel.ClickPoints)
+                Key(form, Keys.Control Or Keys.Z)
+                Assert.Equal(20.0F, last.BendRadius)
+                Assert.Equal(2, form.DrawingModel.ActiveVertices.Count)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub D7_ShiftClickResumesAnOpenShape_OrConnectsTheLineToAVertex()
             Using form = NewDrawing(20D)
                 Dim shape = DrawLine(form.DrawingModel, New PointF(50, 50), New PointF(250, 50), New PointF(250, 200))
