@@ -42,6 +42,7 @@ Public Class MoveVertexCommand
         command._newTangentDistance = newTangentDistance
         command._drawingModel = drawingModel
         command._originalBendRadius = parentVertex.BendRadius
+        command._originalBulgeFactor = parentVertex.BulgeFactor
         Return command
     End Function
 
@@ -143,6 +144,7 @@ Public Class MoveVertexCommand
             Case MoveType.TangentAdjust
                 _parentVertex.TangentDistance = _originalTangentDistance
                 _parentVertex.BendRadius = _originalBendRadius
+                _parentVertex.BulgeFactor = _originalBulgeFactor
 
             Case MoveType.BulgeAdjust
                 _parentVertex.BulgeFactor = _originalBulgeFactor
