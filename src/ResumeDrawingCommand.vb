@@ -8,6 +8,8 @@ Public Class ResumeDrawingCommand
     Private ReadOnly _shapeToResume As PolylineShape
     Private ReadOnly _clickedVertex As Vertex ' The vertex that was clicked to start the resume action.
     Private ReadOnly _originalActiveVertices As List(Of Vertex)
+    Private ReadOnly _originalPhase As InteractionPhase
+    Private ReadOnly _originalDrawingPhase As DrawingPhase
 
     Public Sub New(drawingModel As DrawingModel, shapeToResume As PolylineShape, clickedVertex As Vertex)
         _drawingModel = drawingModel
@@ -15,6 +17,8 @@ Public Class ResumeDrawingCommand
         _clickedVertex = clickedVertex
         ' Copied at construction. UnExecute restores this line after putting the shape back.
         _originalActiveVertices = drawingModel.ActiveVertices.ToList() ' Save the state for unexecute.
+        _originalPhase = InteractionState.Phase
+        _originalDrawingPhase = InteractionState.CurrentDrawingPhase
     End Sub
 
     Public Sub Execute() Implements ICommand.Execute
@@ -69,6 +73,9 @@ Public Class ResumeDrawingCommand
         If _originalActiveVertices.Count = 0 Then
             InteractionState.Phase = InteractionPhase.Idle
             InteractionState.CurrentDrawingPhase = DrawingPhase.WaitingForFirstPoint
+        Else
+            InteractionState.Phase = _originalPhase
+            InteractionState.CurrentDrawingPhase = _originalDrawingPhase
         End If
         TopologyManager.ReconcileAllBendVertices(_drawingModel)
     End Sub

@@ -248,6 +248,21 @@ Namespace LineBendDrawer.Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub D7_UndoingAResumeDuringALineGivesTheLineItsDrawingPhaseBack()
+            Using form = NewDrawing(20D)
+                Dim shape = DrawLine(form.DrawingModel, New PointF(50, 300), New PointF(250, 300), New PointF(250, 400))
+                Key(form, Keys.Escape) ' the new shape is selected
+                ClickAt(form, 50, 50)
+                ClickAt(form, 250, 50)
+                Dim phase = InteractionState.CurrentDrawingPhase
+                UndoManager.RegisterAndExecute(New ResumeDrawingCommand(form.DrawingModel, shape, shape.Vertices.Last()))
+                Key(form, Keys.Control Or Keys.Z)
+                Assert.Equal(2, form.DrawingModel.ActiveVertices.Count)
+                Assert.Equal(phase, InteractionState.CurrentDrawingPhase)
+            End Using
+        End Sub
+
         ''' <summary>Shift locks onto the start vertex, a paint stores the closing preview, then the click closes.</summary>
         Private Shared Sub CloseOnStart(form As Form1)
             Dim start = form.DrawingModel.ActiveVertices(0).Position
