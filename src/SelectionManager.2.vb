@@ -324,19 +324,18 @@ Public Module SelectionManager
     ''' Obtient la forme qui possède un vertex donné
     ''' </summary>
     Public Function GetOwnerShapeForVertex(vertex As Vertex) As PolylineShape
-        ' A vertex that is not found (IndexOf = -1), or an index past the end of the shape
-        ' list, gives Nothing.
+        ' A vertex that no shape holds gives Nothing.
         If vertex Is Nothing Then Return Nothing
 
         Dim vertices As List(Of Vertex) = CanvasManager.GetAllVertices()
         Dim shapes As List(Of PolylineShape) = CanvasManager.GetPolylineShapes()
 
-        ' The owner is found by position. The vertex's index in GetAllVertices is used
-        ' directly as an index into GetPolylineShapes.
-        Dim index As Integer = vertices.IndexOf(vertex)
-        If index >= 0 AndAlso index < shapes.Count Then
-            Return shapes(index)
-        End If
+        ' The owner is the shape whose own vertex list holds the vertex.
+        For Each shape In shapes
+            If shape IsNot Nothing AndAlso shape.Vertices IsNot Nothing AndAlso shape.Vertices.Contains(vertex) Then
+                Return shape
+            End If
+        Next
 
         Return Nothing
     End Function
@@ -408,10 +407,9 @@ Public Module SelectionManager
         If (vertices.Count > 0) Then
             ' Calculate vertices bounds manually
             Dim verticesBounds = CalculateRectangleFromVertices(vertices)
-            ' RectangleF.IsEmpty is true when Width or Height is zero or less. A flat shape
-            ' box, such as one horizontal line, is replaced by the vertex box instead of being
-            ' unioned with it.
-            If (totalBounds.IsEmpty) Then
+            ' The vertex box is used alone only when no shape is selected; a flat shape box,
+            ' such as one horizontal line, is unioned with it.
+            If (shapes.Count = 0) Then
                 totalBounds = GeometryUtils_Core.CloneRectangleF(verticesBounds) ' Use Core version
             Else
                 totalBounds = RectangleF.Union(totalBounds, verticesBounds)
