@@ -49,7 +49,7 @@ Public Module SelectionMenuBuilder
                 hasOpenDialog = True
 
                 ' Case B: Add select individual vertex option if the vertex is the only one in the list
-            ElseIf targetVertex IsNot Nothing AndAlso SelectionManager.SelectedIndividualVerticies.Count = 0 Then
+            ElseIf targetVertex IsNot Nothing AndAlso SelectionManager.SelectedIndividualVerticies.Count = 1 Then
                 Dim menuItemText As String = $"Select &Vertex"
                 ' Unlike the shape item above, this selects the vertex without clearing the
                 ' existing selection first.
