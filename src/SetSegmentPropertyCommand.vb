@@ -39,7 +39,7 @@ Public Class SetSegmentPropertyCommand
 
         ' Store initial positions of all downstream vertices
         Dim parentShape = _segment.ParentShape
-        Dim startIndex = parentShape.Vertices.IndexOf(_segment.EndVertex)
+        Dim startIndex = If(parentShape Is Nothing, -1, parentShape.Vertices.IndexOf(_segment.EndVertex))
         If startIndex >= 0 Then
             For i As Integer = startIndex To parentShape.Vertices.Count - 1
                 _downstreamVertexInitialPositions.Add(parentShape.Vertices(i).Position)
@@ -66,7 +66,7 @@ Public Class SetSegmentPropertyCommand
         ' Undo matches captured positions to vertices by offset from the end vertex's current
         ' index. Entries past the end of the shape are skipped, and vertices before the end vertex
         ' are not restored.
-        Dim startIndex = parentShape.Vertices.IndexOf(_segment.EndVertex)
+        Dim startIndex = If(parentShape Is Nothing, -1, parentShape.Vertices.IndexOf(_segment.EndVertex))
         If startIndex >= 0 Then
             For i As Integer = 0 To _downstreamVertexInitialPositions.Count - 1
                 If startIndex + i < parentShape.Vertices.Count Then
