@@ -100,7 +100,9 @@ Public Class ShapeLibraryControl
                 ' without an image.
                 Try
                     Using ms As New IO.MemoryStream(template.ThumbnailBytes)
-                        thumbImage = Image.FromStream(ms)
+                        Using decoded As Image = Image.FromStream(ms)
+                            thumbImage = New Bitmap(decoded)
+                        End Using
                     End Using
                 Catch ex As Exception
 
@@ -111,6 +113,7 @@ Public Class ShapeLibraryControl
             ' 只有成功生成图像才添加到列表中，索引对应 imgList 中的位置
             If thumbImage IsNot Nothing Then
                 imgListThumbnails.Images.Add(thumbImage)
+                thumbImage.Dispose()
                 ' Counts only the images actually added, not the items, so ImageIndex stays
                 ' aligned with imgListThumbnails when some templates have no usable thumbnail.
                 ' Example: with thumbnails missing on the second of three templates, the images
@@ -307,7 +310,9 @@ Public Class ShapeLibraryControl
             ' 允许放置到目标节点
             e.Effect = DragDropEffects.Move
             ' 高亮目标节点
+            _isBuilding = True
             tvCategories.SelectedNode = targetNode
+            _isBuilding = False
         End If
     End Sub
 
