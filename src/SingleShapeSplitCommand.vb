@@ -15,7 +15,7 @@ Public Class SingleShapeSplitCommand
     Private ReadOnly _originalShape As LineBendDrawer.PolylineShape
     Private ReadOnly _splitVertex As LineBendDrawer.Vertex
     ''' <summary>
-    ''' The split vertex is moved here on the first Execute and returned to its old position on
+    ''' The split vertex is moved here on each Execute and returned to its old position on
     ''' undo.
     ''' </summary>
     Private ReadOnly _stationaryPosition As PointF
@@ -90,6 +90,8 @@ Public Class SingleShapeSplitCommand
                 Me._newShapeAfter.SetVertexReferences(Me._originalVertexReferences.Skip(splitIndex).ToList(), False)
             End If
         End If
+
+        Me._splitVertex.Position = Me._stationaryPosition
 
         ' Atomically update the model.
         Me._drawingModel.RemoveShape(Me._originalShape)
