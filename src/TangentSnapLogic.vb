@@ -266,8 +266,8 @@ Public Module TangentSnapLogic
         End If
 
         Dim offset As Double = Math.Acos(ratio)
-        Dim angleLeft As Double = baseAngle + offset + Math.PI / 2.0
-        Dim angleRight As Double = baseAngle - offset - Math.PI / 2.0
+        Dim angleLeft As Double = baseAngle + offset
+        Dim angleRight As Double = baseAngle - offset
         ' A turnSign of zero selects the right-hand angle.
         Dim angle As Double = If(turnSign < 0, angleLeft, angleRight)
         result.StartX = c0X + r0 * Math.Cos(angle)

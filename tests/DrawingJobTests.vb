@@ -336,6 +336,28 @@ Namespace LineBendDrawer.Tests
                 Assert.Empty(form.DrawingModel.ActiveVertices)
                 Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
             End Using
+
+            ' Closing with a toolbar radius other than the last bend's: the closing line leaves the
+            ' last bend's circle (centre 230,200, radius 20) tangent to the start's circle (centre
+            ' 50,90, radius 40).
+            Using form = NewDrawing(0D)
+                ClickAt(form, 50, 50)
+                ClickAt(form, 250, 50)
+                form.ToolbarControl1.RadiusValue = 20D
+                ClickAt(form, 250, 200)
+                form.ToolbarControl1.RadiusValue = 40D
+                Try
+                    Hold(Keys.Shift, True)
+                    MoveTo(form, 52, 52)
+                    form.CanvasControl1.Panel.Refresh()
+                    Dim start = InteractionState.TangentSnapData.Value.StartPoint
+                    Dim nx = (start.X - 230.0) / 20.0, ny = (start.Y - 200.0) / 20.0
+                    Assert.Equal(1.0, nx * nx + ny * ny, 3)
+                    Assert.Equal(40.0, Math.Abs((50.0 - start.X) * nx + (90.0 - start.Y) * ny), 1)
+                Finally
+                    Hold(Keys.Shift, False)
+                End Try
+            End Using
         End Sub
 
         <Fact>
