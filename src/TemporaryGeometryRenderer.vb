@@ -39,7 +39,8 @@ Public Module TemporaryGeometryRenderer
         Dim translation As New PointF(location.X - firstVertexX, location.Y - firstVertexY)
 
         ' Apply the translation
-        Dim originalTransform = ctx.G.Transform.Clone()
+        Dim originalTransform = ctx.G.Transform
+        Try
         ' The offset goes into the Graphics transform, so the shapes below are built from the
         ' template's own coordinates. The transform is put back at the end of the method.
         ctx.G.TranslateTransform(translation.X, translation.Y)
@@ -73,8 +74,11 @@ Public Module TemporaryGeometryRenderer
             End Using
         Next
 
+        Finally
         ' Restore original transform
         ctx.G.Transform = originalTransform
+        originalTransform.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
