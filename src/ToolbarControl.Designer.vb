@@ -193,7 +193,7 @@ Partial Class ToolbarControl
         nudRadius.Location = New Point(83, 25)
         nudRadius.Margin = New Padding(4, 3, 4, 3)
         nudRadius.Maximum = New Decimal(New Integer() {2000, 0, 0, 0})
-        nudRadius.Minimum = New Decimal(New Integer() {-500, 0, 0, Integer.MinValue})
+        nudRadius.Minimum = New Decimal(New Integer() {500, 0, 0, Integer.MinValue})
         nudRadius.Name = My.Resources.nudRadius_Name
         nudRadius.Size = New Size(75, 23)
         nudRadius.TabIndex = 1
