@@ -139,8 +139,8 @@ Public Module TransformMenuBuilder
         ' Adding a plain string creates a label item with no click handler.
         alignMenu.DropDownItems.Add(Localizer.CtxMenu_Segment_AlignEdge_SubMenu()) ' Add a small descriptive tag
         alignMenu.DropDownItems.Add(customAngleHost)
-        ' Focus goes to the angle box as soon as the whole menu opens, so typing starts there.
-        AddHandler menu.Opened, Sub(s, e)
+        ' Focus goes to the angle box as soon as the align-edge submenu opens, so typing starts there.
+        AddHandler alignMenu.DropDownOpened, Sub(s, e)
                                     customAngleTextBox.Focus()
                                     customAngleTextBox.SelectAll()
                                 End Sub
