@@ -33,6 +33,7 @@ Public Module TransformMenuBuilder
                                                                                       ' Unlike reverse, all shapes share one command and
                                                                                       ' therefore one undo step.
                                                                                       UndoManager.RegisterAndExecute(command)
+                                                                                      form.CanvasControl1.Panel.Invalidate()
                                                                                       form.ShowNotification($"Bezier handles normalized for {allSelectedShapes.Count} shape(s).", NotificationType.Success)
                                                                                   End Sub)
         End If
