@@ -580,7 +580,9 @@ Public Class Vertex
         ' This preserves the arc's shape, prevents distortion, and maintains correct proportions during zoom/transform operations.
         If stored IsNot Nothing Then
             ' Restore the "building blocks" of the arc (the determinate geometry) captured in step 1.
+            Dim hadBendGeometry As Boolean = _hasStoredBendGeometry
             RestoreStoredGeometry(stored)
+            If Not hadBendGeometry Then ClearStoredBendGeometry()
             ' Apply the same translation to all stored points to keep the arc's shape and proportions.
             TranslateStoredGeometry(dx, dy)
         End If
@@ -620,7 +622,9 @@ Public Class Vertex
 
         ' --- 3. RESTORE and TRANSFORM stored geometry ---
         If stored IsNot Nothing Then
+            Dim hadBendGeometry As Boolean = _hasStoredBendGeometry
             RestoreStoredGeometry(stored)
+            If Not hadBendGeometry Then ClearStoredBendGeometry()
             ' Apply the same rotation to all stored points to keep the arc's shape and proportions.
             RotateStoredGeometry(pivot, angleRad)
         End If
@@ -666,7 +670,9 @@ Public Class Vertex
 
         ' --- 3. RESTORE and CORRECTLY TRANSFORM stored geometry ---
         If stored IsNot Nothing Then
+            Dim hadBendGeometry As Boolean = _hasStoredBendGeometry
             RestoreStoredGeometry(stored)
+            If Not hadBendGeometry Then ClearStoredBendGeometry()
             FlipStoredGeometry(center, isVertical)
         End If
     End Sub
