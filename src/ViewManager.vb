@@ -177,12 +177,13 @@ Public Module ViewManager
     ''' This is a utility method used by both DrawingModel and ShapeRenderer.
     ''' </summary>
     Public Sub ApplyTransformation(ByVal g As Graphics)
-        Dim transform As New System.Drawing.Drawing2D.Matrix()
+        Using transform As New System.Drawing.Drawing2D.Matrix()
         ' With the default prepend order, scaling applies first and then translation: screen =
         ' world * zoom + pan, matching WorldToScreen.
         transform.Translate(panOffset.X, panOffset.Y)
         transform.Scale(currentZoom, currentZoom)
         g.Transform = transform
+        End Using
     End Sub
 
     ' ───────────────────────────────────────────────────────────────
