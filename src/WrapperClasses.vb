@@ -801,8 +801,7 @@ Public Module InspectorManager
                     Dim currentBendRadius As Single = v.BendRadius
                     Dim relativeX As Single = currentPos.X - pivot.X
                     Dim relativeY As Single = currentPos.Y - pivot.Y
-                    v.Position = New PointF(pivot.X + (relativeX * scalingFactor), pivot.Y + (relativeY * scalingFactor))
-                    v.BendRadius = currentBendRadius * scalingFactor
+                    newRigidBodyShapeStates(v) = New Tuple(Of PointF, Single)(New PointF(pivot.X + (relativeX * scalingFactor), pivot.Y + (relativeY * scalingFactor)), currentBendRadius * scalingFactor)
                 Next
 
 
