@@ -178,10 +178,10 @@ Namespace Global.f
                 Return 0.0F
             End If
 
-            ' Maximum tangent distance: |R * tan(angle / 2)|
+            ' Maximum tangent distance: |R / tan(angle / 2)|
             Dim halfAngleTan = CSng(Math.Tan(bendAngle / 2.0F))
-            ' Example: R = 10 with legs at 90° gives 10 · tan 45° = 10.
-            Dim maxTangentDist = Math.Abs(bendRadius * halfAngleTan)
+            ' Example: R = 10 with legs at 90° gives 10 / tan 45° = 10.
+            Dim maxTangentDist = Math.Abs(bendRadius / halfAngleTan)
 
             Return maxTangentDist
         End Function
