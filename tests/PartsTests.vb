@@ -102,6 +102,18 @@ Namespace Global.LineBendDrawer.Tests
                 UndoManager.Undo()
                 Assert.Equal(80.0, b.Vertices(0).Position.X, 3)
 
+                ' A group of two lines sharing a corner moves as one: the corner moves once.
+                Dim g1 = AddLine(f, New PointF(40, 100), New PointF(60, 100))
+                Dim g2 As New PolylineShape()
+                g2.SetVertexReferences({g1.Vertices(1), f.DrawingModel.CreateVertex(New PointF(60, 120), 0.0F)}.ToList(), False)
+                f.DrawingModel.AddShape(g2)
+                UndoManager.RegisterAndExecute(New CreateSuperGroupCommand(f.DrawingModel, New List(Of PolylineShape) From {g1, g2}))
+                SelectOnly(a)
+                SelectionManager.SelectSuperGroup(f.DrawingModel.FindSuperGroupContainingShape(g1))
+                ClickTransform(f, Localizer.CtxMenu_Group_Transforms(), Localizer.CtxMenu_Group_AlignH())
+                Assert.Equal({10.0F, 30.0F, 30.0F}, {g1.Vertices(0).Position.X, g1.Vertices(1).Position.X, g2.Vertices(1).Position.X})
+                UndoManager.Undo()
+
                 ' Widths 40, 40, 10 over 10..110 leave gaps of 5: b moves to 55.
                 Dim c = AddLine(f, New PointF(100, 80), New PointF(110, 80))
                 SelectOnly(a, b, c)

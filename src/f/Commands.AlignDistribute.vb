@@ -62,10 +62,8 @@ Module AlignDistributeCommands
             End Function
 
             Public Sub MoveBy(offset As PointF, model As DrawingModel) Implements IAlignable.MoveBy
-                For Each memberShape In Group.MemberShapes
-                    For Each vert In memberShape.Vertices
-                        vert.Position = New PointF(vert.Position.X + offset.X, vert.Position.Y + offset.Y)
-                    Next
+                For Each vert In GetVertices()
+                    vert.Position = New PointF(vert.Position.X + offset.X, vert.Position.Y + offset.Y)
                 Next
             End Sub
         End Class
