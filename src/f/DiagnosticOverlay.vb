@@ -113,7 +113,7 @@ Namespace Global.f
             ' Daten aus dem Modul abrufen und zeichnen
             Dim data = DiagnosticOverlayData.CurrentDiagnosticData
             ' --- Day 407 FIX: Convert world coordinates to view coordinates for drawing ---
-            Dim originalMatrix = ctx.G.Transform.Clone()
+            Dim originalMatrix = ctx.G.Transform
             ' The Finally restores the world transform even if a conversion or draw throws. Later
             ' layers rely on it.
             Try
@@ -143,6 +143,7 @@ Namespace Global.f
             Finally
                 ' Puts back the saved copy so the following layers draw in world space again.
                 ctx.G.Transform = originalMatrix
+                originalMatrix.Dispose()
             End Try
         End Sub
 
