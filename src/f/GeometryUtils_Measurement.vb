@@ -105,7 +105,7 @@ Friend Module GeometryUtils_Measurement
 
             ' The drag direction from the midpoint picks the axis. A tie (|dx| = |dy|) goes to
             ' vertical.
-            If Math.Abs(vector.X) > Math.Abs(vector.Y) Then
+            If Math.Abs(vector.Y) > Math.Abs(vector.X) Then
                 modifiedInfo.DisplayMode = MeasurementDisplayMode.HorizontalDimension
 
                 modifiedInfo.Text = String.Format(c.fl.chq(), Math.Abs(endPoint.X - startPoint.X))
