@@ -156,6 +156,12 @@ Namespace LineBendDrawer.Tests
                 Assert.Equal(String.Format(My.Resources.Strings.format_0_0, 30.0F), horizontal.DisplayText)
                 Assert.Equal(MeasurementDisplayMode.VerticalDimension, cycle().DisplayMode)
                 Assert.Equal(MeasurementDisplayMode.AlignedDimension, cycle().DisplayMode)
+
+                ' A long measurement puts its label tens of thousands of pixels away; it is out of reach.
+                Measure(form, New PointF(0, 0), New PointF(100000, 0))
+                Using g = form.CanvasControl1.Panel.CreateGraphics()
+                    Assert.Equal(m.Id, Global.f.MeasurementMouseHandler_Core.HitTestLabel(LabelAt(form, m), g).Value.Id)
+                End Using
             End Using
         End Sub
 

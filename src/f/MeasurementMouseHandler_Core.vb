@@ -209,7 +209,7 @@ Namespace Global.f
                 Dim deltaY As Int32 = labelScreenPoint.Y - screenPoint.Y
                 ' For example, offsets of 9 and 12 pixels give exactly 15, which still counts as a
                 ' hit because the test is <=.
-                Dim screenDistance As Single = CSng(Math.Sqrt(deltaX * deltaX + deltaY * deltaY))
+                Dim screenDistance As Single = CSng(Math.Sqrt(CDbl(deltaX) * deltaX + CDbl(deltaY) * deltaY))
                 ' 15-pixel threshold in screen space (zoom-independent)
                 If screenDistance <= 15.0F Then
                     candidates.Add(Tuple.Create(measurement, screenDistance))
@@ -252,6 +252,9 @@ Namespace Global.f
                 contextMenu.Items.Add(resetItem)
             End If
 
+            AddHandler contextMenu.Closed, Sub()
+                                               parentControl.BeginInvoke(New Action(Sub() contextMenu.Dispose()))
+                                           End Sub
             contextMenu.Show(parentControl, screenPoint)
         End Sub
 
