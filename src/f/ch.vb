@@ -784,8 +784,8 @@ Module ch
                 inSegEnd = points.Item1
             End If
         Else
-            inSegStart = segmentIn.StraightLineStartPoint
-            inSegEnd = segmentIn.StraightLineEndPoint
+            inSegStart = If(segmentIn.EndVertex Is currentVertex, segmentIn.StraightLineStartPoint, segmentIn.StraightLineEndPoint)
+            inSegEnd = If(segmentIn.EndVertex Is currentVertex, segmentIn.StraightLineEndPoint, segmentIn.StraightLineStartPoint)
         End If
 
         ' Get the bend-aware points for outgoing segment
@@ -801,8 +801,8 @@ Module ch
                 outSegEnd = points.Item1
             End If
         Else
-            outSegStart = segmentOut.StraightLineStartPoint
-            outSegEnd = segmentOut.StraightLineEndPoint
+            outSegStart = If(segmentOut.StartVertex Is currentVertex, segmentOut.StraightLineStartPoint, segmentOut.StraightLineEndPoint)
+            outSegEnd = If(segmentOut.StartVertex Is currentVertex, segmentOut.StraightLineEndPoint, segmentOut.StraightLineStartPoint)
         End If
 
         ' Calculate direction vectors and angle between them
