@@ -192,6 +192,32 @@ Namespace LineBendDrawer.Tests
         End Sub
 
         <Fact>
+        Public Sub D6_AMoveDuringTheAltPressKeepsAdjusting_AndTheLeftReleasePlacesNoClickCross()
+            Using form = NewDrawing(20D)
+                ClickAt(form, 50, 50)
+                ClickAt(form, 250, 50)
+                Dim last = form.DrawingModel.ActiveVertices.Last()
+                form.ToolbarControl1.ShowClickCross = True
+                Try
+                    Hold(Keys.Alt, True)
+                    Dim press As New MouseEventArgs(MouseButtons.Left, 1, 400, 300, 0)
+                    MouseEventManager.Handle_DrawingPanel_MouseDown(form, press)
+                    MouseEventManager.Handle_DrawingPanel_MouseMove(form, New MouseEventArgs(MouseButtons.Left, 0, 410, 300, 0))
+                    Pump(300)
+                    MouseEventManager.Handle_DrawingPanel_MouseUp(form, press)
+                Finally
+                    Hold(Keys.Alt, False)
+                End Try
+
+                Assert.True(last.BendRadius < 19.0F)
+                Assert.Empty(form.DrawingModel.ClickPoints)
+                Key(form, Keys.Control Or Keys.Z)
+                Assert.Equal(20.0F, last.BendRadius)
+                Assert.Equal(2, form.DrawingModel.ActiveVertices.Count)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub D7_ShiftClickResumesAnOpenShape_OrConnectsTheLineToAVertex()
             Using form = NewDrawing(20D)
                 Dim shape = DrawLine(form.DrawingModel, New PointF(50, 50), New PointF(250, 50), New PointF(250, 200))
@@ -219,6 +245,21 @@ Namespace LineBendDrawer.Tests
                     Hold(Keys.Shift, False)
                 End Try
                 Assert.Same(middle, form.DrawingModel.ActiveVertices.Last())
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub D7_UndoingAResumeDuringALineGivesTheLineItsDrawingPhaseBack()
+            Using form = NewDrawing(20D)
+                Dim shape = DrawLine(form.DrawingModel, New PointF(50, 300), New PointF(250, 300), New PointF(250, 400))
+                Key(form, Keys.Escape) ' the new shape is selected
+                ClickAt(form, 50, 50)
+                ClickAt(form, 250, 50)
+                Dim phase = InteractionState.CurrentDrawingPhase
+                UndoManager.RegisterAndExecute(New ResumeDrawingCommand(form.DrawingModel, shape, shape.Vertices.Last()))
+                Key(form, Keys.Control Or Keys.Z)
+                Assert.Equal(2, form.DrawingModel.ActiveVertices.Count)
+                Assert.Equal(phase, InteractionState.CurrentDrawingPhase)
             End Using
         End Sub
 
@@ -256,6 +297,17 @@ Namespace LineBendDrawer.Tests
                 Assert.NotSame(closed, oval)
                 Assert.True(oval.IsClosed)
                 Assert.Equal(2, oval.Vertices.Count)
+
+                ' Drawn right to left, the oval bends clockwise; redo bends it the same way.
+                Key(form, Keys.Escape)
+                ClickAt(form, 250, 500)
+                ClickAt(form, 50, 500)
+                CloseOnStart(form)
+                oval = form.DrawingModel.Shapes.Last()
+                Dim bends = oval.Vertices.Select(Function(v) (v.OriginalBendDirection, v.StoredBendCenter)).ToList()
+                Key(form, Keys.Control Or Keys.Z)
+                Key(form, Keys.Control Or Keys.Y)
+                Assert.Equal(bends, oval.Vertices.Select(Function(v) (v.OriginalBendDirection, v.StoredBendCenter)))
             End Using
         End Sub
 
@@ -283,6 +335,28 @@ Namespace LineBendDrawer.Tests
                 End Try
                 Assert.Empty(form.DrawingModel.ActiveVertices)
                 Assert.Equal(InteractionPhase.Idle, InteractionState.Phase)
+            End Using
+
+            ' Closing with a toolbar radius other than the last bend's: the closing line leaves the
+            ' last bend's circle (centre 230,200, radius 20) tangent to the start's circle (centre
+            ' 50,90, radius 40).
+            Using form = NewDrawing(0D)
+                ClickAt(form, 50, 50)
+                ClickAt(form, 250, 50)
+                form.ToolbarControl1.RadiusValue = 20D
+                ClickAt(form, 250, 200)
+                form.ToolbarControl1.RadiusValue = 40D
+                Try
+                    Hold(Keys.Shift, True)
+                    MoveTo(form, 52, 52)
+                    form.CanvasControl1.Panel.Refresh()
+                    Dim start = InteractionState.TangentSnapData.Value.StartPoint
+                    Dim nx = (start.X - 230.0) / 20.0, ny = (start.Y - 200.0) / 20.0
+                    Assert.Equal(1.0, nx * nx + ny * ny, 3)
+                    Assert.Equal(40.0, Math.Abs((50.0 - start.X) * nx + (90.0 - start.Y) * ny), 1)
+                Finally
+                    Hold(Keys.Shift, False)
+                End Try
             End Using
         End Sub
 

@@ -218,6 +218,11 @@ Namespace LineBendDrawer.Tests
                 Click(VertexMenu(form, c).Items, "Add All to New Group")
                 Dim joined = form.DrawingModel.SuperGroups.Single()
                 Assert.Equal(4, joined.MemberShapes.Count)
+                ' Redo takes the two old groups, which undo brought back, away again.
+                Key(form, Keys.Control Or Keys.Z)
+                Assert.Equal(2, form.DrawingModel.SuperGroups.Count)
+                Key(form, Keys.Control Or Keys.Y)
+                Assert.Same(joined, form.DrawingModel.SuperGroups.Single())
             End Using
         End Sub
 
@@ -235,6 +240,11 @@ Namespace LineBendDrawer.Tests
 
                 UndoManager.Undo()
                 Assert.Equal({a, b}, form.DrawingModel.Shapes)
+
+                ' Three arms meeting at one vertex are a branch, not a chain.
+                DrawFrom(form.DrawingModel, a.Vertices(1), New PointF(200, 0))
+                SelectionManager.SelectAllShapes(form.DrawingModel, form)
+                Assert.Null(FindItem(VertexMenu(form, a).Items, "Merge Selection"))
             End Using
         End Sub
 
