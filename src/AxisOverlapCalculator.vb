@@ -1,7 +1,5 @@
-Imports LineBendDrawer
 Imports System.Drawing
 
-Namespace Global.f
     Friend Module AxisOverlapCalculator
         ' Minimum distance used to avoid division by zero and degenerate geometry.
         Private Const MinAxisOverlap As Single = 0.0001F
@@ -194,4 +192,3 @@ Namespace Global.f
         End Function
 
     End Module
-End Namespace

@@ -1,7 +1,5 @@
-Imports LineBendDrawer
 Imports System.Drawing.Drawing2D
 
-Namespace Global.f
 ''' <summary>
 ''' Utility functions for extracting bend angle information for measurement labels.
 ''' </summary>
@@ -156,4 +154,3 @@ Friend Module BendMeasurementUtilities
     End Function
 
 End Module
-End Namespace

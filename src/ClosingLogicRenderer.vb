@@ -1,5 +1,3 @@
-Imports LineBendDrawer
-Namespace Global.f
 ''' <summary>
 ''' Handles the visual representation of the closing logic in the drawing system.
 ''' </summary>
@@ -345,4 +343,3 @@ Friend Module ClosingLogicRenderer
         SimpleShapeCloser.StoreClosingGeometry(targetVertex.Position, geom.SecondVertex.Position, geom.LastVertexPosition, lineStartPoint, snapPoint, geom.BendSnapEndPoint, geom.CircleCenter, geom.CircleRadius, geom.Bend2TurnSign, targetVertex, geom.SecondVertex, lastVertex)
     End Sub
 End Module
-End Namespace

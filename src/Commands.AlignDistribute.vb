@@ -1,7 +1,5 @@
-Imports LineBendDrawer
 Imports c
 
-Namespace Global.f
 
 Module AlignDistributeCommands
 
@@ -277,4 +275,3 @@ Module AlignDistributeCommands
 
 #End Region
 End Module
-End Namespace

@@ -1,7 +1,5 @@
-Imports LineBendDrawer
 Imports System.Drawing.Drawing2D
 
-Namespace Global.f
     ''' <summary>
     ''' Temporäres Diagnose-Overlay zum Auffinden des fehlerhaften Koordinatensystemübergangs.
     ''' </summary>
@@ -210,4 +208,3 @@ Namespace Global.f
             End Using
         End Sub
     End Module
-End Namespace

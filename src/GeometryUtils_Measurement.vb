@@ -1,11 +1,9 @@
-Imports LineBendDrawer
 Imports System
 Imports System.Collections.Generic
 Imports System.Drawing
 Imports System.Linq
 Imports LineBendDrawer.MeasurementTypes
 
-Namespace Global.f
 ''' <summary>
 ''' occupiedAreas and zoomFactor are module-level and are reset only by OptimizeAllTextPositions, so
 ''' the other members read whatever the last pass left.
@@ -724,4 +722,3 @@ Friend Module GeometryUtils_Measurement
     End Function
 
 End Module
-End Namespace

@@ -18,7 +18,7 @@ Module KeyboardManager
                 ' The proximity lookup needs a Graphics for this panel. Using disposes it on every
                 ' path, including the early Return.
                 Using g = form.CanvasControl1.Panel.CreateGraphics()
-                    Dim hitResult = f.MeasurementMouseHandler_Core.HitTestLabel(InteractionState.CurrentMouseWorldPosition, g)
+                    Dim hitResult = MeasurementMouseHandler_Core.HitTestLabel(InteractionState.CurrentMouseWorldPosition, g)
                     If hitResult.HasValue Then
                         MeasurementTool_Core.CycleMeasurementDisplayMode(hitResult.Value.Id)
                         form.CanvasControl1.Panel.Update()

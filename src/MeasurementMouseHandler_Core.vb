@@ -1,5 +1,3 @@
-Imports LineBendDrawer
-Namespace Global.f
     ''' <summary>
     ''' Module-level state, so only one label drag can be in progress at a time.
     ''' </summary>
@@ -298,4 +296,3 @@ Namespace Global.f
         End Function
 
     End Module
-End Namespace

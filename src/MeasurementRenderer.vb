@@ -2,7 +2,6 @@ Imports System
 Imports System.Collections.Generic
 Imports System.Drawing
 Imports LineBendDrawer.MeasurementTypes
-Imports f
 
 ''' <summary>
 ''' The label occupancy state lives in GeometryUtils_Measurement and is rebuilt from scratch on

@@ -29,7 +29,7 @@ Public Module MeasurementToolRenderer
         Dim infoList As List(Of MeasurementTypes.MeasurementInfo) = New List(Of MeasurementTypes.MeasurementInfo) From {
             info
         }
-        f.GeometryUtils_Measurement.OptimizeAllTextPositions(g, infoList)
+        GeometryUtils_Measurement.OptimizeAllTextPositions(g, infoList)
         ' Returns the list element rather than the local info, so whatever the calculator stored
         ' in that slot is what the caller gets.
         Return infoList(0)
@@ -218,7 +218,7 @@ Public Module MeasurementToolRenderer
         For Each measurement In MeasurementTool_Core.VisibleMeasurements
             ' A hovered or dragged measurement is held back from the first pass so the second pass
             ' paints it above the others.
-            If measurement.IsHovered OrElse (f.MeasurementMouseHandler_Core.IsDragging AndAlso f.MeasurementMouseHandler_Core.DraggedMeasurementId.HasValue AndAlso measurement.Id = f.MeasurementMouseHandler_Core.DraggedMeasurementId.Value) Then
+            If measurement.IsHovered OrElse (MeasurementMouseHandler_Core.IsDragging AndAlso MeasurementMouseHandler_Core.DraggedMeasurementId.HasValue AndAlso measurement.Id = MeasurementMouseHandler_Core.DraggedMeasurementId.Value) Then
                 draggedMeasurement = measurement
             Else
                 DrawNormalMeasurement(ctx, measurement, currentMousePosition)
@@ -235,8 +235,8 @@ Public Module MeasurementToolRenderer
         Dim measurementInfo As MeasurementTypes.MeasurementInfo
 
         ' ドラッグ中の計測の場合、カスタム位置を考慮する必要がある
-        If f.MeasurementMouseHandler_Core.IsDragging AndAlso f.MeasurementMouseHandler_Core.DraggedMeasurementId.HasValue AndAlso
-           measurement.Id = f.MeasurementMouseHandler_Core.DraggedMeasurementId.Value Then
+        If MeasurementMouseHandler_Core.IsDragging AndAlso MeasurementMouseHandler_Core.DraggedMeasurementId.HasValue AndAlso
+           measurement.Id = MeasurementMouseHandler_Core.DraggedMeasurementId.Value Then
 
             ' まずラベル端点のカスタム位置を考慮して計算
             measurementInfo = GetPositionedMeasurementInfo(ctx.G, measurement)
@@ -577,8 +577,8 @@ Public Module MeasurementToolRenderer
     ''' </summary>
     Private Function GetMeasurementColor(measurement As MeasurementTool_Core.ClickMeasurement) As Color
         ' Priority order: dragged, then hovered, then a palette color.
-        If f.MeasurementMouseHandler_Core.IsDragging AndAlso f.MeasurementMouseHandler_Core.DraggedMeasurementId.HasValue AndAlso
-           measurement.Id = f.MeasurementMouseHandler_Core.DraggedMeasurementId.Value Then
+        If MeasurementMouseHandler_Core.IsDragging AndAlso MeasurementMouseHandler_Core.DraggedMeasurementId.HasValue AndAlso
+           measurement.Id = MeasurementMouseHandler_Core.DraggedMeasurementId.Value Then
             Return RenderingConstants.PREVIEW_COLOR
         ElseIf measurement.IsHovered Then
             Return RenderingConstants.MOVABLE_COLOR
@@ -621,7 +621,7 @@ Public Module MeasurementToolRenderer
         Dim infoList As List(Of MeasurementTypes.MeasurementInfo) = New List(Of MeasurementTypes.MeasurementInfo) From {
             info
         }
-        f.GeometryUtils_Measurement.OptimizeAllTextPositions(g, infoList)
+        GeometryUtils_Measurement.OptimizeAllTextPositions(g, infoList)
         Return infoList(0)
     End Function
 

@@ -530,7 +530,7 @@ Public Class MeasurementHandler
         If DrawingStateManager.CurrentMode = DrawingMode.MeasureEditMode Then
             ' The hit test needs a Graphics, which Using disposes.
             Using g As Graphics = form.CanvasControl1.Panel.CreateGraphics()
-                If f.MeasurementMouseHandler_Core.HandleLabelDragStart(InteractionState.CurrentMouseWorldPosition, g) Then
+                If MeasurementMouseHandler_Core.HandleLabelDragStart(InteractionState.CurrentMouseWorldPosition, g) Then
                     _isDraggingGhostPoint = True
                 End If
             End Using
@@ -541,10 +541,10 @@ Public Class MeasurementHandler
         Using g As Graphics = form.CanvasControl1.Panel.CreateGraphics()
             ' A drag starts on the first move after a press on a measurement, not on the press
             ' itself, so a click without movement never starts one.
-            If _isDraggingGhostPoint AndAlso Not f.MeasurementMouseHandler_Core.IsDragging Then
-                f.MeasurementMouseHandler_Core.BeginPendingLabelDrag(form)
+            If _isDraggingGhostPoint AndAlso Not MeasurementMouseHandler_Core.IsDragging Then
+                MeasurementMouseHandler_Core.BeginPendingLabelDrag(form)
             End If
-            f.MeasurementMouseHandler_Core.HandleLabelDrag(InteractionState.CurrentMouseWorldPosition, g)
+            MeasurementMouseHandler_Core.HandleLabelDrag(InteractionState.CurrentMouseWorldPosition, g)
         End Using
     End Sub
 
@@ -555,14 +555,14 @@ Public Class MeasurementHandler
                 HandleMeasurementClick(form)
             ElseIf e.Button = MouseButtons.Right Then
                 ' A right click that the tool does not consume exits measurement mode.
-                If Not f.MeasurementMouseHandler_Core.HandleMouseDownOnLabel(form, InteractionState.CurrentMouseWorldPosition, e.Location) Then
+                If Not MeasurementMouseHandler_Core.HandleMouseDownOnLabel(form, InteractionState.CurrentMouseWorldPosition, e.Location) Then
                     DrawingStateManager.ExitMeasurementMode()
                     form.ShowNotification(MessageCatalog.Message.Measurement_Stop, NotificationType.Info)
                 End If
             End If
         End If
         ' EndDragging is called on every release, dragged or not.
-        f.MeasurementMouseHandler_Core.HandleLabelDragEnd(InteractionState.CurrentMouseWorldPosition)
+        MeasurementMouseHandler_Core.HandleLabelDragEnd(InteractionState.CurrentMouseWorldPosition)
         _isDraggingGhostPoint = False
     End Sub
 

@@ -193,7 +193,7 @@ Public Class PolylineShape
     Private Shared Function BendLengthSum(cache As GeometryCalculator.ShapeGeometryCache) As Single
         Return cache.BendGeometries.Values.Where(Function(b) b.IsValid).Sum(Function(b) If(b.BendType = BendType.Circular,
             CSng(GeometryUtils_Core.Distance(b.ArcCenter, b.TangentPoint1) * Math.Abs(b.SweepAngle) * Math.PI / 180.0),
-            f.BendMeasurementUtilities.CalculateBezierArcLength(b.TangentPoint1, b.ControlPoint1, b.ControlPoint2, b.TangentPoint2)))
+            BendMeasurementUtilities.CalculateBezierArcLength(b.TangentPoint1, b.ControlPoint1, b.ControlPoint2, b.TangentPoint2)))
     End Function
 
     ''' <summary>True while the segments were built from the current vertex references and IsClosed.</summary>

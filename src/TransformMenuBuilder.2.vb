@@ -164,18 +164,18 @@ Public Module TransformMenuBuilder
     Private Sub ExecuteDistributeDimensionally(form As Form1, op As String)
         Select Case op
             Case Localizer.GroupOp_AlignH()
-                f.AlignDistributeCommands.AlignSelection(form, c.fl.cxo())
+                AlignDistributeCommands.AlignSelection(form, c.fl.cxo())
             Case Localizer.GroupOp_AlignV()
-                f.AlignDistributeCommands.AlignSelection(form, c.fl.cxr())
+                AlignDistributeCommands.AlignSelection(form, c.fl.cxr())
             Case Localizer.GroupOp_MaintainH()
-                f.AlignDistributeCommands.AlignSelection(form, c.fl.cxp())
+                AlignDistributeCommands.AlignSelection(form, c.fl.cxp())
             Case Localizer.GroupOp_MaintainV()
-                f.AlignDistributeCommands.AlignSelection(form, c.fl.cxs())
+                AlignDistributeCommands.AlignSelection(form, c.fl.cxs())
             Case Localizer.GroupOp_DistH()
-                f.AlignDistributeCommands.DistributeSelection(form, c.fl.cxu())
+                AlignDistributeCommands.DistributeSelection(form, c.fl.cxu())
             Case Localizer.GroupOp_DistV()
                 ' Any direction other than the horizontal key distributes vertically.
-                f.AlignDistributeCommands.DistributeSelection(form, c.fl.cxr())
+                AlignDistributeCommands.DistributeSelection(form, c.fl.cxr())
         End Select
     End Sub
 

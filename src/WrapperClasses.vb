@@ -54,7 +54,7 @@ Public Class VertexWrapper
                     Dim arcLength As Double = radius * angleRad
                     lengthStr = String.Format(CPS.fmt_single_2dp, arcLength)
                 Else
-                    Dim bendLength As Single = f.BendMeasurementUtilities.CalculateBezierArcLength(
+                    Dim bendLength As Single = BendMeasurementUtilities.CalculateBezierArcLength(
                                                    bendGeo.TangentPoint1,
                                                    bendGeo.ControlPoint1,
                                                    bendGeo.ControlPoint2,

@@ -1,5 +1,3 @@
-Imports LineBendDrawer
-Namespace Global.f
 Module ch
     ''' <summary>
     ''' Creates measurements for current drawing state considering visibility flags
@@ -813,4 +811,3 @@ Module ch
     End Function
 
 End Module
-End Namespace

@@ -143,7 +143,7 @@ Namespace LineBendDrawer.Tests
                 ' The Tab key's path in MeasureEditMode: the label under the mouse, then the cycle.
                 Dim hit As MeasurementTool_Core.ClickMeasurement?
                 Using g = form.CanvasControl1.Panel.CreateGraphics()
-                    hit = Global.f.MeasurementMouseHandler_Core.HitTestLabel(LabelAt(form, m), g)
+                    hit = MeasurementMouseHandler_Core.HitTestLabel(LabelAt(form, m), g)
                 End Using
                 Assert.Equal(m.Id, hit.Value.Id)
 
@@ -160,7 +160,7 @@ Namespace LineBendDrawer.Tests
                 ' A long measurement puts its label tens of thousands of pixels away; it is out of reach.
                 Measure(form, New PointF(0, 0), New PointF(100000, 0))
                 Using g = form.CanvasControl1.Panel.CreateGraphics()
-                    Assert.Equal(m.Id, Global.f.MeasurementMouseHandler_Core.HitTestLabel(LabelAt(form, m), g).Value.Id)
+                    Assert.Equal(m.Id, MeasurementMouseHandler_Core.HitTestLabel(LabelAt(form, m), g).Value.Id)
                 End Using
             End Using
         End Sub
