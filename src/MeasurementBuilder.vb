@@ -1,8 +1,8 @@
-Module ch
+Module MeasurementBuilder
     ''' <summary>
     ''' Creates measurements for current drawing state considering visibility flags
     ''' </summary>
-    Public Sub atq(ByVal measurements As List(Of MeasurementTypes.MeasurementInfo),
+    Public Sub CreateMeasurements(ByVal measurements As List(Of MeasurementTypes.MeasurementInfo),
                    ByVal model As DrawingModel,
                    ByVal previewEndPoint As PointF?,
                    ByVal visibility As MeasurementVisibility)
@@ -612,7 +612,7 @@ Module ch
     ''' <summary>
     ''' Get midpoint between two points (used for length measurement placement)
     ''' </summary>
-    Public Function atr(ByVal p1 As PointF, ByVal p2 As PointF) As PointF
+    Public Function GetMidpoint(ByVal p1 As PointF, ByVal p2 As PointF) As PointF
         ' For example, (0, 0) and (10, 4) give (5, 2).
         Return New PointF((p1.X + p2.X) / 2, (p1.Y + p2.Y) / 2)
     End Function
@@ -620,7 +620,7 @@ Module ch
     ''' <summary>
     ''' Get measurement font size based on current zoom level
     ''' </summary>
-    Public Function atq() As Single
+    Public Function GetMeasurementFontSize() As Single
         ' Get zoom factor from ViewManager
         Dim zoom As Single = ViewManager.GetZoomFactor()
         ' Scale the font down at high zoom to prevent text overlap

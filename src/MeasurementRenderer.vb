@@ -25,7 +25,7 @@ Public Module MeasurementRenderer
             Dim measurementsToDraw As New List(Of MeasurementInfo)()
             ' Layout rewrites this list with corner measurements first and bridge measurements
             ' after, so code after it cannot rely on the order built here.
-            ch.atq(measurementsToDraw, ctx.Model, currentMousePos, visibility)
+            MeasurementBuilder.CreateMeasurements(measurementsToDraw, ctx.Model, currentMousePos, visibility)
 
             ' Optimize label positions to avoid overlap for both bridge and corner measurements
             OptimizeAllTextPositions(ctx.G, measurementsToDraw)
