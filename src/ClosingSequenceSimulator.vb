@@ -17,7 +17,7 @@ Public Module ClosingSequenceSimulator
     Private hasClosingCoordinates As Boolean = False
 
     ' Storage for new vertex verification
-    Private newPersonVertex As Vertex = Nothing
+    Private newShapeVertex As Vertex = Nothing
 
     ' Storage for closing arc info (for bent closing lines)
     Private storedClosingCenter As PointF = PointF.Empty
@@ -61,7 +61,7 @@ Public Module ClosingSequenceSimulator
 
         ' MessageBox.Show is modal, so the replay below starts only after the user dismisses the
         ' box.
-        MessageBox.Show(CreateInstructionText(p5, p1), SimulatorStrings.DialogTitleNextPerson, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        MessageBox.Show(CreateInstructionText(p5, p1), SimulatorStrings.DialogTitleNextShape, MessageBoxButtons.OK, MessageBoxIcon.Information)
 
         ' Add debugging phase before reinitializing for new sequence
         CaptureNewVertexCreation()
@@ -81,7 +81,7 @@ Public Module ClosingSequenceSimulator
         storedClosingTurnCross = closingTurnCross
         hasClosingArcInfo = True
 
-        MessageBox.Show(CreateInstructionText(p5, p1), SimulatorStrings.DialogTitleNextPerson, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        MessageBox.Show(CreateInstructionText(p5, p1), SimulatorStrings.DialogTitleNextShape, MessageBoxButtons.OK, MessageBoxIcon.Information)
 
         ' Add debugging phase before reinitializing for new sequence
         CaptureNewVertexCreation()
@@ -118,7 +118,7 @@ Public Module ClosingSequenceSimulator
     ''' Creates the instruction text message for the next person's closing sequence
     ''' </summary>
     Private Function CreateInstructionText(ByVal p5 As PointF, ByVal p1 As PointF) As String
-        Return SimulatorStrings.InfoNextPersonPreparingStep1 &
+        Return SimulatorStrings.InfoNextShapePreparingStep1 &
                String.Format(SimulatorStrings.FormatFirstClickPoint, p5.X, p5.Y) & SimulatorStrings.LineBreakSeparator &
                String.Format(SimulatorStrings.FormatSecondClickPoint, p1.X, p1.Y) &
                SimulatorStrings.InfoThenDrawNextLine
@@ -155,7 +155,7 @@ Public Module ClosingSequenceSimulator
                        String.Format(SimulatorStrings.FormatFirstClickPoint, expectedP5.X, expectedP5.Y) & SimulatorStrings.LineBreakSeparator &
                        String.Format(SimulatorStrings.FormatSecondClickPoint, expectedP1.X, expectedP1.Y) &
                        SimulatorStrings.ShapeCompletionActionInstruction,
-                       SimulatorStrings.DialogTitleNextPerson, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                       SimulatorStrings.DialogTitleNextShape, MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
     ''' <summary>
@@ -172,7 +172,7 @@ Public Module ClosingSequenceSimulator
                        String.Format(SimulatorStrings.FormatTangentSnapEndPoint, snapEndPoint.X, snapEndPoint.Y) & SimulatorStrings.LineBreakSeparator &
                        String.Format(SimulatorStrings.FormatActionableVertexPoint, actionablePosition.X, actionablePosition.Y) &
                        SimulatorStrings.TangentSnapActionInstruction,
-                       SimulatorStrings.DialogTitleNextPerson, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                       SimulatorStrings.DialogTitleNextShape, MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
     ''' <summary>
@@ -180,9 +180,9 @@ Public Module ClosingSequenceSimulator
     ''' </summary>
     Private Sub VerifyNewShapeGeometry()
         ' Analyze the most recently created vertex (should be the P2 from closing sequence)
-        Dim lastVertex As Vertex = newPersonVertex
+        Dim lastVertex As Vertex = newShapeVertex
 
-        ' newPersonVertex is set only when a replay reached the drawing phase with two or more
+        ' newShapeVertex is set only when a replay reached the drawing phase with two or more
         ' active vertices. It is cleared at the start of each replay's bend setup.
         If lastVertex IsNot Nothing Then
             ' Get the actual geometry values
@@ -261,7 +261,7 @@ Public Module ClosingSequenceSimulator
                 ' Prime the mouse world position for the simulation.
                 ' Critical to allow "P2_SecondVertex" to know what it has to snape on .
                 InteractionState.CurrentMouseWorldPosition = closingP1
-                newPersonVertex = Nothing
+                newShapeVertex = Nothing
 
                 ' Bend setup needs the resume to have entered drawing with at least two active
                 ' vertices. Otherwise it is skipped, but the shape command below still runs.
@@ -269,7 +269,7 @@ Public Module ClosingSequenceSimulator
                     Dim lastVertex = form1Instance.drawingModel.ActiveVertices(form1Instance.drawingModel.ActiveVertices.Count - 1)
                     ' Recorded for VerifyNewShapeGeometry, which reports this vertex after the
                     ' shape command.
-                    newPersonVertex = lastVertex
+                    newShapeVertex = lastVertex
 
                     ' Try rebuilding closing arc first before other bend logic
                     Dim arcRebuilt As Boolean = False
@@ -368,7 +368,7 @@ Public Module ClosingSequenceSimulator
 
                 ' This is the message you will see.
                 Dim message As String =
-    SimulatorStrings.ProcessingPersonK &
+    SimulatorStrings.ProcessingNextShape &
     String.Format(SimulatorStrings.ProcessingAddingClosingElement, closingP5.X, closingP5.Y) & SimulatorStrings.LineBreakSeparator &
     String.Format(SimulatorStrings.ProcessingClosingTarget, closingP1.X, closingP1.Y) & SimulatorStrings.LineBreakSeparator &
     String.Format(SimulatorStrings.UsingClosingArc, hasClosingArcInfo) & SimulatorStrings.LineBreakSeparator &
@@ -377,8 +377,8 @@ Public Module ClosingSequenceSimulator
        String.Format(SimulatorStrings.UsingTurnCross, storedClosingTurnCross) & SimulatorStrings.LineBreakSeparator,
        SimulatorStrings.UsingDirectLineNoArc) &
     SimulatorStrings.NewVertexCreatedNoAutoDraw &
-    If(newPersonVertex IsNot Nothing AndAlso newPersonVertex.HasStoredBendGeometry,
-       SimulatorStrings.VertexGeometrySetup & String.Format(SimulatorStrings.VertexP2TargetHit, newPersonVertex.Position.X, newPersonVertex.Position.Y) & SimulatorStrings.LineBreakSeparator & String.Format(SimulatorStrings.VertexLinkedAndTrusted, newPersonVertex.IsGeometryTrusted),
+    If(newShapeVertex IsNot Nothing AndAlso newShapeVertex.HasStoredBendGeometry,
+       SimulatorStrings.VertexGeometrySetup & String.Format(SimulatorStrings.VertexP2TargetHit, newShapeVertex.Position.X, newShapeVertex.Position.Y) & SimulatorStrings.LineBreakSeparator & String.Format(SimulatorStrings.VertexLinkedAndTrusted, newShapeVertex.IsGeometryTrusted),
        SimulatorStrings.ErrorVertexNoGeometry) &
     SimulatorStrings.VerificationReadyToCheck
                 ' Don't clear coordinate storage - let verification handle the workflow

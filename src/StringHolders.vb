@@ -322,8 +322,8 @@ Public NotInheritable Class SimulatorStrings
     Public Const InfoNextShapeReadyForCompletion As String = "The next shape is ready to be completed."
     Public Const InfoNoActiveClosingGeometry As String = "No closing geometry is active."
     Public Const DialogTitleSimulatorInfo As String = "Closing Simulator"
-    Public Const DialogTitleNextPerson As String = "Next Shape"
-    Public Const InfoNextPersonPreparingStep1 As String = "Next shape: click twice to draw the closing arc." & vbCrLf
+    Public Const DialogTitleNextShape As String = "Next Shape"
+    Public Const InfoNextShapePreparingStep1 As String = "Next shape: click twice to draw the closing arc." & vbCrLf
     Public Const FormatFirstClickPoint As String = "First click: ({0:0.00}, {1:0.00})"
     Public Const FormatSecondClickPoint As String = "Second click: ({0:0.00}, {1:0.00})"
     Public Const InfoThenDrawNextLine As String = vbCrLf & "Then draw the next line."
@@ -346,7 +346,7 @@ Public NotInheritable Class SimulatorStrings
     Public Const VertexMatchesP1Result As String = "The vertex matches P1."
     Public Const VertexDiffersFromP1Result As String = "The vertex differs from P1."
     Public Const DialogTitleNewVertexDetails As String = "New Vertex Details"
-    Public Const ProcessingPersonK As String = "Processing the next shape." & vbCrLf
+    Public Const ProcessingNextShape As String = "Processing the next shape." & vbCrLf
     Public Const ProcessingAddingClosingElement As String = "Adding the closing element at ({0:0.00}, {1:0.00})"
     Public Const ProcessingClosingTarget As String = "Closing target: ({0:0.00}, {1:0.00})"
     Public Const UsingClosingArc As String = "Closing arc: {0}"
