@@ -36,7 +36,8 @@ Public Class CreateSuperGroupCommand
             ' Step 3: Create the new SuperGroup and remember it.
             _createdSuperGroup = _drawingModel.CreateSuperGroup(_shapesToGroup)
         Else
-            ' If we've already run once, remove the restored old groups again and re-add the SuperGroup we created before.
+            ' If we've already run once, remove the old groups that undo restored and re-add the
+            ' SuperGroup we created before.
             For Each group In _originalParentGroups
                 _drawingModel.RemoveSuperGroup(group)
             Next

@@ -33,7 +33,7 @@ Public Module MeasurementRenderer
             ' Draw measurement extension lines, dimension lines, leader lines and text
             MeasurementLabelHelper.DrawMeasurementGeometry(ctx, measurementsToDraw)
         Catch ex As Exception
-            System.Diagnostics.Trace.TraceError("DrawMeasurements failed: " & ex.ToString())
+            Trace.TraceError("DrawMeasurements failed: " & ex.ToString())
         End Try
     End Sub
 

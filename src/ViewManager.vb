@@ -178,11 +178,11 @@ Public Module ViewManager
     ''' </summary>
     Public Sub ApplyTransformation(ByVal g As Graphics)
         Using transform As New System.Drawing.Drawing2D.Matrix()
-        ' With the default prepend order, scaling applies first and then translation: screen =
-        ' world * zoom + pan, matching WorldToScreen.
-        transform.Translate(panOffset.X, panOffset.Y)
-        transform.Scale(currentZoom, currentZoom)
-        g.Transform = transform
+            ' With the default prepend order, scaling applies first and then translation: screen =
+            ' world * zoom + pan, matching WorldToScreen.
+            transform.Translate(panOffset.X, panOffset.Y)
+            transform.Scale(currentZoom, currentZoom)
+            g.Transform = transform
         End Using
     End Sub
 
