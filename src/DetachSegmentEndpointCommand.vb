@@ -14,7 +14,8 @@ Public Class DetachSegmentEndpointCommand
     ' Store the actual click location
     Private ReadOnly _clickPoint As PointF
     ''' <summary>
-    ''' Split and break move the original vertex to A. Every action creates the new vertex at B.
+    ''' Break moves the original vertex to A and creates the new vertex at B; detach creates it at
+    ''' B too. Split swaps them, because there the original vertex stays on the detached segment.
     ''' </summary>
     Private ReadOnly _positionA As PointF ' Position A: stationary tangent point
     Private ReadOnly _positionB As PointF ' Position B: moving tangent point
@@ -294,8 +295,10 @@ Public Class DetachSegmentEndpointCommand
         ' Add the new vertex to the model
         Me._model.AddExistingVertex(Me._newlyCreatedVertex)
 
-        ' STEP 1: Update the original vertex position first
-        Me._originalVertex.Position = Me._positionA
+        ' STEP 1: Update the original vertex position first. Each piece ends at the tangent point
+        ' on its own line: the original vertex at B, the new vertex at A.
+        Me._originalVertex.Position = Me._positionB
+        Me._newlyCreatedVertex.Position = Me._positionA
 
         ' STEP 2: Split the shape if we haven't already
         ' For split operations (start vs end endpoint)

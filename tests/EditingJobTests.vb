@@ -154,6 +154,17 @@ Namespace LineBendDrawer.Tests
                 MoveAndRelease(form, New PointF(650, 250))
                 Assert.Equal(1, model.FindShapesContaining(joint).Count)
                 Assert.Contains(model.Shapes, Function(s) s.Vertices.Any(Function(v) v.Position = New PointF(650, 250)))
+
+                ' A bent corner splits at its tangent points, so each piece keeps its drawn line.
+                Dim bent = BentLine(form, 40.0F, New PointF(100, 400), New PointF(300, 400), New PointF(300, 600))
+                Dim tangent = Function(type As BendConnectionType) model.Vertices.First(Function(v) v.BendConnectionParent Is bent.Vertices(1) AndAlso v.BendConnectionType = type).Position
+                Dim ends = {tangent(BendConnectionType.TangentStart), tangent(BendConnectionType.TangentEnd)}
+                doubleClick(bent.Vertices(1))
+                Dim firstPiece = model.Shapes.Single(Function(s) s.Vertices(0).Position = New PointF(100, 400))
+                Dim secondPiece = model.Shapes.Single(Function(s) s.Vertices.Last().Position = New PointF(300, 600))
+                Assert.InRange(GeometryUtils_Core.Distance(ends(0), firstPiece.Vertices.Last().Position), 0, 0.01)
+                Assert.InRange(GeometryUtils_Core.Distance(ends(1), secondPiece.Vertices(0).Position), 0, 0.01)
+                MoveAndRelease(form, New PointF(250, 500))
                 KeyboardManager.Handle_Form_KeyDown(form, New KeyEventArgs(Keys.Escape))
             End Using
         End Sub
