@@ -13,8 +13,9 @@ Public Class GeometricRigidBodyMoveCommand
     ' How far, in degrees, each closed shape of the move turns: the turn of its closing edge.
     Private ReadOnly _turns As New Dictionary(Of PolylineShape, Single)
 
-    Public Sub New(selectionState As GeometricSelectionState, originalStates As Dictionary(Of Vertex, Tuple(Of PointF, Single)), finalStates As Dictionary(Of Vertex, Tuple(Of PointF, Single)), drawingModel As DrawingModel)
+    Public Sub New(selectionState As GeometricSelectionState, originalStates As Dictionary(Of Vertex, Tuple(Of PointF, Single)), finalStates As Dictionary(Of Vertex, Tuple(Of PointF, Single)), drawingModel As DrawingModel, Optional finalGeometries As Dictionary(Of Vertex, Vertex.StoredGeometryData) = Nothing)
         _selectionState = selectionState
+        If finalGeometries IsNot Nothing Then _finalGeometries = finalGeometries
         _originalStates = originalStates
         _finalStates = finalStates
         _drawingModel = drawingModel
@@ -43,8 +44,11 @@ Public Class GeometricRigidBodyMoveCommand
             vertex.Position = position
             vertex.BendRadius = bendRadius
 
-            ' Transform stored geometry to match the new vertex position
-            If _originalGeometries.ContainsKey(vertex) Then
+            ' Transform stored geometry to match the new vertex position. Geometry the caller
+            ' turned with the vertex is put back as it was; other geometry is shifted.
+            If _finalGeometries.ContainsKey(vertex) Then
+                vertex.RestoreStoredGeometry(_finalGeometries(vertex))
+            ElseIf _originalGeometries.ContainsKey(vertex) Then
                 Dim originalPosition = _originalStates(vertex).Item1
                 Dim deltaX = position.X - originalPosition.X
                 Dim deltaY = position.Y - originalPosition.Y

@@ -67,10 +67,13 @@ Public Class GeometricRigidDragHandler
         ' Store original and final states for the command
         Dim finalStates As New Dictionary(Of Vertex, Tuple(Of PointF, Single))
         Dim originalStates As New Dictionary(Of Vertex, Tuple(Of PointF, Single))
+        Dim finalGeometries As New Dictionary(Of Vertex, Vertex.StoredGeometryData)
         For Each v In _originalPositions.Keys
             ' Both states are read here, before the revert.
             originalStates(v) = New Tuple(Of PointF, Single)(_originalPositions(v), v.BendRadius)
             finalStates(v) = New Tuple(Of PointF, Single)(v.Position, v.BendRadius)
+            ' The stored bends as the rotation turned them, which a shift alone can't give.
+            If v.GetStoredGeometry() IsNot Nothing Then finalGeometries(v) = v.GetStoredGeometry()
         Next
 
         ' REVERT the live vertex changes back to their original state.
@@ -88,7 +91,7 @@ Public Class GeometricRigidDragHandler
 
         ' Create a command only if there was a meaningful movement.
         If hasPositionChanged Then
-            Return New GeometricRigidBodyMoveCommand(_selectionState, originalStates, finalStates, _drawingModel)
+            Return New GeometricRigidBodyMoveCommand(_selectionState, originalStates, finalStates, _drawingModel, finalGeometries)
         End If
 
         Return Nothing

@@ -165,6 +165,25 @@ Namespace LineBendDrawer.Tests
                 Assert.Equal(0F, corner.TangentDistance)
                 Assert.NotEqual(New PointF(100, 0), corner.Position)
             End Using
+
+            ' A turn about the boundary vertex lands the arc where the preview turned it.
+            Using form = DrawingJobTests.NewDrawing(20D)
+                form.ToolbarControl1.ShowBendCross = True
+                For Each p In {New PointF(0, 300), New PointF(100, 300), New PointF(200, 350), New PointF(200, 450)}
+                    DrawingJobTests.ClickAt(form, p.X, p.Y)
+                Next
+                ClickManager.HandleRightClick(form)
+                Dim bent = form.DrawingModel.Shapes.Single().Vertices(2)
+                SelectionManager.SelectGeometricRegion(New RectangleF(150, 320, 100, 150), form.DrawingModel)
+                InteractionState.CurrentMouseWorldPosition = bent.Position
+                InteractionState.PotentialDragTarget = bent
+                DragManager.InitializeDrag(form)
+                InteractionState.CurrentMouseWorldPosition = New PointF(100, 400)
+                DragManager.HandleDragMove(form)
+                Dim preview = bent.StoredBendCenter
+                DragManager.HandleDragEnd(form)
+                Assert.Equal(preview, bent.StoredBendCenter)
+            End Using
         End Sub
 
         <Fact>
