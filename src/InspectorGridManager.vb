@@ -39,13 +39,13 @@ Public Module InspectorGridManager
     End Sub
 
     ''' <summary>
-    ''' Only expanded rows are recorded, keyed by their target object. Only the top-level rows in
-    ''' _sourceRowData are scanned; child rows are not visited.
+    ''' Only expanded rows are recorded, keyed by their target object. The top-level rows in
+    ''' _sourceRowData and their children are scanned, so a group's member shapes keep their state.
     ''' </summary>
     Public Function GetCurrentExpandedState() As Dictionary(Of Object, Boolean)
         Dim expandedMap As New Dictionary(Of Object, Boolean)()
 
-        For Each row In _sourceRowData
+        For Each row In _sourceRowData.Concat(_sourceRowData.SelectMany(Function(r) r.Children))
             If row.IsExpanded Then
                 expandedMap(row.TargetObject) = True
             End If

@@ -116,9 +116,9 @@ Namespace LineBendDrawer.Tests
             Return grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) DirectCast(r.DataBoundItem, InspectorGridManager.InspectorRow).TargetObject).OfType(Of T)().ToList()
         End Function
 
-        ''' <summary>Opens the shape's row with its expander cell, as a click on it does.</summary>
-        Private Shared Sub Expand(grid As DataGridView, shape As PolylineShape)
-            InspectorGridManager.HandleCellClick(grid, New DataGridViewCellEventArgs(grid.Columns("colExpander").Index, RowOf(grid, shape)))
+        ''' <summary>Opens the row of the shape or group with its expander cell, as a click on it does.</summary>
+        Private Shared Sub Expand(grid As DataGridView, target As Object)
+            InspectorGridManager.HandleCellClick(grid, New DataGridViewCellEventArgs(grid.Columns("colExpander").Index, RowOf(grid, target)))
         End Sub
 
         ''' <summary>Types the text into the cell and commits it, as Enter does.</summary>
@@ -172,6 +172,15 @@ Namespace LineBendDrawer.Tests
 
                 Expand(grid, shape)
                 Assert.Equal(1, grid.RowCount)
+
+                ' A shape under an opened group opens as well: group, shape, its three rows, the other shape.
+                Dim other = DrawLine(form.DrawingModel, New PointF(200, 0), New PointF(300, 0))
+                UndoManager.RegisterAndExecute(New CreateSuperGroupCommand(form.DrawingModel, New List(Of PolylineShape) From {shape, other}))
+                SelectionManager.ClearSelection(form)
+                InspectorManager.RefreshInspector(form.InspectorControl)
+                Expand(grid, form.DrawingModel.SuperGroups.Single())
+                Expand(grid, shape)
+                Assert.Equal(6, grid.RowCount)
             End Using
         End Sub
 
