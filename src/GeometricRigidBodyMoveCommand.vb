@@ -15,10 +15,10 @@ Public Class GeometricRigidBodyMoveCommand
 
     Public Sub New(selectionState As GeometricSelectionState, originalStates As Dictionary(Of Vertex, Tuple(Of PointF, Single)), finalStates As Dictionary(Of Vertex, Tuple(Of PointF, Single)), drawingModel As DrawingModel, Optional finalGeometries As Dictionary(Of Vertex, Vertex.StoredGeometryData) = Nothing)
         _selectionState = selectionState
-        If finalGeometries IsNot Nothing Then _finalGeometries = finalGeometries
         _originalStates = originalStates
         _finalStates = finalStates
         _drawingModel = drawingModel
+        If finalGeometries IsNot Nothing Then _finalGeometries = finalGeometries
 
         ' Store original geometry for vertices with stored geometry
         For Each vertex In _originalStates.Keys

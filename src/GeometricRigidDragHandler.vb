@@ -73,7 +73,8 @@ Public Class GeometricRigidDragHandler
             originalStates(v) = New Tuple(Of PointF, Single)(_originalPositions(v), v.BendRadius)
             finalStates(v) = New Tuple(Of PointF, Single)(v.Position, v.BendRadius)
             ' The stored bends as the rotation turned them, which a shift alone can't give.
-            If v.GetStoredGeometry() IsNot Nothing Then finalGeometries(v) = v.GetStoredGeometry()
+            Dim geom = v.GetStoredGeometry()
+            If geom IsNot Nothing Then finalGeometries(v) = geom
         Next
 
         ' REVERT the live vertex changes back to their original state.
